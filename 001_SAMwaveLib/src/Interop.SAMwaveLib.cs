@@ -59,6 +59,18 @@ namespace SAMwaveLib
         [MethodImpl(MethodImplOptions.InternalCall, MethodCodeType=MethodCodeType.Runtime), DispId(10)]
         [return: MarshalAs(UnmanagedType.BStr)]
         public virtual extern string in_getCoreDeviceIdentifier([In] int waveInDeviceId);
+        public virtual extern event _IWaveCtrlEvents_playDoneEventHandler playDone;
+    }
+
+    [ComImport, CoClass(typeof(WaveCtrlClass)), Guid("D1638C75-DC1F-4959-B189-F5A5807FFD7D")]
+    public interface WaveCtrl : IWaveCtrl, _IWaveCtrlEvents_Event
+    {
+    }
+
+    [ComEventInterface(typeof(_IWaveCtrlEvents), typeof(_IWaveCtrlEvents_EventProvider)), TypeLibType((short) 0x10), ComVisible(false)]
+    public interface _IWaveCtrlEvents_Event
+    {
+        event _IWaveCtrlEvents_playDoneEventHandler playDone;
     }
 
     [ComImport, TypeLibType(((short) 0x1000)), Guid("B195F376-9EAF-44FC-87E0-E20B8CAEAEB9"), InterfaceType((short) 2)]
@@ -208,6 +220,12 @@ namespace SAMwaveLib
         public _IWaveCtrlEvents_EventProvider(object obj)
         {
             this.m_ConnectionPointContainer = (IConnectionPointContainer) obj;
+        }
+
+        event _IWaveCtrlEvents_playDoneEventHandler _IWaveCtrlEvents_Event.playDone
+        {
+            add { this.add_playDone(value); }
+            remove { this.remove_playDone(value); }
         }
     }
 
