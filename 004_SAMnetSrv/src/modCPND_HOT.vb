@@ -277,7 +277,7 @@ exit_function:
                             ' the column unset, and the reader is always closed.
                             strSearchExtNum = "Select * from org" & Format(idx, "00") & " where id=" & id
                             sqlRead = evtanexDB.ExecuteReader(strSearchExtNum, CommandType.Text, 30)
-                            If sqlRead.HasRows() Then
+                            If sqlRead.Read() Then
                                 Row("org" & Format(idx, "00")) = evtanexDB.GetColumnVal(sqlRead, "ID", DBNull.Value)
                             Else
                                 Row("org" & Format(idx, "00")) = DBNull.Value
@@ -545,7 +545,7 @@ exit_function:
         Try
             If m = 0 Then
                 rdr = evtanexDB.ExecuteReader("SELECT min(id) as MinID FROM tbl_customer", CommandType.Text, 30)
-                If rdr.HasRows Then m = CLng(evtanexDB.GetColumnVal(rdr, "MinID", 0))
+                If rdr.Read Then m = CLng(evtanexDB.GetColumnVal(rdr, "MinID", 0))
             End If
             RetValue = m
 
