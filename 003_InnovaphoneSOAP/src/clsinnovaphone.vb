@@ -369,7 +369,7 @@ Public Class clsInnovaphone
 
             For i = m_standort.GetLowerBound(0) To m_standort.GetUpperBound(0)
                 Dim j As Integer = i
-                SQL = BaseSQL & " AND fld_autcod = 0 AND " & sITECOLUMN & "=" & m_standort(j).ORGID
+                SQL = BaseSQL & " AND org00.autcod = 0 AND " & sITECOLUMN & "=" & m_standort(j).ORGID
 
                 If m_Dbversion > "4.01" Then
                     ' Qualified with org00 so the condition applies to the extension row and not

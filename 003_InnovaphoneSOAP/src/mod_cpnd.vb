@@ -17,6 +17,12 @@ Module mod_cpnd
 
     Public CPNDCONF As CPND_CONFIG
 
+    ' Values of the CPNDIntervall setting; 0 is off.
+    Enum CPND_INTERVALL
+        STUNDEN = 1
+        TAEGLICH = 2
+    End Enum
+
     ''' <summary>
     ''' First clears stale timer groups, then walks the remaining timer rows in cfgvalue order.
     ''' Returns the first group not yet listed in CPNDcfgList, or an empty string when every group
