@@ -127,9 +127,6 @@ CREATE TABLE org00 (
 )
 GO
 -- The columns that the code reads under their fld_ names (003 joins it to org00 as a code row).
--- It gives no fld_autcod: makeHotCheckInOutUnusedExt's unqualified "fld_autcod = 0" is meant for
--- the extension row of org00 (on the joined code row a it would always be null), which names the
--- flag autcod.
 CREATE VIEW tbl_org00 AS SELECT id AS fld_id, orgnum AS fld_orgnum, orgnam AS fld_orgnam, autnst AS fld_autnst, fld_customerid AS fld_customerid FROM org00
 GO
 
