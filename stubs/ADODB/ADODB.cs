@@ -89,8 +89,8 @@ namespace ADODB
                 schema = rd.GetSchemaTable().Rows.Cast<DataRow>().ToArray();
                 while (rd.Read())
                 {
-                    var values = new object[rd.FieldCount];
-                    rd.GetValues(values);
+                    var values = new object[rd.FieldCount]; // GetValues leaves out hidden key columns
+                    for (int i = 0; i < values.Length; i++) values[i] = rd.GetValue(i);
                     list.Add(values);
                 }
             }
@@ -126,7 +126,8 @@ namespace ADODB
             {
                 if (table.Key == null) throw new InvalidOperationException("Insufficient base table information for updating or refreshing.");
                 var keys = Enumerable.Range(0, schema.Length).Where(i => Flag(schema[i], "IsKey")
-                    && string.Equals(Text(schema[i], "BaseTableName"), table.Key, StringComparison.OrdinalIgnoreCase)).ToList();
+                    && string.Equals(Text(schema[i], "BaseTableName"), table.Key, StringComparison.OrdinalIgnoreCase))
+                    .GroupBy(BaseColumn, StringComparer.OrdinalIgnoreCase).Select(g => g.First()).ToList(); // a table joined twice: its first instance
                 if (keys.Count == 0) throw new InvalidOperationException("Insufficient key column information for updating or refreshing.");
                 using (var cmd = new SqlCommand { Connection = conn.Sql })
                 {
