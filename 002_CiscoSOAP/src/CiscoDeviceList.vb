@@ -141,6 +141,66 @@ Friend Class CiscoDeviceList
   End Function
 
 
+  ''' <summary>
+  ''' Reads every device with its lines (in line index order, as getPhone lists them) from the
+  ''' call manager and replaces the device table and the directory number map in one step.
+  ''' </summary>
+  Public Function refresh() As Boolean
+    Dim response As New Xml.XmlDocument()
+    Dim newDevices As New Hashtable
+    Dim newMap As New Hashtable
+    Dim dev As Device
+    Dim ext As Extension
+    Dim sql As String
+
+    Try
+      If soap Is Nothing Then
+        Log.LogMsg("AXL-API not initalised, aborting refresh")
+        Return False
+      End If
+
+      sql = "select device.name, numplan.dnorpattern, devicenumplanmap.display, devicenumplanmap.label, numplan.alertingname, numplan.pkid" & vbCrLf
+      sql = sql & "from device inner join devicenumplanmap on devicenumplanmap.fkdevice=device.pkid" & vbCrLf
+      sql = sql & "inner join numplan on devicenumplanmap.fknumplan=numplan.pkid" & vbCrLf
+      sql = sql & "order by device.name, devicenumplanmap.numplanindex"
+      If Not soap.doRequest(SoapRequest.createSoapMessage_executeQuerySql(sql), response, "refresh") Then Return False
+
+      For Each row As Xml.XmlNode In response.SelectNodes("/*/*/*/return/row")
+        ext = Nothing
+        ext.directoryNumber = row("dnorpattern").InnerText
+        ext.display = row("display").InnerText
+        ext.label = row("label").InnerText
+        ext.alertingname = row("alertingname").InnerText
+        ext.uuid = New Guid(row("pkid").InnerText)
+
+        dev = Nothing
+        If newDevices.ContainsKey(row("name").InnerText) Then dev = newDevices.Item(row("name").InnerText)
+        dev.macAddress = row("name").InnerText
+        If dev.extensions Is Nothing Then ReDim dev.extensions(0) Else ReDim Preserve dev.extensions(dev.extensions.Length)
+        dev.extensions(dev.extensions.Length - 1) = ext
+        newDevices.Item(dev.macAddress) = dev
+
+        If newMap.ContainsKey(ext.directoryNumber) Then
+          newMap.Item(ext.directoryNumber) = newMap.Item(ext.directoryNumber) & "|" & dev.macAddress
+        Else
+          newMap.Item(ext.directoryNumber) = dev.macAddress
+        End If
+      Next
+
+      SyncLock lockObject
+        devices = newDevices
+      End SyncLock
+      SyncLock LockExnumDeviceMap
+        m_ExtNumDeviceMap = newMap
+      End SyncLock
+      Return True
+    Catch exp As Exception
+      Log.LogError(exp, "CiscoDeviceList.refresh", False)
+      lastErrorMessage = exp.Message
+      Return False
+    End Try
+  End Function
+
   Public ReadOnly Property DeviceCount() As Integer
     Get
       Return devices.Count
@@ -150,7 +210,7 @@ Friend Class CiscoDeviceList
   ''' <summary>
   ''' An unknown extension gives an empty string. This map uses its own lock, not lockObject.
   ''' </summary>
-  Default Public ReadOnly Property getDeviceNamesFromExtNum(ByVal extnum As String) As String
+  Default Public ReadOnly Property item(ByVal extnum As String) As String
     Get
       SyncLock Me.LockExnumDeviceMap
         If m_ExtNumDeviceMap.ContainsKey(extnum) Then
@@ -186,7 +246,7 @@ Friend Class CiscoDeviceList
             If cppnd.ExtName.Equals(String.Empty) Then
               cppnd.ExtName = ext.label
             End If
-            cppnd.MandantenID = defaultMandantID
+            cppnd.MandantenID = m_config.CustomerID
             Extensions.Add(cppnd)
           End If
         Next
@@ -376,7 +436,7 @@ Friend Class CiscoDeviceList
   End Function
 
 
-  Public Function change_CCMDevice(ByVal CCMdevice As Device, ByVal orgnum As String, ByVal ExtIndex As Integer, ByVal UpdateType As EnumUpdateType, ByVal DefCheckin As String, ByVal DefCheckout As String, ByVal isCheckin As Boolean) As Boolean
+  Public Function change_CCMDevice(ByVal CCMdevice As Device, ByVal orgnum As String, ByVal ExtIndex As Integer, ByVal UpdateType As EnumUpdateType, Optional ByVal DefCheckin As String = "", Optional ByVal DefCheckout As String = "", Optional ByVal isCheckin As Boolean = False) As Boolean
     Dim rs As New ADODB.Recordset
     Dim sql As String
     Dim returnValue As String
@@ -562,7 +622,7 @@ Friend Class CiscoDeviceList
               ' explicitly.
               If (CCMVersion >= EnumCCMVersion.CCMVersion5x) And (CCMVersion <> EnumCCMVersion.CCMVersionNotFound) Then
                 Try
-                  doUpdatePhoneLanguage(CCMdevice.extensions(ExtIndex).uuid.ToString, strDummy)
+                  doUpdatePhoneLanguage(CCMdevice.macAddress, strDummy)
                 Catch ex As Exception
                   Log.LogError(ex, "change_CCMDEvice - doUpdatePhoneLanguage", True)
 
@@ -620,7 +680,7 @@ Friend Class CiscoDeviceList
 
   End Sub
 
-  Private Sub doUpdatePhoneLanguage(ByVal pkid As String, ByVal strLanguage As String)
+  Private Sub doUpdatePhoneLanguage(ByVal deviceName As String, ByVal strLanguage As String)
     Dim sql As String
     Dim nl As Xml.XmlDocument = Nothing
     Dim req As Xml.XmlDocument
@@ -628,7 +688,7 @@ Friend Class CiscoDeviceList
     ' The locale is looked up by language code through the browser-language map.
     sql = "update device set tkuserlocale=(select tkuserlocale from userlocalebrowserlanguagemap as ul" & vbCrLf
     sql = sql & "inner join typelanguage as tl on ul.tklanguage_browser=tl.enum where tl.code='" & Replace(strLanguage, "'", "''") & "')" & vbCrLf
-    sql = sql & "where pkid='" & pkid.Replace("{", "").Replace("}", "") & "'"
+    sql = sql & "where name='" & Replace(deviceName, "'", "''") & "'"
 
     req = SoapRequest.createSoapMessage_executeUpdateSQL(sql)
 
