@@ -152,11 +152,11 @@ Module mod_cpnd
             If isAutoCPND = False Then
                 bquery = "select org00.id,org00.orgnum,org00.orgnam, org00.cpndupdate,org00.cpndname from org00" & vbCrLf
                 bquery = bquery & "inner join stt on stt.orgid=org00." & FeldOrgNam & vbCrLf
-                bquery = bquery & "where stt.rectel='CISCO' and autcod<>1 and isnull(cpndnup,0)=0 and STT.STTID =" & STTID & vbCrLf
+                bquery = bquery & "where stt.rectel like 'INNOVAPHONE%' and autcod<>1 and isnull(cpndnup,0)=0 and STT.STTID =" & STTID & vbCrLf
             Else
                 bquery = "select org00.id,org00.orgnum,org00.orgnam,org00.cpndupdate,org00.cpndname from cpnd left join org00 on cpndorgid=org00.id" & vbCrLf
                 bquery = bquery & "inner join stt on stt.orgid=org00." & FeldOrgNam & vbCrLf
-                bquery = bquery & "where stt.rectel='CISCO' and autcod<>1 and isnull(cpndnup,0)=0 and STT.STTID =" & STTID & vbCrLf
+                bquery = bquery & "where stt.rectel like 'INNOVAPHONE%' and autcod<>1 and isnull(cpndnup,0)=0 and STT.STTID =" & STTID & vbCrLf
                 bquery = bquery & "AND cpndgroup='" & Replace(CPNDListMerker, "'", "''") & "'" & vbCrLf
             End If
             ' cpndupdate holds the last value sent as orgnam|cpndname, e.g. "Sales|S1". Rows still
