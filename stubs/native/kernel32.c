@@ -55,17 +55,19 @@ static pipe_t *get_pipe(int h) {
     return &pipes[i];
 }
 
+static const char *pipe_dir(void) {
+    const char *dir = getenv("SAMNET_PIPE_DIR");
+    return dir && *dir ? dir : "/tmp/samnet-pipes";
+}
+
 /* \\.\pipe\NAME -> the socket's address; -1 for another form of name. */
 static int pipe_addr(const char *name, struct sockaddr_un *a) {
     const char *prefix = "\\\\.\\pipe\\";
     size_t n, plen = strlen(prefix);
-    const char *dir = getenv("SAMNET_PIPE_DIR");
     if (!name || strncasecmp(name, prefix, plen) != 0 || !name[plen]) { last_error = ERROR_INVALID_NAME; return -1; }
-    if (!dir || !*dir) dir = "/tmp/samnet-pipes";
-    mkdir(dir, 0777);
     memset(a, 0, sizeof *a);
     a->sun_family = AF_UNIX;
-    n = snprintf(a->sun_path, sizeof a->sun_path, "%s/", dir);
+    n = snprintf(a->sun_path, sizeof a->sun_path, "%s/", pipe_dir());
     for (name += plen; *name; name++) {
         if (n >= sizeof a->sun_path - 1) { last_error = ERROR_INVALID_NAME; return -1; }
         a->sun_path[n++] = *name == '/' ? '_' : tolower((unsigned char)*name);
@@ -109,6 +111,7 @@ int CreateNamedPipeA(const char *name, int openMode, int pipeMode, int maxInstan
     struct sockaddr_un a;
     int fd, i, err = 0;
     if (pipe_addr(name, &a) < 0) return -1;
+    mkdir(pipe_dir(), 0777);
     fd = socket(AF_UNIX, SOCK_STREAM | SOCK_CLOEXEC, 0);
     if (bind(fd, (struct sockaddr *)&a, sizeof a) < 0 && errno == EADDRINUSE) {
         /* The socket file is left by a process that ended, or another one serves the name. */

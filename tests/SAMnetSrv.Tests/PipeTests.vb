@@ -1,0 +1,70 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports Xunit
+
+''' <summary>
+''' The child process of PipeTests: a MessageReceiver's reader thread runs until its process ends,
+''' so the Mono C# shell loads this assembly in a child and calls Listen, and the test ends it.
+''' </summary>
+Public Module PipeChild
+    Friend Const PipeName As String = "\\.\pipe\SAMnetTests"
+    Private WithEvents receiver As Messaging.MessageReceiver
+
+    Public Sub Listen()
+        receiver = New Messaging.MessageReceiver(PipeName)
+        Console.WriteLine("ready")
+    End Sub
+
+    Private Sub receiver_onVrsData(ByVal message As String) Handles receiver.onVrsData
+        Console.WriteLine("VRS:" & message)
+    End Sub
+End Module
+
+Public Class PipeTests
+    Private Const VRS As String = "x=VRS  " & vbCr
+
+    ' Sends each text with sendMessage to a receiver in a child process and returns what its
+    ' onVrsData got. sendMessage returns once the receiver has handled the text.
+    Private Function Receive(ByVal ParamArray texts() As String) As String()
+        Dim dir As String = AppDomain.CurrentDomain.BaseDirectory
+        Dim pipes As String = Path.Combine(Path.GetTempPath(), "samnet-pipes-" & Guid.NewGuid().ToString("N"))
+        Environment.SetEnvironmentVariable("SAMNET_PIPE_DIR", pipes) ' read by the kernel32 stand-in
+        Dim psi As New ProcessStartInfo("csharp", String.Format("-r:""{0}/SAMnetSrv.exe"" -r:""{0}/SAMnetSrv.Tests.dll"" -e {1}.Listen();", dir, GetType(PipeChild).FullName))
+        psi.UseShellExecute = False
+        psi.RedirectStandardOutput = True
+        psi.EnvironmentVariables("MONO_PATH") = dir
+        Dim child As Process = Process.Start(psi)
+        Try
+            Assert.Equal("ready", child.StandardOutput.ReadLine())
+            For Each text As String In texts
+                Assert.True(Messaging.Pipe.sendMessage(PipeName, text))
+            Next
+        Finally
+            If Not child.HasExited Then child.Kill()
+            child.WaitForExit()
+            If Directory.Exists(pipes) Then Directory.Delete(pipes, True)
+            Environment.SetEnvironmentVariable("SAMNET_PIPE_DIR", Nothing)
+        End Try
+        Return child.StandardOutput.ReadToEnd().Split(New Char() {vbLf}, StringSplitOptions.RemoveEmptyEntries)
+    End Function
+
+    <Fact>
+    Public Sub VrsMessageReachesOnVrsData()
+        Assert.Equal({"VRS:hello"}, Receive(VRS & "hello" & vbNullChar))
+    End Sub
+
+    <Fact>
+    Public Sub MessagesAreSplitAtNulAndJoinedAcrossSends()
+        Assert.Equal({"VRS:a", "VRS:b", "VRS:whole"}, Receive(VRS & "a" & vbNullChar & VRS & "b" & vbNullChar, VRS & "wh", "ole" & vbNullChar))
+    End Sub
+
+    <Fact>
+    Public Sub OtherReceiverAndMessageWithoutCrRaiseNothing()
+        Assert.Empty(Receive("x=OTHER" & vbCr & "no" & vbNullChar & "no CR" & vbNullChar))
+    End Sub
+
+    <Fact>
+    Public Sub SendMessageWithoutListenerReturnsFalse()
+        Assert.False(Messaging.Pipe.sendMessage("\\.\pipe\SAMnetNobody", VRS & "lost" & vbNullChar))
+    End Sub
+End Class
