@@ -21,6 +21,7 @@ static class Program
 update pg_cast set castcontext = 'i' where castsource = 'int4'::regtype and casttarget = 'bool'::regtype;
 create or replace function tsql_isnull(a anyelement, b anycompatible) returns anyelement language plpgsql immutable as $f$
 declare r alias for $0; begin if a is null then r := b; else r := a; end if; return r; end $f$;
+create or replace function tsql_isnull(a text, b text) returns text language sql immutable as $f$ select coalesce(a, b) $f$;
 create or replace function tsql_datediff(p text, a timestamp, b timestamp) returns int language sql immutable as $f$
 select (case when lower(p) in ('day', 'dd', 'd') then extract(epoch from date_trunc('day', b) - date_trunc('day', a)) / 86400
   when lower(p) in ('hour', 'hh') then extract(epoch from date_trunc('hour', b) - date_trunc('hour', a)) / 3600

@@ -4,7 +4,7 @@ using System.Text;
 using Npgsql;
 using NpgsqlTypes;
 
-record Tok(char K, string T); // K: w word, q quoted name, s string literal, p @parameter, n number, ' ' blank/comment, o symbol
+record Tok(char K, string T, int P = 0); // K: w word, q quoted name, s string literal, p @parameter, n number, ' ' blank/comment, o symbol
 
 static class Sql
 {
@@ -19,15 +19,15 @@ static class Sql
         {
             char c = s[i];
             int st = i;
-            if (char.IsWhiteSpace(c)) { while (i < s.Length && char.IsWhiteSpace(s[i])) i++; r.Add(new(' ', s[st..i])); }
-            else if (c == '-' && At(s, i + 1) == '-') { while (i < s.Length && s[i] != '\n') i++; r.Add(new(' ', s[st..i])); }
-            else if (c == '/' && At(s, i + 1) == '*') { int e = s.IndexOf("*/", i + 2); i = e < 0 ? s.Length : e + 2; r.Add(new(' ', s[st..i])); }
+            if (char.IsWhiteSpace(c)) { while (i < s.Length && char.IsWhiteSpace(s[i])) i++; r.Add(new(' ', s[st..i], st)); }
+            else if (c == '-' && At(s, i + 1) == '-') { while (i < s.Length && s[i] != '\n') i++; r.Add(new(' ', s[st..i], st)); }
+            else if (c == '/' && At(s, i + 1) == '*') { int e = s.IndexOf("*/", i + 2); i = e < 0 ? s.Length : e + 2; r.Add(new(' ', s[st..i], st)); }
             else if (c == '\'' || ((c == 'N' || c == 'n') && At(s, i + 1) == '\''))
             {
                 if (c != '\'') st = ++i; // N'...' is a plain string in PostgreSQL
                 for (i++; i < s.Length; i++)
                     if (s[i] == '\'') { if (At(s, i + 1) == '\'') i++; else { i++; break; } }
-                r.Add(new('s', s[st..i]));
+                r.Add(new('s', s[st..i], st));
             }
             else if (c == '[' || c == '"')
             {
@@ -36,19 +36,19 @@ static class Sql
                 for (i++; i < s.Length; i++)
                     if (s[i] == end) { if (At(s, i + 1) == end) sb.Append(s[++i]); else { i++; break; } }
                     else sb.Append(s[i]);
-                r.Add(new('q', sb.ToString()));
+                r.Add(new('q', sb.ToString(), st));
             }
-            else if (c == '@') { for (i++; i < s.Length && (IsId(s[i]) || s[i] == '@'); i++) ; r.Add(new('p', s[st..i])); }
+            else if (c == '@') { for (i++; i < s.Length && (IsId(s[i]) || s[i] == '@'); i++) ; r.Add(new('p', s[st..i], st)); }
             else if (char.IsDigit(c) || (c == '.' && char.IsDigit(At(s, i + 1))))
-            { while (i < s.Length && (char.IsLetterOrDigit(s[i]) || s[i] == '.')) i++; r.Add(new('n', s[st..i])); }
-            else if (char.IsLetter(c) || c == '_' || c == '#') { while (i < s.Length && IsId(s[i])) i++; r.Add(new('w', s[st..i])); }
-            else { i++; r.Add(new('o', c.ToString())); }
+            { while (i < s.Length && (char.IsLetterOrDigit(s[i]) || s[i] == '.')) i++; r.Add(new('n', s[st..i], st)); }
+            else if (char.IsLetter(c) || c == '_' || c == '#') { while (i < s.Length && IsId(s[i])) i++; r.Add(new('w', s[st..i], st)); }
+            else { i++; r.Add(new('o', c.ToString(), st)); }
         }
         return r;
     }
 
-    static int Next(List<Tok> t, int i) { do i++; while (i < t.Count && t[i].K == ' '); return i; }
-    static string Lw(List<Tok> t, int i) => i < t.Count && t[i].K != 's' && t[i].K != 'q' ? t[i].T.ToLowerInvariant() : "";
+    public static int Next(List<Tok> t, int i) { do i++; while (i < t.Count && t[i].K == ' '); return i; }
+    public static string Lw(List<Tok> t, int i) => i < t.Count && t[i].K != 's' && t[i].K != 'q' ? t[i].T.ToLowerInvariant() : "";
     public static string FirstWord(List<Tok> t) { int i = t.Count > 0 && t[0].K == ' ' ? Next(t, 0) : 0; return Lw(t, i); }
 
     // Statements end at ';' and around "SET option ON|OFF" (the client appends "SET FMTONLY OFF;"
@@ -84,7 +84,35 @@ static class Sql
         return res;
     }
 
-    static string Quote(string name) => "\"" + name.ToLowerInvariant().Replace("\"", "\"\"") + "\"";
+    public static string Quote(string name) => "\"" + name.ToLowerInvariant().Replace("\"", "\"\"") + "\"";
+
+    static readonly HashSet<string> NotAlias = new() { "where", "inner", "left", "right", "full", "outer", "cross", "join", "on", "order", "group", "having", "limit", "union", "natural", "," };
+
+    // For browse mode: where the top-level FROM starts in a (rewritten) select, and the name or alias by
+    // which each table is referenced there (null for a table referenced twice); -1 where that does not fit.
+    public static int FromClause(List<Tok> t, Dictionary<string, string> refs)
+    {
+        int from = -1;
+        for (int i = 0, depth = 0; i < t.Count; i++)
+        {
+            string lw = Lw(t, i);
+            if (lw == "(") depth++;
+            else if (lw == ")") depth--;
+            if (depth != 0) continue;
+            if (lw is "distinct" or "group" or "union" or "intersect" or "except") return -1;
+            if (lw == "from" && from < 0) from = i;
+            if (from < 0 || !(lw is "from" or "join" or ",")) continue;
+            int j = Next(t, i);
+            if (j >= t.Count || t[j].K is not ('w' or 'q')) continue;
+            if (Lw(t, Next(t, j)) == ".") j = Next(t, Next(t, j));
+            string name = t[j].K == 'q' ? t[j].T.ToLowerInvariant() : Lw(t, j), rf = t[j].K == 'q' ? Quote(t[j].T) : t[j].T;
+            int k = Next(t, j);
+            if (Lw(t, k) == "as") k = Next(t, k);
+            if (k < t.Count && t[k].K is 'w' or 'q' && !NotAlias.Contains(Lw(t, k))) rf = t[k].K == 'q' ? Quote(t[k].T) : t[k].T;
+            refs[name] = refs.ContainsKey(name) ? null : rf;
+        }
+        return from;
+    }
 
     // T-SQL column types that PostgreSQL spells otherwise (schema files only).
     static readonly Dictionary<string, string> Types = new()

@@ -16,7 +16,7 @@ sealed class Col
     public char Kind; // i int, b bit, f float, d decimal, t datetime, g guid, x binary, s string
     public int Len;   // bytes (i, f); max bytes for s, -1 for (max)
     public byte Prec, Scale;
-    public bool NotNull, Ident, Key;
+    public bool NotNull, Ident, Key, Hidden;
 }
 
 sealed class Session
@@ -373,6 +373,7 @@ sealed class Session
             return Done(done, 0x01, 0, cur);
         }
         if (cur is 0xC3 or 0xC4 or 0xC5) return Done(done, 0x11, cmd.ExecuteNonQuery(), cur);
+        int hidden = browse && query ? AddKeys(cmd) : 0;
         List<Col> cols = null;
         var rows = new List<object[]>();
         using (var r = cmd.ExecuteReader())
@@ -390,6 +391,7 @@ sealed class Session
         }
         if (cols == null) return Done(done, 0x01, 0, cur);
         Complete(cols);
+        for (int i = cols.Count - hidden; i < cols.Count; i++) cols[i].Hidden = true;
         foreach (var row in rows)
             for (int i = 0; i < row.Length; i++) if (row[i] == null) cols[i].NotNull = false;
         Meta(cols);
@@ -429,6 +431,33 @@ sealed class Session
         return list;
     }
 
+    // Browse mode, as SQL Server does it: key columns of the result's base tables that the select list
+    // lacks are added at its end, to be sent as hidden columns. Returns how many were added.
+    int AddKeys(NpgsqlCommand cmd)
+    {
+        List<Col> cols;
+        using (var r = cmd.ExecuteReader(CommandBehavior.SchemaOnly)) cols = Describe(r);
+        var oids = cols.Where(c => c.Oid != 0).Select(c => c.Oid).Distinct().ToArray();
+        var toks = Sql.Lex(cmd.CommandText);
+        var refs = new Dictionary<string, string>();
+        int from = oids.Length == 0 ? -1 : Sql.FromClause(toks, refs);
+        if (from < 0) return 0;
+        var extra = new List<string>();
+        using (var q = new NpgsqlCommand(@"select k.conrelid, c.relname, a.attname, a.attnum from pg_constraint k join pg_class c on c.oid = k.conrelid
+            join pg_attribute a on a.attrelid = k.conrelid and a.attnum = any(k.conkey) where k.contype = 'p' and k.conrelid = any($1)", pg, tx))
+        {
+            q.Parameters.Add(new NpgsqlParameter { NpgsqlDbType = NpgsqlDbType.Array | NpgsqlDbType.Oid, Value = oids });
+            using var r = q.ExecuteReader();
+            while (r.Read())
+                if (!cols.Any(c => c.Oid == r.GetFieldValue<uint>(0) && c.AttNum == r.GetInt16(3)) && refs.GetValueOrDefault(r.GetString(1)) is string rf)
+                    extra.Add(rf + "." + Sql.Quote(r.GetString(2)));
+        }
+        if (extra.Count == 0) return 0;
+        int at = toks[from].P;
+        cmd.CommandText = cmd.CommandText.Insert(at, ", " + string.Join(", ", extra) + " ");
+        return extra.Count;
+    }
+
     // Base table, column name, NOT NULL, identity and primary-key membership of the columns that come
     // straight from a table, from the catalogue (the reader is closed by now).
     void Complete(List<Col> cols)
@@ -445,7 +474,7 @@ sealed class Session
             foreach (var c in cols.Where(c => c.Oid == r.GetFieldValue<uint>(0) && c.AttNum == r.GetInt16(1)))
             {
                 c.Table = r.GetString(2); c.Base = r.GetString(3);
-                c.NotNull = r.GetBoolean(4) && c.Kind is 'i' or 'b' or 'f' or 't'; // the others go as nullable types
+                c.NotNull = r.GetBoolean(4);
                 c.Ident = r.GetBoolean(5); c.Key = r.GetBoolean(6);
             }
     }
@@ -456,7 +485,7 @@ sealed class Session
         foreach (var c in cols)
         {
             U32(0);
-            U16((c.NotNull ? 0 : 1) | (c.Ident ? 0x10 : 0x08));
+            U16((c.NotNull ? 0 : 1) | (c.Ident ? 0x10 : 0x08) | (c.Hidden ? 0x2000 : 0));
             bool n = !c.NotNull;
             switch (c.Kind)
             {
@@ -483,7 +512,7 @@ sealed class Session
             var c = cols[i];
             bool renamed = c.Table != null && c.Base != null && c.Base != c.Name;
             B(i + 1); B(tables.IndexOf(c.Table) + 1);
-            B((c.Table == null ? 0x04 : 0) | (c.Key ? 0x08 : 0) | (renamed ? 0x20 : 0));
+            B((c.Table == null ? 0x04 : 0) | (c.Key ? 0x08 : 0) | (c.Hidden ? 0x10 : 0) | (renamed ? 0x20 : 0));
             if (renamed) BStr(c.Base);
         }
         Patch(m);
