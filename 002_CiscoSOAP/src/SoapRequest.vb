@@ -45,6 +45,8 @@ Friend Class SoapRequest
 
       web.Method = "POST"
       web.ContentType = "text/xml; charset=utf-8"
+      ' One connection per request: a pooled connection to a restarted server would fail the POST.
+      web.KeepAlive = False
       web.Headers.Add("SOAPAction", """" & request.DocumentElement.FirstChild.FirstChild.LocalName & """")
       web.Headers.Add("Authorization", "Basic " & Convert.ToBase64String(Text.Encoding.UTF8.GetBytes(m_user & ":" & m_password)))
       web.ContentLength = body.Length
