@@ -53,9 +53,11 @@ Public Class PipeTests
         Assert.Equal({"VRS:hello"}, Receive(VRS & "hello" & vbNullChar))
     End Sub
 
+    ' The last send is longer than the receiver's read buffer (1000 bytes), so it comes in parts.
     <Fact>
-    Public Sub MessagesAreSplitAtNulAndJoinedAcrossSends()
-        Assert.Equal({"VRS:a", "VRS:b", "VRS:whole"}, Receive(VRS & "a" & vbNullChar & VRS & "b" & vbNullChar, VRS & "wh", "ole" & vbNullChar))
+    Public Sub MessagesAreSplitAtNulAndJoinedAcrossSendsAndReads()
+        Dim longText As New String("L"c, 1500)
+        Assert.Equal({"VRS:a", "VRS:b", "VRS:whole", "VRS:" & longText}, Receive(VRS & "a" & vbNullChar & VRS & "b" & vbNullChar, VRS & "wh", "ole" & vbNullChar, VRS & longText & vbNullChar))
     End Sub
 
     <Fact>
