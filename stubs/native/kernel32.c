@@ -96,10 +96,10 @@ static int write_msg(int fd, const void *buf, int n) {
 
 /* Reads the next message, or the rest of the current one, into buf. */
 static int read_msg(int fd, uint32_t *left, unsigned char *buf, int size, int *nread) {
-    uint32_t n;
+    uint32_t n, room = size > 0 ? size : 0;
     *nread = 0;
     if (*left == 0 && move_all(fd, left, 4, 1) != 4) return fail(ERROR_BROKEN_PIPE);
-    n = *left < (uint32_t)(size > 0 ? size : 0) ? *left : (uint32_t)size;
+    n = *left < room ? *left : room;
     if (move_all(fd, buf, n, 1) != n) { *left = 0; return fail(ERROR_BROKEN_PIPE); }
     *left -= n;
     *nread = n;
