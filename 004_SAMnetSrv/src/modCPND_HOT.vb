@@ -218,6 +218,7 @@ exit_function:
                 Row("hotel") = DefNst.hotel
                 Row("charge") = DefNst.charge
                 Row("autcod") = False
+                Row("cpndnup") = False
 
                 step_ = "anlegen Hotel"
                 If getHotLiz() Then
