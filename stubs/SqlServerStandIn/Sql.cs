@@ -125,17 +125,20 @@ static class Sql
 
     // Rewrites one statement: [name] and "name" -> "lower-case name", @p -> $n (adding the parameter to
     // used), isnull -> tsql_isnull, getdate() -> localtimestamp(2), datediff(part, ...) -> tsql_datediff('part', ...),
-    // SELECT TOP n -> LIMIT n, dbo. dropped; with ddl also the column types and IDENTITY(1,1).
+    // SELECT TOP n -> LIMIT n, count(...) -> count(...)::int, dbo. dropped; with ddl also the column types and IDENTITY(1,1).
     public static string Rewrite(List<Tok> t, Dictionary<string, (NpgsqlDbType, object)> prm, List<NpgsqlParameter> used, bool ddl)
     {
         var sb = new StringBuilder();
         var map = new Dictionary<string, int>(StringComparer.OrdinalIgnoreCase);
         string limit = null, prev = "";
-        for (int i = 0; i < t.Count; i++)
+        var counts = new Stack<int>();
+        for (int i = 0, depth = 0; i < t.Count; i++)
         {
             var k = t[i];
             if (k.K == ' ') { sb.Append(k.T); continue; }
             string lw = Lw(t, i), o = k.T;
+            if (lw == "(") depth++;
+            else if (lw == ")" && depth-- > 0 && counts.Count > 0 && counts.Peek() == depth + 1) { counts.Pop(); o = ")::int"; } // COUNT gives int
             int j = Next(t, i);
             if ((k.K == 'q' || lw == "dbo") && k.T.Equals("dbo", StringComparison.OrdinalIgnoreCase) && Lw(t, j) == ".") { i = j; continue; }
             if (k.K == 'q') o = Quote(k.T);
@@ -152,9 +155,10 @@ static class Sql
             {
                 string nx = Lw(t, j);
                 if (lw == "isnull" && nx == "(") o = "tsql_isnull";
+                else if (lw == "count" && nx == "(") counts.Push(depth + 1);
                 else if (lw == "getdate" && nx == "(" && Lw(t, Next(t, j)) == ")") { o = "localtimestamp(2)"; i = Next(t, j); }
                 else if (lw == "datediff" && nx == "(" && t[Next(t, j)].K == 'w' && Lw(t, Next(t, Next(t, j))) == ",")
-                { i = Next(t, j); o = "tsql_datediff('" + Lw(t, i) + "'"; }
+                { i = Next(t, j); depth++; o = "tsql_datediff('" + Lw(t, i) + "'"; }
                 else if (lw == "top" && prev is "select" or "distinct")
                 {
                     if (t[j].K == 'n') { limit = t[j].T; i = j; continue; }

@@ -343,6 +343,7 @@ sealed class Session
                     "22001" => 8152, "23503" => 547, "42883" => 195, _ => 50000
                 };
                 Error(number, pe?.MessageText ?? e.Message, 16);
+                Console.Error.WriteLine($"{number} {pe?.MessageText ?? e.Message} :: {text}");
                 error = true;
                 break;
             }

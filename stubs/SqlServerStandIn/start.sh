@@ -11,7 +11,7 @@ PGPORT=${SAMNET_PGPORT:-5432}
 TDSPORT=${SAMNET_TDSPORT:-1433}
 RUN=${SAMNET_RUN:-/tmp/samnet-sqlstandin}
 DLL=$HERE/bin/Debug/net10.0/SqlServerStandIn.dll
-as_pg() { if [ "$(id -un)" = postgres ]; then "$@"; else runuser -u postgres -- "$@"; fi; }
+as_pg() { if [ "$(id -u)" = 0 ]; then runuser -u postgres -- "$@"; else "$@"; fi; } # root runs PostgreSQL as postgres
 answers() { (exec 3<>"/dev/tcp/127.0.0.1/$1") 2>/dev/null; }
 
 if [ "${1:-}" = stop ]; then
@@ -23,9 +23,10 @@ fi
 mkdir -p "$RUN"
 if ! as_pg "$PGBIN/pg_ctl" -D "$PGDATA" status >/dev/null 2>&1; then
   if [ ! -f "$PGDATA/PG_VERSION" ]; then
-    mkdir -p "$PGDATA"; chown postgres: "$PGDATA"; chmod 700 "$PGDATA"
+    mkdir -p "$PGDATA"; [ "$(id -u)" != 0 ] || chown postgres: "$PGDATA"; chmod 700 "$PGDATA"
     as_pg "$PGBIN/initdb" -D "$PGDATA" -U postgres -A trust -E UTF8 --locale=C.UTF-8 >"$RUN/initdb.log"
   fi
+  if answers "$PGPORT"; then echo "port $PGPORT is taken by another server: set SAMNET_PGPORT" >&2; exit 1; fi
   as_pg "$PGBIN/pg_ctl" -D "$PGDATA" -l "$PGDATA/server.log" -w -t 60 \
     -o "-c listen_addresses=127.0.0.1 -p $PGPORT -c unix_socket_directories=$PGDATA" start >/dev/null
 fi
