@@ -79,6 +79,19 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
+    Public Sub I2_DailyScheduleDownloadsOnceInItsHour()
+        If Now.AddSeconds(5).Hour <> Now.Hour Then Threading.Thread.Sleep(6000)
+        StartPbx(U("1", "Room 101", "room101", "101"))
+        AddSite(1)
+        Cfg("System", "CPNDIntervall", "2")
+        Cfg("System", "CPNDZeit", Now.ToString("HH:30"))
+        StartInno()
+        inno.makeCPND()
+        inno.makeCPND()
+        Assert.Equal({"101=room101@1"}, found)
+    End Sub
+
+    <Fact>
     Public Sub I2_DownloadWithRefusedLoginEndsTheRun()
         StartPbx(U("1", "Room 101", "room101", "101"))
         AddSite(1)
