@@ -29,6 +29,7 @@ sealed class Session
     NpgsqlConnection pg;
     NpgsqlTransaction tx;
     int packetSize = 4096;
+    string database;
     bool fmtOnly, browse;
 
     public Session(TcpClient c) { client = c; ns = c.GetStream(); }
@@ -140,7 +141,7 @@ sealed class Session
         string Str(int at) => Encoding.Unicode.GetString(d, BitConverter.ToUInt16(d, at), BitConverter.ToUInt16(d, at + 2) * 2);
         string db = Str(68);
         string pgdb = db == "" ? "postgres" : db.ToLowerInvariant();
-        try { pg = Program.Open(pgdb); }
+        try { pg = Program.Open(database = pgdb); }
         catch (Exception e)
         {
             Error(4060, $"Cannot open database \"{db}\" requested by the login. The login failed. ({e.Message})", 11);
@@ -316,6 +317,7 @@ sealed class Session
     // ---- statements ----
     void Exec(string sql, Dictionary<string, (NpgsqlDbType, object)> prm, bool rpc)
     {
+        if (pg.State != ConnectionState.Open) { pg.Dispose(); tx = null; pg = Program.Open(database); } // cut off (PostgreSQL restarted, database re-loaded)
         bool fmt0 = fmtOnly, browse0 = browse, error = false;
         long last = -1;
         int done = rpc ? 0xFF : 0xFD;
