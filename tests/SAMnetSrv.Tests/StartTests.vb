@@ -1,0 +1,110 @@
+Imports System.Diagnostics
+Imports System.IO
+Imports System.Net
+Imports Microsoft.Win32
+Imports Xunit
+Imports SAMnetSrv
+
+' S1/S5 and the licence: OnStart and OnStop of the service in this process, and (Run) the built
+' SAMnetSrv.exe started by 004_SAMnetSrv/start-service.sh under mono-service against the stand-ins.
+Public Class StartTests
+    Private Class TestService
+        Inherits Service
+        Public Sub StartAndStop()
+            OnStart(Nothing)
+            OnStop()
+        End Sub
+    End Class
+
+    Public Sub New()
+        Reset()
+    End Sub
+
+    <Theory>
+    <InlineData(10, 80, True)>
+    <InlineData(91, -1, False)>
+    Public Sub TrialDaysCountFromTheStoredDateAndAnExpiredTrialStopsTheStart(ByVal daysAgo As Integer, ByVal daysLeft As Integer, ByVal started As Boolean)
+        Registry.SetValue(Key, "dbServer", "127.0.0.1")
+        Registry.SetValue(Key, "dbName", "srv_test")
+        Cfg("Liz_Lizdate", MakeScramble(Now.AddDays(-daysAgo)))
+        Call New TestService().StartAndStop()
+        Assert.Equal(daysLeft, gtliz45.LizDemoTage)
+        Dim log As String = LogText()
+        Assert.Contains("Connecting to database: 127.0.0.1 - srv_test", log)
+        Assert.Equal(started, log.Contains("Starting Background-Timer"))
+        Assert.Contains("Stopping SAMnetSrv", log)
+    End Sub
+
+    <Fact>
+    Public Sub MissingDatabaseEndsTheStartWithTheLoggedError()
+        Registry.SetValue(Key, "dbServer", "127.0.0.1,1")
+        Call New TestService().StartAndStop()
+        Dim log As String = LogText()
+        Assert.Contains("Procedure: OnStart - GetSQLConnection", log)
+        Assert.DoesNotContain("Starting CCM_SOAP", log)
+    End Sub
+
+    <Fact>
+    Public Sub RunUnderMonoServiceDownloadsFromBothSystemsAndStops()
+        Dim cisco As Integer = OrgSite("cisco"), inno As Integer = OrgSite("inno")
+        Dim port As Integer = FreePort()
+        File.WriteAllText(Path.Combine(Dir, "phones.xml"), "<callmanager><server address='127.0.0.31' version='v4'><phone name='SEP0000000000C1' ip='127.0.2.1'>" &
+                          "<line dn='101' display='Room 101' /></phone></server></callmanager>")
+        File.WriteAllText(Path.Combine(Dir, "users.txt"), "p202;Room 202;Room 202;room202;202;ep;;;" & vbLf)
+        Sql("INSERT INTO stt (orgid, rectel, CPNDComTcpip, CPNDTcpipAdr, CPNDTcpipUsr, CPNDTcpipPwd) VALUES (@p0, 'CISCO', 1, '127.0.0.31', 'axl', @p1)", cisco, MakeScramble("secret"))
+        Sql("INSERT INTO stt (orgid, rectel, CPNDComTcpip, CPNDTcpipAdr, CPNDTcpipUsr, CPNDTcpipPwd, fld_innocheckin, fld_innocheckout) VALUES (@p0, 'INNOVAPHONE', 1, @p1, 'admin', @p2, 'in', 'out')",
+            inno, "127.0.0.1:" & port, MakeScramble("SECRET"))
+        Sql("INSERT INTO org00 (orgnum, orgnam, org01, autcod, fld_customerid) VALUES ('101', 'Old', @p0, 0, @p1)", cisco, Customer())
+        Dim standIns As New List(Of Process)
+        Try
+            standIns.Add(StandIn("CallManagerStandIn", "--data " & Path.Combine(Dir, "phones.xml") & " --user axl --password secret"))
+            standIns.Add(StandIn("PbxStandIn", "127.0.0.1:" & port & " admin SECRET " & Path.Combine(Dir, "users.txt")))
+            Dim logFile As String = Path.Combine(Dir, "run", "SAMnetSrv.log")
+            Service("--no-daemon dbServer=127.0.0.1 dbName=srv_test InnoVirtual=1 _LogPathOverride=" & Path.Combine(Dir, "run") & "/")
+            WriteLogTests.WaitFor(Function() File.Exists(logFile) AndAlso File.ReadAllText(logFile).Contains("Starting Background-Timer"), 60)
+            Assert.Equal(Today, CDate(MakeScrambleUnDo(Sql("SELECT cfgvalue FROM cfg WHERE keyword = 'Liz_Lizdate'"))).Date)
+
+            Cfg("DataExchangeCPNDTimerS1", Now.ToString("yyyyMMddHHmmss") & "|1")
+            ' CPND creates 202 checked in; with InnoVirtual the unused-extension check-out follows.
+            WriteLogTests.WaitFor(Function() "Gesperrt".Equals(Sql("SELECT statmsg FROM org00 WHERE orgnum = '202'")), 60)
+            Assert.Equal("101|Room 101|" & cisco, Row("SELECT orgnum, orgnam, org01 FROM org00 WHERE orgnum = '101'"))
+            Assert.Equal("room202|" & inno & "|False|False", Row("SELECT orgnam, org01, statakt, statreq FROM org00 WHERE orgnum = '202'"))
+            Assert.InRange(CLng(Sql("SELECT cfgvalue FROM cfg WHERE keyword = 'CPNDSiteFinished'")), CLng(Now.AddMinutes(-1).ToString("yyyyMMddHHmmss")), CLng(Now.ToString("yyyyMMddHHmmss")))
+            Service("stop")
+            Assert.Contains("Stopping SAMnetSrv", File.ReadAllText(logFile))
+        Finally
+            Service("stop")
+            For Each p As Process In standIns
+                p.Kill()
+            Next
+        End Try
+    End Sub
+
+    Private Function OrgSite(ByVal name As String) As Integer
+        Sql("INSERT INTO org01 (orgnum) VALUES (@p0)", name)
+        Return Sql("SELECT id FROM org01 WHERE orgnum = @p0", name)
+    End Function
+
+    Private Shared Function FreePort() As Integer
+        Dim l As New Sockets.TcpListener(IPAddress.Loopback, 0)
+        l.Start()
+        FreePort = CType(l.LocalEndpoint, IPEndPoint).Port
+        l.Stop()
+    End Function
+
+    ''' <summary>A stand-in from stubs/, once it has printed its first line.</summary>
+    Private Shared Function StandIn(ByVal name As String, ByVal args As String) As Process
+        Dim p As Process = Process.Start(New ProcessStartInfo("dotnet", Path.Combine(Root, "stubs", name, "bin/Debug/net10.0", name & ".dll") & " " & args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
+        p.StandardOutput.ReadLine()
+        Return p
+    End Function
+
+    ''' <summary>start-service.sh with the registry and lock file in the test folder; waits unless it starts --no-daemon.</summary>
+    Private Shared Sub Service(ByVal args As String)
+        Dim info As New ProcessStartInfo("bash", Path.Combine(Root, "004_SAMnetSrv", "start-service.sh") & " " & args) With {.UseShellExecute = False, .RedirectStandardError = True}
+        info.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(Dir, "runreg")
+        info.EnvironmentVariables("SAMNET_LOCK") = Path.Combine(Dir, "run.lock")
+        Dim p As Process = Process.Start(info)
+        If Not args.StartsWith("--no-daemon") Then p.WaitForExit()
+    End Sub
+End Class
