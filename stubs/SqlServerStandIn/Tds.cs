@@ -5,6 +5,7 @@ using System.Globalization;
 using System.Net.Sockets;
 using System.Numerics;
 using System.Text;
+using System.Text.RegularExpressions;
 using Npgsql;
 using NpgsqlTypes;
 
@@ -371,7 +372,7 @@ sealed class Session
             if (!query) return -1;
             List<Col> sc;
             using (var sr = cmd.ExecuteReader(CommandBehavior.SchemaOnly)) sc = Describe(sr);
-            Complete(sc);
+            Complete(sc, text);
             Meta(sc);
             return Done(done, 0x01, 0, cur);
         }
@@ -393,7 +394,7 @@ sealed class Session
             }
         }
         if (cols == null) return Done(done, 0x01, 0, cur);
-        Complete(cols);
+        Complete(cols, text);
         for (int i = cols.Count - hidden; i < cols.Count; i++) cols[i].Hidden = true;
         foreach (var row in rows)
             for (int i = 0; i < row.Length; i++) if (row[i] == null) cols[i].NotNull = false;
@@ -461,10 +462,11 @@ sealed class Session
         return extra.Count;
     }
 
-    // Base table, column name, NOT NULL, identity and primary-key membership of the columns that come
+    // Base table, column name, NOT NULL (not after an outer join), identity and primary-key membership of the columns that come
     // straight from a table, from the catalogue (the reader is closed by now).
-    void Complete(List<Col> cols)
+    void Complete(List<Col> cols, string text)
     {
+        bool outer = Regex.IsMatch(text, @"\b(left|right|full)\s+(outer\s+)?join\b", RegexOptions.IgnoreCase); // may give NULL anywhere
         var oids = cols.Where(c => c.Oid != 0).Select(c => c.Oid).Distinct().ToArray();
         if (oids.Length == 0) return;
         using var cmd = new NpgsqlCommand(@"select a.attrelid, a.attnum, c.relname, a.attname, a.attnotnull, a.attidentity <> '' or coalesce(pg_get_expr(d.adbin, d.adrelid), '') like 'nextval(%',
@@ -477,7 +479,7 @@ sealed class Session
             foreach (var c in cols.Where(c => c.Oid == r.GetFieldValue<uint>(0) && c.AttNum == r.GetInt16(1)))
             {
                 c.Table = r.GetString(2); c.Base = r.GetString(3);
-                c.NotNull = r.GetBoolean(4);
+                c.NotNull = r.GetBoolean(4) && !outer;
                 c.Ident = r.GetBoolean(5); c.Key = r.GetBoolean(6);
             }
     }
