@@ -50,11 +50,14 @@ Public Class StartTests
         Dim port As Integer = FreePort()
         File.WriteAllText(Path.Combine(Dir, "phones.xml"), "<callmanager><server address='127.0.0.31' version='v4'><phone name='SEP0000000000C1' ip='127.0.2.1'>" &
                           "<line dn='101' display='Room 101' /></phone></server></callmanager>")
-        File.WriteAllText(Path.Combine(Dir, "users.txt"), "p202;Room 202;Room 202;room202;202;ep;;;" & vbLf)
+        File.WriteAllText(Path.Combine(Dir, "users.txt"), "p202;Room 202;Room 202;room202;202;ep;;;" & vbLf & "p203;Room 203;Room 203;room203;203;ep;;;" & vbLf)
         Sql("INSERT INTO stt (orgid, rectel, CPNDComTcpip, CPNDTcpipAdr, CPNDTcpipUsr, CPNDTcpipPwd) VALUES (@p0, 'CISCO', 1, '127.0.0.31', 'axl', @p1)", cisco, MakeScramble("secret"))
         Sql("INSERT INTO stt (orgid, rectel, CPNDComTcpip, CPNDTcpipAdr, CPNDTcpipUsr, CPNDTcpipPwd, fld_innocheckin, fld_innocheckout) VALUES (@p0, 'INNOVAPHONE', 1, @p1, 'admin', @p2, 'in', 'out')",
             inno, "127.0.0.1:" & port, MakeScramble("SECRET"))
         Sql("INSERT INTO org00 (orgnum, orgnam, org01, autcod, fld_customerid) VALUES ('101', 'Old', @p0, 0, @p1)", cisco, Customer())
+        ' Extension 203 with the code 5001 bound to it, waiting for its check-in.
+        Sql("INSERT INTO org00 (orgnum, orgnam, org01, autcod, statakt, statreq, fld_customerid) VALUES ('203', 'Room 203', @p0, 0, 1, 1, @p1)", inno, Customer())
+        Sql("INSERT INTO org00 (orgnum, orgnam, org01, autcod, autnst, statakt, statreq, fld_customerid) SELECT '5001', 'Guest', org01, 1, id, 0, 1, fld_customerid FROM org00 WHERE orgnum = '203'")
         Dim standIns As New List(Of Process)
         Try
             standIns.Add(StandIn("CallManagerStandIn", "--data " & Path.Combine(Dir, "phones.xml") & " --user axl --password secret"))
@@ -65,8 +68,9 @@ Public Class StartTests
             Assert.Equal(Today, CDate(MakeScrambleUnDo(Sql("SELECT cfgvalue FROM cfg WHERE keyword = 'Liz_Lizdate'"))).Date)
 
             Cfg("DataExchangeCPNDTimerS1", Now.ToString("yyyyMMddHHmmss") & "|1")
-            ' CPND creates 202 checked in; with InnoVirtual the unused-extension check-out follows.
-            WriteLogTests.WaitFor(Function() "Gesperrt".Equals(Sql("SELECT statmsg FROM org00 WHERE orgnum = '202'")), 60)
+            ' CPND creates 202 checked in; with InnoVirtual the unused-extension check-out follows,
+            ' and the code 5001 is checked in.
+            WriteLogTests.WaitFor(Function() "Gesperrt".Equals(Sql("SELECT statmsg FROM org00 WHERE orgnum = '202'")) AndAlso "Freigegeben".Equals(Sql("SELECT statmsg FROM org00 WHERE orgnum = '5001'")), 60)
             Assert.Equal("101|Room 101|" & cisco, Row("SELECT orgnum, orgnam, org01 FROM org00 WHERE orgnum = '101'"))
             Assert.Equal("room202|" & inno & "|False|False", Row("SELECT orgnam, org01, statakt, statreq FROM org00 WHERE orgnum = '202'"))
             Assert.InRange(CLng(Sql("SELECT cfgvalue FROM cfg WHERE keyword = 'CPNDSiteFinished'")), CLng(Now.AddMinutes(-1).ToString("yyyyMMddHHmmss")), CLng(Now.ToString("yyyyMMddHHmmss")))
