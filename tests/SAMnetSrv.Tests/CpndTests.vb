@@ -25,6 +25,7 @@ Public Class CpndTests
     <InlineData("0", "True|1234.50")>
     <InlineData("1", "False|")>
     Public Sub NewExtensionGetsTheCustomersDefaults(ByVal hotelCheckInOut As String, ByVal statreqAndLimit As String)
+        ' The profile stand-in answers "," and ".": the default factor "0,07674" and the limit "1.234,5" become 0.07674 and 1234.5.
         Dim ini As String = Path.Combine(Dir, "win.ini")
         File.WriteAllLines(ini, {"[intl]", "sDecimal=,", "sThousand=."})
         Environment.SetEnvironmentVariable("SAMNET_WIN_INI", ini)
