@@ -532,7 +532,7 @@ Public Class cFTP
             mMemstream = OtherPortGet(intPort, intSize)
             Dim ibiteArray As Byte()
             ibiteArray = mMemstream.ToArray
-            Dim flstr As System.IO.FileStream = System.IO.File.OpenWrite("D:\Setup.exe")
+            Dim flstr As System.IO.FileStream = System.IO.File.OpenWrite(strDest)
             flstr.Write(ibiteArray, 0, ibiteArray.Length)
             flstr.SetLength(ibiteArray.Length)
             flstr.Close()
