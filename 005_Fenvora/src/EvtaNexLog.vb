@@ -478,6 +478,8 @@ Public Class EvtaNexLog
             Dim strLogFilePath As String = ""
             ' write to log file
             Try
+                ' Formatting comes first: a registered debug section sets the item's file there.
+                Dim strMessage As String = LogMessageFormated
                 If strLogFile.Length = 0 Then
                     strLogFile = Me.strLogFile
                     strLogFilePath = Me.strLogFilePath
@@ -487,7 +489,7 @@ Public Class EvtaNexLog
                 If strLogFile.Length = 0 Then
                     strLogFile = "SAMmsg.txt"
                 End If
-                Return LogToFile(LogMessageFormated, strLogFile, strLogFilePath)
+                Return LogToFile(strMessage, strLogFile, strLogFilePath)
             Catch ex As Exception
                 Return False
             End Try

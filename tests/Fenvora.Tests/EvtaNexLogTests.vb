@@ -1,0 +1,66 @@
+Imports System.IO
+Imports Fenvora
+Imports Xunit
+
+''' <summary>
+''' F3: EvtaNexLog queues messages and errors and its timer writes them to "path\name".
+''' </summary>
+Public Class EvtaNexLogTests
+    Implements IDisposable
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "samnet-log-" & Guid.NewGuid().ToString("N"))
+
+    Private Function WaitForText(file As String, text As String) As String
+        For i = 1 To 50
+            If IO.File.Exists(file) AndAlso IO.File.ReadAllText(file).Contains(text) Then Exit For
+            Threading.Thread.Sleep(100)
+        Next
+        Return IO.File.ReadAllText(file)
+    End Function
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Threading.Thread.Sleep(200)
+        If Directory.Exists(dir) Then Directory.Delete(dir, True)
+    End Sub
+
+    Private Shared Function Thrown(message As String, inner As Exception) As Exception
+        Try
+            Throw New InvalidOperationException(message, inner)
+        Catch ex As Exception
+            Return ex
+        End Try
+    End Function
+
+    <Fact>
+    Public Sub MessagesAndErrorsReachTheFileWithAndWithoutHeader()
+        Dim log As New EvtaNexLog("app.log", dir, "SAMnet", "1.2", "Test")
+        log.LogMsg("plain line", False)
+        log.LogMsg("headed line", True)
+        log.LogError(Thrown("outer failure", Thrown("inner cause", Nothing)), "Sync", True)
+        Dim text = WaitForText(Path.Combine(dir, "app.log"), "inner cause")
+
+        Assert.StartsWith("plain line" & vbLf, text.Replace(vbCr, ""))
+        Assert.Matches("EvtaNex \(c\) \S+ \S+ SAMnet 1\.2 Test\r?\nheaded line", text)
+        Assert.Matches("SAMnet 1\.2 Test \[Sync\]\r?\n1: Error Description: outer failure", text)
+        Assert.Contains("2: Error Description: inner cause", text)
+    End Sub
+
+    <Fact>
+    Public Sub DebugMessageGoesToItsSectionFileWithPrefix()
+        Dim sections As New EvtaNexLog.CLogMessage.CColDebugSections
+        sections.AddNew(EvtaNexLog.CLogMessage.EnumLogSection.eCCMIPService, "ccm.log")
+        Dim item As New EvtaNexLog.CLogMessage("device list read", "app.log", dir, False, EvtaNexLog.CLogMessage.EnumLogSection.eCCMIPService, True, sections)
+        Assert.True(item.WriteLogItem())
+        Assert.Equal("DEBUG-INFO (eCCMIPService): device list read", File.ReadAllText(Path.Combine(dir, "ccm.log")).TrimEnd())
+        Assert.False(File.Exists(Path.Combine(dir, "app.log")))
+    End Sub
+
+    <Fact>
+    Public Sub DeleteRemovesTheFileAndLogsIt()
+        Dim log As New EvtaNexLog("app.log", dir, "SAMnet", "1.2", "Test")
+        log.LogMsg("old line", False)
+        WaitForText(Path.Combine(dir, "app.log"), "old line")
+        Assert.True(log.Delete(False))
+        Dim text = WaitForText(Path.Combine(dir, "app.log"), "Logfile gelöscht...")
+        Assert.DoesNotContain("old line", text)
+    End Sub
+End Class
