@@ -12,7 +12,7 @@ for db in evtanex_billing fenvora_test cisco_test inno_test srv_test; do
 done
 passed=0; failed=0; log=$(mktemp)
 for p in tests/*/*.Tests.vbproj; do
-  xvfb-run -a dotnet test "$p" --no-build -nologo 2>&1 | tee "$log"
+  timeout 1200 xvfb-run -a dotnet test "$p" --no-build -nologo 2>&1 | tee "$log"
   line=$(grep -E 'Failed: *[0-9]+, Passed: *[0-9]+' "$log" | tail -1)
   if [ -z "$line" ]; then failed=$((failed + 1)); echo "no result from $p"; continue; fi
   failed=$((failed + $(sed -E 's/.*Failed: *([0-9]+).*/\1/' <<<"$line")))
