@@ -290,7 +290,7 @@ Public Class EvtaNexLog
                             strLogSection = "DEBUG-INFO" & Leer & "(" & strLogSectionName & "):" & Leer
                             ' A section log file given in AddNew takes precedence over the
                             ' generated name.
-                            strLogFile = CStr(IIf(objDebugSection.m_strLogfile <> "", objDebugSection.m_strLogfile, strLogFilePath & "evtanex_debug_" & strLogSectionName & ".log"))
+                            strLogFile = CStr(IIf(objDebugSection.m_strLogfile <> "", objDebugSection.m_strLogfile, "evtanex_debug_" & strLogSectionName & ".log"))
                             Exit For
                         End If
                     Next

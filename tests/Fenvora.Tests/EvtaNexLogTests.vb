@@ -44,13 +44,16 @@ Public Class EvtaNexLogTests
         Assert.Contains("2: Error Description: inner cause", text)
     End Sub
 
-    <Fact>
-    Public Sub DebugMessageGoesToItsSectionFileWithPrefix()
+    ' A section added without a file name writes to the generated name under the item's path.
+    <Theory>
+    <InlineData("ccm.log", "ccm.log")>
+    <InlineData("", "evtanex_debug_eCCMIPService.log")>
+    Public Sub DebugMessageGoesToItsSectionFileWithPrefix(ByVal sectionFile As String, ByVal written As String)
         Dim sections As New EvtaNexLog.CLogMessage.CColDebugSections
-        sections.AddNew(EvtaNexLog.CLogMessage.EnumLogSection.eCCMIPService, "ccm.log")
+        sections.AddNew(EvtaNexLog.CLogMessage.EnumLogSection.eCCMIPService, sectionFile)
         Dim item As New EvtaNexLog.CLogMessage("device list read", "app.log", dir, False, EvtaNexLog.CLogMessage.EnumLogSection.eCCMIPService, True, sections)
         Assert.True(item.WriteLogItem())
-        Assert.Equal("DEBUG-INFO (eCCMIPService): device list read", File.ReadAllText(Path.Combine(dir, "ccm.log")).TrimEnd())
+        Assert.Equal("DEBUG-INFO (eCCMIPService): device list read", File.ReadAllText(Path.Combine(dir, written)).TrimEnd())
         Assert.False(File.Exists(Path.Combine(dir, "app.log")))
     End Sub
 

@@ -12,25 +12,18 @@ Public Class FtpServerFixture
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "samnet-ftp-" & Guid.NewGuid().ToString("N"))
     Private ReadOnly server As Process
 
-    ''' <summary>
-    ''' pyftpdlib with one user. Its "226" reply waits a moment, as over a real network: cFTP reads
-    ''' each reply with one read, so on loopback "150" and "226" could otherwise arrive as one.
-    ''' </summary>
+    ''' <summary>pyftpdlib as Debian ships it, with one user.</summary>
     Public Sub New()
         Directory.CreateDirectory(Root)
         Dim script = Path.Combine(Root, "..", Path.GetFileName(Root) & ".py")
         File.WriteAllLines(script, {
-            "import sys, time",
+            "import sys",
             "from pyftpdlib.authorizers import DummyAuthorizer",
             "from pyftpdlib.handlers import FTPHandler",
             "from pyftpdlib.servers import FTPServer",
-            "class H(FTPHandler):",
-            "    def respond(self, resp, logfun=None):",
-            "        if resp[:3] == '226': time.sleep(0.2)",
-            "        FTPHandler.respond(self, resp)",
-            "H.authorizer = DummyAuthorizer()",
-            "H.authorizer.add_user('samnet', 'secret', sys.argv[1], perm='elradfmw')",
-            $"FTPServer(('127.0.0.1', {Port}), H).serve_forever()"})
+            "FTPHandler.authorizer = DummyAuthorizer()",
+            "FTPHandler.authorizer.add_user('samnet', 'secret', sys.argv[1], perm='elradfmw')",
+            $"FTPServer(('127.0.0.1', {Port}), FTPHandler).serve_forever()"})
         server = Process.Start(New ProcessStartInfo("/usr/bin/python3", $"{script} {Root}") With {.UseShellExecute = False, .RedirectStandardError = True})
         server.BeginErrorReadLine()
         For i = 1 To 100
@@ -58,46 +51,35 @@ Public Class FtpTests
         srv = fixture
     End Sub
 
-    Private Function LoggedIn() As cFTP
-        Dim ftp As New cFTP("127.0.0.1", FtpServerFixture.Port)
-        ftp.Connect("samnet", "secret")
-        Return ftp
-    End Function
-
+    ' The README's sequence and the other calls in one session: each transfer's closing reply is
+    ' read by its own call, so the next command gets its own reply.
     <Fact>
-    Public Sub PutListGetRenameDelete()
+    Public Sub OneSessionListsGetsPutsAndChangesTheServerFolder()
+        Dim data(100000 - 1) As Byte
+        Call New Random(1).NextBytes(data)
+        File.WriteAllBytes(Path.Combine(srv.Root, "report.csv"), data)
         Dim local = Path.Combine(srv.Root, "..", Guid.NewGuid().ToString("N") & ".txt")
         File.WriteAllText(local, "billing data 123")
-        Dim ftp = LoggedIn()
+        Dim ftp As New cFTP("127.0.0.1", FtpServerFixture.Port)
+        Assert.True(ftp.Connect("samnet", "secret"))
+        Assert.Contains("report.csv", ftp.DirList())
+        Assert.True(ftp.FolderOp("archive"))
+        Assert.True(Directory.Exists(Path.Combine(srv.Root, "archive")))
+        ftp.FtpGetFile("report.csv", local & ".down", 0)
+        Assert.Equal(data, File.ReadAllBytes(local & ".down"))
+        Assert.True(ftp.FolderOp("archive", False))
+        Assert.False(Directory.Exists(Path.Combine(srv.Root, "archive")))
+        Assert.Contains("report.csv", ftp.FileDet("report.csv"))
         ftp.FtpPutFile(local, "up.txt", 0)
         Assert.Equal("billing data 123", File.ReadAllText(Path.Combine(srv.Root, "up.txt")))
-        ftp.Close()
-
-        ftp = LoggedIn()
-        Assert.Contains("up.txt", ftp.DirList())
-        ftp.Close()
-
-        ftp = LoggedIn()
-        Dim dest = local & ".down"
-        ftp.FtpGetFile("up.txt", dest, New FileInfo(Path.Combine(srv.Root, "up.txt")).Length)
-        Assert.Equal("billing data 123", File.ReadAllText(dest))
         Assert.True(ftp.RenameFile("up.txt", "moved.txt"))
         Assert.True(File.Exists(Path.Combine(srv.Root, "moved.txt")))
         Assert.True(ftp.DeleteFile("moved.txt"))
         Assert.False(File.Exists(Path.Combine(srv.Root, "moved.txt")))
-        ftp.Close()
-        File.Delete(local) : File.Delete(dest)
-    End Sub
-
-    <Fact>
-    Public Sub FoldersAndRawCommand()
-        Dim ftp = LoggedIn()
-        Assert.True(ftp.FolderOp("archive"))
-        Assert.True(Directory.Exists(Path.Combine(srv.Root, "archive")))
-        Assert.True(ftp.FolderOp("archive", False))
-        Assert.False(Directory.Exists(Path.Combine(srv.Root, "archive")))
         Assert.StartsWith("257 ", ftp.FtpCommand("PWD"))
         ftp.Close()
+        Assert.False(ftp.Connected)
+        File.Delete(local) : File.Delete(local & ".down")
     End Sub
 
     <Fact>

@@ -238,6 +238,13 @@ Public Class cFTP
         mFTPResponse += strResp
         Return strResp
     End Function
+
+    'a transfer's 1xx reply is followed by the one that closes it, unless both came in one read
+    Private Function GetTransferReply(ByVal strResp As String) As String
+        Dim strLines() As String = strResp.TrimEnd().Split(CChar(vbLf))
+        If strLines(strLines.Length - 1).StartsWith("1") Then Return MyClass.GetResponse()
+        Return strLines(strLines.Length - 1)
+    End Function
 #End Region
 
 #Region "IDVerify"
@@ -302,6 +309,7 @@ Public Class cFTP
 
             strCommand = MyClass.GetResponse()
             mmMemStream = MyClass.GetInfo(intPort) ' get information
+            MyClass.GetTransferReply(strCommand)
 
             strDir = ASCIIEncoding.ASCII.GetString(mmMemStream.ToArray(), 0, _
                                                     mmMemStream.Length)
@@ -385,7 +393,7 @@ Public Class cFTP
             BytesRecd = intBytesRec
             RaiseEvent Transferring(BytesRecd, BytesWillRec)
             If BytesWillRec = 0 Then
-                While mDataStream.DataAvailable
+                While intBytesRec > 0
                     ReDim mBytes(mTCPData.ReceiveBufferSize)
                     intBytesRec = mDataStream.Read(mBytes, 0, _
                                                        mTCPData.ReceiveBufferSize)
@@ -527,7 +535,7 @@ Public Class cFTP
 
             Dim intPort As Integer = cmdPasv2Port()
             strResp = "RETR " + strFile
-            FtpCommand(strResp)
+            strResp = FtpCommand(strResp)
 
             mMemstream = OtherPortGet(intPort, intSize)
             Dim ibiteArray As Byte()
@@ -536,7 +544,7 @@ Public Class cFTP
             flstr.Write(ibiteArray, 0, ibiteArray.Length)
             flstr.SetLength(ibiteArray.Length)
             flstr.Close()
-            strResp = MyClass.GetResponse()
+            strResp = MyClass.GetTransferReply(strResp)
             If strResp.Substring(0, 4) <> "226 " Then _
                     RaiseEvent ErrorOccured( _
                         EC.DownUpLoadFailure, "Transfer failure!")
@@ -563,7 +571,7 @@ Public Class cFTP
             strResp = FtpCommand("TYPE I") ' for image type
             Dim intPort As Integer = cmdPasv2Port()
 
-            strResp = FtpCommand("STOR " + strDest)
+            Dim strStor As String = FtpCommand("STOR " + strDest)
             Dim i As Short
             Dim j As Short
             i = CType(mFTPResponse.LastIndexOf(")", (mFTPResponse.Length - 1)), Short)
@@ -572,7 +580,7 @@ Public Class cFTP
             strResp = mFTPResponse.Substring(CType(j + 1, Short), CType(i - j - 1, Short))
 
             mMemstream = OtherPortPut(intPort, strFile, intSize)
-            strResp = MyClass.GetResponse
+            strResp = MyClass.GetTransferReply(strStor)
             If strResp.Substring(0, 4) <> "226 " Then _
                     RaiseEvent ErrorOccured( _
                         EC.DownUpLoadFailure, "Transfer failure!")
@@ -610,6 +618,7 @@ Public Class cFTP
             If strCommand.Substring(0, 4) <> "150 " Then
                 RaiseEvent ErrorOccured(EC.ServerDeniedDirList, "Server denied DirListCommand!")
             End If
+            MyClass.GetTransferReply(strCommand)
             Return strDir
         Catch ex As Exception
             RaiseEvent ErrorOccured(EC.DirListFailed, ex.ToString)
@@ -636,7 +645,7 @@ Public Class cFTP
             mMemStream.Write(mBytes, 0, intBytesRec)
             BytesRecd = intBytesRec
             If BytesWillRec = 0 Then
-                While mDataStream.DataAvailable
+                While intBytesRec > 0
                     ReDim mBytes(mTCPData.ReceiveBufferSize)
                     intBytesRec = mDataStream.Read(mBytes, 0, _
                                                        mTCPData.ReceiveBufferSize)
