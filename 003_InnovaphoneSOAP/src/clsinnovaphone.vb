@@ -80,17 +80,17 @@ Public Class clsInnovaphone
         Call INIT()
     End Sub
     Sub New(ByVal dbServerName As String, ByVal dbDatabaseName As String, ByVal SiteTable As String, ByVal DebugLogging As Boolean, ByVal LogPath As String, ByVal SuppressNameChange As Boolean, ByVal MaxLogFileSize As Integer, ByVal MaxArchiveCount As Integer)
-        Me.New(dbServerName, dbDatabaseName, SiteTable, DebugLogging, LogPath, False, "", MaxLogFileSize, MaxArchiveCount)
+        Me.New(dbServerName, dbDatabaseName, SiteTable, DebugLogging, LogPath, SuppressNameChange, "", MaxLogFileSize, MaxArchiveCount)
     End Sub
 
     Sub New(ByVal dbServerName As String, ByVal dbDatabaseName As String, ByVal SiteTable As String, ByVal DebugLogging As Boolean, ByVal LogPath As String, ByVal SuppressNameChange As Boolean, ByVal MaxLogFileSize As Integer)
         ' Keeps at most 20 log archives.
-        Me.New(dbServerName, dbDatabaseName, SiteTable, DebugLogging, LogPath, False, "", MaxLogFileSize, 20)
+        Me.New(dbServerName, dbDatabaseName, SiteTable, DebugLogging, LogPath, SuppressNameChange, "", MaxLogFileSize, 20)
     End Sub
 
     Sub New(ByVal dbServerName As String, ByVal dbDatabaseName As String, ByVal SiteTable As String, ByVal DebugLogging As Boolean, ByVal LogPath As String, ByVal SuppressNameChange As Boolean)
         ' Uses log file size 10 and 20 archives.
-        Me.New(dbServerName, dbDatabaseName, SiteTable, DebugLogging, LogPath, False, "", 10, 20)
+        Me.New(dbServerName, dbDatabaseName, SiteTable, DebugLogging, LogPath, SuppressNameChange, "", 10, 20)
     End Sub
 
     Sub New(ByVal dbServerName As String, ByVal dbDatabaseName As String, ByVal SiteTable As String, ByVal DebugLogging As Boolean, ByVal LogPath As String)

@@ -16,7 +16,7 @@ Imports CiscoSOAP
 Public Class Service
     Inherits System.ServiceProcess.ServiceBase
 
-    Dim CheckinOutTimeout As Long
+    Dim CheckinOutTimeout As Long = 300
     Dim WithEvents BackgroundTimer As System.Timers.Timer
 
     Dim WithEvents INNO_SOAP As clsInnovaphone
@@ -236,7 +236,7 @@ Public Class Service
     End Sub
 
     '*** Innovaphone
-    Private Sub INNO_SOAP_CheckCPNDSiteFinished() Handles INNO_SOAP.CheckCPNDSiteFinished
+    Private Sub INNO_SOAP_CheckCPNDSiteFinished() Handles INNO_SOAP.CheckCPNDSiteFinished, CCM_SOAP.CPNDUpdateSitefinished
 
         Try
             Dim NowString As String = evtanexDB.DateToSQL(Now)

@@ -140,7 +140,7 @@ int ConnectNamedPipe(int hNamedPipe, int overlapped) {
     int c;
     if (!p) return 0;
     if (p->conn_fd >= 0) return fail(ERROR_PIPE_CONNECTED);
-    do c = accept4(p->listen_fd, NULL, NULL, SOCK_CLOEXEC); while (c < 0 && errno == EINTR);
+    c = accept4(p->listen_fd, NULL, NULL, SOCK_CLOEXEC);
     if (c < 0) return fail(ERROR_INVALID_HANDLE);
     p->conn_fd = c;
     p->left = 0;

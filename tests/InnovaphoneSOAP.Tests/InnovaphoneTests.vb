@@ -131,6 +131,16 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
+    Public Sub I3_SuppressNameChangeKeepsThePbxNamesOnCheckIn()
+        StartPbx(U("1", "Room 101", "room101", "101"))
+        AddSite(1)
+        AddExt("101", "Guest A", False, True)
+        inno = New clsInnovaphone("127.0.0.1", "inno_test", 1, False, dir, True)
+        inno.makeHotCheckInOutExtension(True)
+        Assert.Equal({"Room 101", "Room 101", "room101", "101", "ep", "in", "in"}, PbxUser("101").Skip(1).Take(7))
+    End Sub
+
+    <Fact>
     Public Sub I4_ReleasedExtensionWithoutCodeGetsCheckOutFilter()
         StartPbx(U("1", "Room 101", "room101", "101"), U("2", "Room 102", "room102", "102"))
         AddSite(1)

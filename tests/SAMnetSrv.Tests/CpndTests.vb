@@ -44,13 +44,15 @@ Public Class CpndTests
                      Row("SELECT orgnum, orgnam, orgfeld00, org01, org02, org03, statakt, autcod, statreq, nstlimit, charge, fld_customerid FROM org00"))
     End Sub
 
+    ' With the timeout that the service's timer passes.
     <Fact>
     Public Sub CheckInOutIsPendingOnlyWhileTheNewestEntryIsYoungerThanTheTimeout()
         Globals()
-        Assert.False(modCPND_HOT.checkCheckinOut_Pending(300))
-        Cfg("CHECKINOUT_PROCESSING_1", evtanexDB.DateToSQL(Now.AddSeconds(-400)))
-        Assert.False(modCPND_HOT.checkCheckinOut_Pending(300))
-        Cfg("CHECKINOUT_PROCESSING_2", evtanexDB.DateToSQL(Now.AddSeconds(-120)))
-        Assert.True(modCPND_HOT.checkCheckinOut_Pending(300))
+        Dim timeout As Long = GetType(Service).GetField("CheckinOutTimeout", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(New Service())
+        Assert.False(modCPND_HOT.checkCheckinOut_Pending(timeout))
+        Cfg("CHECKINOUT_PROCESSING_1", evtanexDB.DateToSQL(Now.AddSeconds(-timeout - 100)))
+        Assert.False(modCPND_HOT.checkCheckinOut_Pending(timeout))
+        Cfg("CHECKINOUT_PROCESSING_2", evtanexDB.DateToSQL(Now.AddSeconds(-timeout \ 2)))
+        Assert.True(modCPND_HOT.checkCheckinOut_Pending(timeout))
     End Sub
 End Class

@@ -4,7 +4,8 @@ Imports Xunit
 
 ''' <summary>
 ''' The child process of PipeTests: a MessageReceiver's reader thread runs until its process ends,
-''' so the Mono C# shell loads this assembly in a child and calls Listen, and the test ends it.
+''' so the Mono C# shell loads this assembly in a child and calls Listen, which ends the program
+''' once the test closes its input.
 ''' </summary>
 Public Module PipeChild
     Friend Const PipeName As String = "\\.\pipe\SAMnetTests"
@@ -13,6 +14,8 @@ Public Module PipeChild
     Public Sub Listen()
         receiver = New Messaging.MessageReceiver(PipeName)
         Console.WriteLine("ready")
+        Console.ReadLine()
+        Environment.Exit(0)
     End Sub
 
     Private Sub receiver_onVrsData(ByVal message As String) Handles receiver.onVrsData
@@ -32,6 +35,7 @@ Public Class PipeTests
         Dim psi As New ProcessStartInfo("csharp", String.Format("-r:""{0}/SAMnetSrv.exe"" -r:""{0}/SAMnetSrv.Tests.dll"" -e {1}.Listen();", dir, GetType(PipeChild).FullName))
         psi.UseShellExecute = False
         psi.RedirectStandardOutput = True
+        psi.RedirectStandardInput = True
         psi.EnvironmentVariables("MONO_PATH") = dir
         Dim child As Process = Process.Start(psi)
         Try
@@ -39,6 +43,8 @@ Public Class PipeTests
             For Each text As String In texts
                 Assert.True(Messaging.Pipe.sendMessage(PipeName, text))
             Next
+            child.StandardInput.Close()
+            Assert.True(child.WaitForExit(10000), "the receiver's program did not end")
         Finally
             If Not child.HasExited Then child.Kill()
             child.WaitForExit()

@@ -46,12 +46,9 @@ Public Class StartTests
 
     <Fact>
     Public Sub RunUnderMonoServiceDownloadsFromBothSystemsAndStops()
-        Dim cisco As Integer = OrgSite("cisco"), inno As Integer = OrgSite("inno")
+        Dim cisco As Integer = CiscoSite(), inno As Integer = OrgSite("inno")
         Dim port As Integer = FreePort()
-        File.WriteAllText(Path.Combine(Dir, "phones.xml"), "<callmanager><server address='127.0.0.31' version='v4'><phone name='SEP0000000000C1' ip='127.0.2.1'>" &
-                          "<line dn='101' display='Room 101' /></phone></server></callmanager>")
         File.WriteAllText(Path.Combine(Dir, "users.txt"), "p202;Room 202;Room 202;room202;202;ep;;;" & vbLf & "p203;Room 203;Room 203;room203;203;ep;;;" & vbLf)
-        Sql("INSERT INTO stt (orgid, rectel, CPNDComTcpip, CPNDTcpipAdr, CPNDTcpipUsr, CPNDTcpipPwd) VALUES (@p0, 'CISCO', 1, '127.0.0.31', 'axl', @p1)", cisco, MakeScramble("secret"))
         Sql("INSERT INTO stt (orgid, rectel, CPNDComTcpip, CPNDTcpipAdr, CPNDTcpipUsr, CPNDTcpipPwd, fld_innocheckin, fld_innocheckout) VALUES (@p0, 'INNOVAPHONE', 1, @p1, 'admin', @p2, 'in', 'out')",
             inno, "127.0.0.1:" & port, MakeScramble("SECRET"))
         Sql("INSERT INTO org00 (orgnum, orgnam, org01, autcod, fld_customerid) VALUES ('101', 'Old', @p0, 0, @p1)", cisco, Customer())
@@ -60,11 +57,9 @@ Public Class StartTests
         Sql("INSERT INTO org00 (orgnum, orgnam, org01, autcod, autnst, statakt, statreq, fld_customerid) SELECT '5001', 'Guest', org01, 1, id, 0, 1, fld_customerid FROM org00 WHERE orgnum = '203'")
         Dim standIns As New List(Of Process)
         Try
-            standIns.Add(StandIn("CallManagerStandIn", "--data " & Path.Combine(Dir, "phones.xml") & " --user axl --password secret"))
+            standIns.Add(CallManager())
             standIns.Add(StandIn("PbxStandIn", "127.0.0.1:" & port & " admin SECRET " & Path.Combine(Dir, "users.txt")))
-            Dim logFile As String = Path.Combine(Dir, "run", "SAMnetSrv.log")
-            Service("--no-daemon dbServer=127.0.0.1 dbName=srv_test InnoVirtual=1 _LogPathOverride=" & Path.Combine(Dir, "run") & "/")
-            WriteLogTests.WaitFor(Function() File.Exists(logFile) AndAlso File.ReadAllText(logFile).Contains("Starting Background-Timer"), 60)
+            Dim logFile As String = StartService("run", "InnoVirtual=1")
             Assert.Equal(Today, CDate(MakeScrambleUnDo(Sql("SELECT cfgvalue FROM cfg WHERE keyword = 'Liz_Lizdate'"))).Date)
 
             Cfg("DataExchangeCPNDTimerS1", Now.ToString("yyyyMMddHHmmss") & "|1")
@@ -84,6 +79,34 @@ Public Class StartTests
         End Try
     End Sub
 
+    ' Cisco raises its own site-finished event, which the service handles as Innovaphone's.
+    <Fact>
+    Public Sub RunWithCiscoSitesAloneWritesCpndSiteFinished()
+        CiscoSite()
+        Dim callManagerStandIn As Process = CallManager()
+        Try
+            StartService("run-cisco")
+            Cfg("DataExchangeCPNDTimerS1", Now.ToString("yyyyMMddHHmmss") & "|1")
+            WriteLogTests.WaitFor(Function() Sql("SELECT cfgvalue FROM cfg WHERE keyword = 'CPNDSiteFinished'") IsNot Nothing, 60)
+        Finally
+            Service("stop")
+            callManagerStandIn.Kill()
+        End Try
+    End Sub
+
+    ''' <summary>A Cisco site whose call manager (see CallManager) reports extension 101.</summary>
+    Private Function CiscoSite() As Integer
+        Dim cisco As Integer = OrgSite("cisco")
+        File.WriteAllText(Path.Combine(Dir, "phones.xml"), "<callmanager><server address='127.0.0.31' version='v4'><phone name='SEP0000000000C1' ip='127.0.2.1'>" &
+                          "<line dn='101' display='Room 101' /></phone></server></callmanager>")
+        Sql("INSERT INTO stt (orgid, rectel, CPNDComTcpip, CPNDTcpipAdr, CPNDTcpipUsr, CPNDTcpipPwd) VALUES (@p0, 'CISCO', 1, '127.0.0.31', 'axl', @p1)", cisco, MakeScramble("secret"))
+        Return cisco
+    End Function
+
+    Private Shared Function CallManager() As Process
+        Return StandIn("CallManagerStandIn", "--data " & Path.Combine(Dir, "phones.xml") & " --user axl --password secret")
+    End Function
+
     Private Function OrgSite(ByVal name As String) As Integer
         Sql("INSERT INTO org01 (orgnum) VALUES (@p0)", name)
         Return Sql("SELECT id FROM org01 WHERE orgnum = @p0", name)
@@ -101,6 +124,14 @@ Public Class StartTests
         Dim p As Process = Process.Start(New ProcessStartInfo("dotnet", Path.Combine(Root, "stubs", name, "bin/Debug/net10.0", name & ".dll") & " " & args) With {.UseShellExecute = False, .RedirectStandardOutput = True})
         p.StandardOutput.ReadLine()
         Return p
+    End Function
+
+    ''' <summary>The service started on srv_test under mono-service, once its timer runs; returns its log file.</summary>
+    Private Shared Function StartService(ByVal logDir As String, Optional ByVal args As String = "") As String
+        Dim logFile As String = Path.Combine(Dir, logDir, "SAMnetSrv.log")
+        Service("--no-daemon dbServer=127.0.0.1 dbName=srv_test " & args & " _LogPathOverride=" & Path.Combine(Dir, logDir) & "/")
+        WriteLogTests.WaitFor(Function() File.Exists(logFile) AndAlso File.ReadAllText(logFile).Contains("Starting Background-Timer"), 60)
+        Return logFile
     End Function
 
     ''' <summary>start-service.sh with the registry and lock file in the test folder; waits unless it starts --no-daemon.</summary>
