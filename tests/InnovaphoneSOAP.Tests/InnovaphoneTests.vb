@@ -135,7 +135,7 @@ Public Class InnovaphoneTests
         StartPbx(U("1", "Room 101", "room101", "101"))
         AddSite(1)
         AddExt("101", "Guest A", False, True)
-        inno = New clsInnovaphone("127.0.0.1", "inno_test", 1, False, dir, True)
+        StartInno(suppressNameChange:=True)
         inno.makeHotCheckInOutExtension(True)
         Assert.Equal({"Room 101", "Room 101", "room101", "101", "ep", "in", "in"}, PbxUser("101").Skip(1).Take(7))
     End Sub
@@ -193,8 +193,8 @@ Public Class InnovaphoneTests
         sitesFinished += 1
     End Sub
 
-    Private Sub StartInno()
-        inno = New clsInnovaphone("127.0.0.1", "inno_test", 1, False, dir, False)
+    Private Sub StartInno(Optional ByVal suppressNameChange As Boolean = False)
+        inno = New clsInnovaphone("127.0.0.1", "inno_test", 1, False, dir, suppressNameChange)
     End Sub
 
     ' The CPND direction (read at start), then a manual CPND request (read by makeCPND).
