@@ -86,10 +86,10 @@ Public Class clsInnovaphoneSoap
         Dim hash As New Hashtable()
         Dim ar As New ArrayList
         Dim ProcessStep As String = String.Empty
+        Dim pbx As Innovaphone_SOAP.Innovaphone1.pbx = Nothing
+        Dim session_h As Integer
         Try
-            Dim pbx As Innovaphone_SOAP.Innovaphone1.pbx
             Dim pbxUserInfo() As Innovaphone1.UserInfo
-            Dim session_h As Integer
             Dim bsuccess As Boolean
             Dim filter2 As String = "User"
 
@@ -100,7 +100,7 @@ Public Class clsInnovaphoneSoap
             Dim ctr As Integer
 
             ProcessStep = "Create PBX-Connection"
-            ' Every call opens its own session, ended after all pages are read.
+            ' Every call opens its own session, ended after all pages are read or on an error.
             pbx = Create_PBX_connection(session_h)
             If pbx Is Nothing Then
                 Return False
@@ -198,6 +198,8 @@ Public Class clsInnovaphoneSoap
                     lastEntry = pbxUserInfo(pbxUserInfo.GetUpperBound(0)).cn
                     firstEntry = pbxUserInfo(0).cn
                     pbxUserInfo = pbx.FindUser(filter2, lastEntry, "", "", 100, bsuccess)
+                    ' An empty page has no users after the last one read: paging ends there too.
+                    If pbxUserInfo.Length = 0 Then Exit Do
                     If m_isdebug Then
                         Log.LogMsg(String.Format("FirstEntry: {0} UserInfo(0): {1}", firstEntry, pbxUserInfo(0).cn))
 
@@ -240,6 +242,7 @@ Public Class clsInnovaphoneSoap
             End If
         Catch ex As Exception
             Log.LogError(ex, "Innovaphone_CPNDDOWNLOAD Step:" & ProcessStep, True)
+            If Not pbx Is Nothing Then End_PBX_connection(pbx, session_h)
         End Try
         Return False
     End Function
@@ -313,10 +316,10 @@ Public Class clsInnovaphoneSoap
     'to Change the Object-Value of a Innovaphone-Object
     Private Function Innovaphone_ChangeUserObject(ByVal sDestNumber As String, ByVal sAttribute As String, ByVal sNewValue As String) As Boolean
         Dim ProcessStep As String = String.Empty
+        Dim pbx As Innovaphone_SOAP.Innovaphone1.pbx = Nothing
+        Dim session_h As Integer
         Try
-            Dim pbx As Innovaphone_SOAP.Innovaphone1.pbx
             Dim pbxUserInfo As Innovaphone_SOAP.Innovaphone1.UserInfo
-            Dim session_h As Integer
             Dim doc As XmlNode
             Dim ln_modify_must As String
 
@@ -329,8 +332,8 @@ Public Class clsInnovaphoneSoap
             pbxUserInfo = getuser_by_number(pbx, sDestNumber)
 
 
-            ' If no extension matches, nothing is sent and the function returns the Boolean
-            ' default, False.
+            ' If no extension matches, nothing is sent, the session is ended below and the function
+            ' returns the Boolean default, False.
             If Not pbxUserInfo Is Nothing Then
 
                 ProcessStep = "get xml"
@@ -394,9 +397,11 @@ Public Class clsInnovaphoneSoap
                     Return False
                 End If
             End If
+            End_PBX_connection(pbx, session_h)
 
         Catch ex As Exception
             Log.LogError(ex, "Innovaphone_ChangeUserObject Step:" & ProcessStep, True)
+            If Not pbx Is Nothing Then End_PBX_connection(pbx, session_h)
             Return False
         End Try
     End Function

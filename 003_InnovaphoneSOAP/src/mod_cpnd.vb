@@ -53,9 +53,9 @@ Module mod_cpnd
                 tmpisActiv = rs.Fields("CFGValue").Value
                 tmpBoolAktiv = IIf(Right(tmpisActiv, 1) = "1", True, False)
                 sTimerList = sTimerList & tmpTimerGroup & "|"
-                ' InStr matches substrings, so a group whose name sits inside a longer listed name
-                ' counts as already seen.
-                If CPNDcfgList = "1" Or InStr(CPNDcfgList, tmpTimerGroup) > 0 Then
+                ' Whole names between "|" are matched, so a group whose name sits inside a longer
+                ' listed name is not taken as seen.
+                If CPNDcfgList = "1" Or InStr("|" & CPNDcfgList & "|", "|" & tmpTimerGroup & "|") > 0 Then
                 Else
                     isTreffer = True
                     CPNDcfgList = sTimerList

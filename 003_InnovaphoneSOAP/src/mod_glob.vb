@@ -41,16 +41,17 @@ Module mod_glob
     ''' null MinID, which fails conversion and returns -1.
     ''' </summary>
     Public Function get_defaultMandantID() As Integer
+        Dim rs As New Recordset
         Try
             If defaultMandantID = 0 Then
                 Dim sql As String = "SELECT min(id) as MinID FROM tbl_customer"
-                Dim rs As New Recordset
                 rs.Open(sql, CDB, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockReadOnly)
                 defaultMandantID = rs.Fields("MinID").Value
                 rs.Close()
             End If
             Return defaultMandantID
         Catch ex As Exception
+            If rs.State <> 0 Then rs.Close()
             Return -1
         End Try
     End Function
@@ -125,10 +126,11 @@ Module mod_glob
 
         DBVersion_rs.Open("SELECT vernum from VER order by vernum desc", CDB, CursorTypeEnum.adOpenKeyset, LockTypeEnum.adLockOptimistic)
         If Not DBVersion_rs.EOF Then
-            Return CStr(not_null(DBVersion_rs.Fields("vernum").Value, ""))
+            get_DBVersion = CStr(not_null(DBVersion_rs.Fields("vernum").Value, ""))
         Else
-            Return "1.00.00"
+            get_DBVersion = "1.00.00"
         End If
+        DBVersion_rs.Close()
     End Function
 
     ''' <summary>

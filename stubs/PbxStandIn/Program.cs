@@ -2,7 +2,7 @@
 // http://innovaphone.com/pbx), for running 003_InnovaphoneSOAP on a machine without that PBX.
 // It answers Initialize, UserInitialize, End, FindUser and Admin (show/modify of one user) over
 // its own small user store, checks the Basic credentials it was started with, and hands its users
-// back on GET /users in the data-file format.
+// back on GET /users in the data-file format and its open sessions on GET /sessions, one a line.
 //
 // Start: dotnet PbxStandIn.dll ADDRESS:PORT USER PASSWORD USERS-FILE
 // USERS-FILE: one user per line, fields separated by ';':
@@ -45,6 +45,11 @@ void Handle(HttpListenerContext ctx)
     if (req.HttpMethod == "GET" && path == "/users")
     {
         Write(res, 200, "text/plain", store.Dump());
+        return;
+    }
+    if (req.HttpMethod == "GET" && path == "/sessions")
+    {
+        Write(res, 200, "text/plain", store.Sessions());
         return;
     }
     if (req.HttpMethod != "POST" || path != "/PBX0/user.soap")
@@ -119,6 +124,12 @@ class PbxStore
         lock (gate)
             return "#" + string.Join(";", Fields) + "\n" +
                    string.Concat(users.Select(u => string.Join(";", Fields.Select(f => u[f])) + "\n"));
+    }
+
+    public string Sessions()
+    {
+        lock (gate)
+            return string.Concat(sessions.Select(s => s + "\n"));
     }
 
     public string Call(string op, Func<string, string> arg)

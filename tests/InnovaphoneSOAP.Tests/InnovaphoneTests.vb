@@ -103,6 +103,19 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
+    Public Sub I2_ManualGroupWhoseNameIsPartOfAnotherStillDownloads()
+        StartPbx(U("1", "Room 101", "room101", "101"))
+        AddSite(1)
+        Cfg("System", "CPNDUpdateRichtung", "0")
+        StartInno()
+        Cfg("System", "DataExchangeCPNDTimerFloor12", Now.ToString("yyyyMMddHHmmss") & "00")
+        Cfg("System", "DataExchangeCPNDTimerFloor1", Now.AddSeconds(1).ToString("yyyyMMddHHmmss") & "00")
+        inno.makeCPND()
+        inno.makeCPND()
+        Assert.Equal({"101=room101@1", "101=room101@1"}, found)
+    End Sub
+
+    <Fact>
     Public Sub I2_UploadWritesOrg00NamesToThePbx()
         StartPbx(U("1", "Old", "old", "101"))
         AddSite(1)
@@ -128,6 +141,20 @@ Public Class InnovaphoneTests
         Assert.Equal("True/True/Freigegeben", Status(checkin))
         Assert.Equal("False/False/Gesperrt", Status(checkout))
         Assert.Equal("False/False/Fehler", Status(unknown))
+    End Sub
+
+    ' A number the PBX lacks: not found among its users, or (no users at all) a failed search.
+    <Theory>
+    <InlineData(True)>
+    <InlineData(False)>
+    Public Sub I3_CheckInOfANumberThePbxLacksEndsItsSessions(ByVal pbxHasUsers As Boolean)
+        StartPbx(If(pbxHasUsers, {U("1", "Room 101", "room101", "101")}, {}))
+        AddSite(1)
+        Dim unknown = AddExt("999", "Nowhere", False, True)
+        StartInno()
+        inno.makeHotCheckInOutExtension(True)
+        Assert.Equal("False/False/Fehler", Status(unknown))
+        Assert.Equal("", PbxGet("sessions"))
     End Sub
 
     <Fact>
@@ -227,8 +254,13 @@ Public Class InnovaphoneTests
 
     ' The stand-in's user with that e164, read back from it.
     Private Function PbxUser(ByVal e164 As String) As String()
+        Return PbxGet("users").Split(ChrW(10)).Select(Function(line) line.Split(";"c)).First(Function(f) f.Length > 4 AndAlso f(4) = e164)
+    End Function
+
+    ' The stand-in's answer to GET /users or /sessions.
+    Private Function PbxGet(ByVal what As String) As String
         Dim wc As New WebClient With {.Credentials = New NetworkCredential("admin", "SECRET")}
-        Return wc.DownloadString("http://" & pbxAddr & "/users").Split(ChrW(10)).Select(Function(line) line.Split(";"c)).First(Function(f) f.Length > 4 AndAlso f(4) = e164)
+        Return wc.DownloadString("http://" & pbxAddr & "/" & what)
     End Function
 
     Private Function AddSite(ByVal orgid As Integer, Optional ByVal rectel As String = "INNOVAPHONE", Optional ByVal active As Boolean = True) As Integer
