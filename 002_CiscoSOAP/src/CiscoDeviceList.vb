@@ -234,23 +234,25 @@ Friend Class CiscoDeviceList
     Dim cppnd As CPNDDownloadExtension
 
     Try
-      For Each dev In devices.Values
-        For Each ext In dev.extensions
-          If Not tmpList.ContainsKey(ext.directoryNumber) Then
-            tmpList.Add(ext.directoryNumber, "")
-            ' Resetting the structure clears the fields left over from the previous entry.
-            cppnd = Nothing
-            cppnd.Extnum = ext.directoryNumber
-            ' An empty display name falls back to the line label.
-            cppnd.ExtName = ext.display
-            If cppnd.ExtName.Equals(String.Empty) Then
-              cppnd.ExtName = ext.label
+      SyncLock lockObject
+        For Each dev In devices.Values
+          For Each ext In dev.extensions
+            If Not tmpList.ContainsKey(ext.directoryNumber) Then
+              tmpList.Add(ext.directoryNumber, "")
+              ' Resetting the structure clears the fields left over from the previous entry.
+              cppnd = Nothing
+              cppnd.Extnum = ext.directoryNumber
+              ' An empty display name falls back to the line label.
+              cppnd.ExtName = ext.display
+              If cppnd.ExtName.Equals(String.Empty) Then
+                cppnd.ExtName = ext.label
+              End If
+              cppnd.MandantenID = m_config.CustomerID
+              Extensions.Add(cppnd)
             End If
-            cppnd.MandantenID = m_config.CustomerID
-            Extensions.Add(cppnd)
-          End If
+          Next
         Next
-      Next
+      End SyncLock
       Return True
     Catch exp As Exception
       Log.LogError(exp, "getCPNDownloadExtensions", False)
@@ -658,6 +660,8 @@ Friend Class CiscoDeviceList
 
     Catch ex As Exception
       Log.LogError(ex, "check_CCMDevice", False)
+    Finally
+      DbCloseRecordset(rs)
     End Try
 
   End Function

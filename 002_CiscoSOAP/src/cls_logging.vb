@@ -85,7 +85,7 @@ Public Class cls_logging
                 ErrMsg = ErrMsg & cnt & ": Error Description: " & ex.Message & vbCrLf & Space(1)
                 ErrMsg = ErrMsg & cnt & ": Source: " & Replace(ex.Source, vbCrLf, vbCrLf & cnt & ": ") & vbCrLf & Space(1)
                 If StackTrace Then ErrMsg = ErrMsg & cnt & ": Stack Trace: " & Replace(ex.StackTrace, vbCrLf, vbCrLf & cnt & ": ") & vbCrLf & Space(1)
-                ErrMsg = ErrMsg & cnt & ": Target Site: " & Replace(ex.TargetSite.ToString, vbCrLf, vbCrLf & cnt & ": ") & vbCrLf & Space(1)
+                ErrMsg = ErrMsg & cnt & ": Target Site: " & Replace(Convert.ToString(ex.TargetSite), vbCrLf, vbCrLf & cnt & ": ") & vbCrLf & Space(1)
                 ex = ex.InnerException
             Loop
             AddLogMessages(ErrMsg)
@@ -144,17 +144,17 @@ Public Class cls_logging
                 Exit Sub
             End If
 
-            Dim logAppender As System.IO.StreamWriter = IO.File.AppendText(m_logfile)
-            If RepeatCount > 0 Then
-                'Log skipped messages due to repeat
-                Dim count As Integer = RepeatCount
-                RepeatCount = 0
-                logAppender.WriteLine("Last LogEntry repeated " & count & " times")
-            End If
-            LastLogEntry = logentry
-            logAppender.WriteLine(logentry)
-            logAppender.Flush()
-            logAppender.Close()
+            Using logAppender As System.IO.StreamWriter = IO.File.AppendText(m_logfile)
+                If RepeatCount > 0 Then
+                    'Log skipped messages due to repeat
+                    Dim count As Integer = RepeatCount
+                    RepeatCount = 0
+                    logAppender.WriteLine("Last LogEntry repeated " & count & " times")
+                End If
+                LastLogEntry = logentry
+                logAppender.WriteLine(logentry)
+                logAppender.Flush()
+            End Using
         Catch ex As Exception
         End Try
     End Sub
@@ -237,15 +237,16 @@ Public Class cls_logging
             FStream.Read(Data, 0, Data.Length)
             FStream.Close()
 
-            Dim FSZip As New System.IO.FileStream(OutputName, System.IO.FileMode.Create)
-            Dim GZipStream As New System.IO.Compression.GZipStream(FSZip, System.IO.Compression.CompressionMode.Compress)
-            GZipStream.Write(Data, 0, Data.Length)
-            GZipStream.Close()
-            FSZip.Close()
+            Using FSZip As New System.IO.FileStream(OutputName, System.IO.FileMode.Create)
+                Dim GZipStream As New System.IO.Compression.GZipStream(FSZip, System.IO.Compression.CompressionMode.Compress)
+                GZipStream.Write(Data, 0, Data.Length)
+                GZipStream.Close()
+            End Using
 
             Return True
 
         Catch ex As Exception
+            FStream.Close()
             Return False
 
         End Try

@@ -297,7 +297,7 @@ Public Class cls_main
 
                             currentStep = "CPND Upload - Get Extension-List"
                             Rst_Extension = get_CPNDList(m_site(i), CheckManuellUpdate)
-                            If Rst_Extension.RecordCount <> 0 Then
+                            If Rst_Extension IsNot Nothing AndAlso Rst_Extension.RecordCount <> 0 Then
 
                                 While Rst_Extension.EOF = False
                                     Log.LogMsg("Start CPND Upload for Site " & m_site(i).ORGID)
@@ -387,7 +387,7 @@ NextExtension:
 
                 If gisDebug Then Log.LogMsg("Trying to get Extensions for Checkin/Checkout for SITE " & m_site(i).STTID)
                 Rst_Checkin = get_CheckinCheckoutList(m_site(i), isHotLiz)
-                If Rst_Checkin.RecordCount <> 0 Then
+                If Rst_Checkin IsNot Nothing AndAlso Rst_Checkin.RecordCount <> 0 Then
 
                     If gisDebug Then Log.LogMsg("Found " & Rst_Checkin.RecordCount & " Extensions for Checkin/Checkout for SITE " & m_site(i).STTID)
                     While Rst_Checkin.EOF = False
@@ -613,8 +613,8 @@ NextExtension:
                         ' both defaults.
                         If Not RstCSS.EOF Then
                             While RstCSS.EOF = False
-                                If RstCSS.Fields("isdefaultcheckin").Value <> 0 Then .DefaultCheckinCSS = not_null(RstCSS.Fields("cssname").Value, "")
-                                If RstCSS.Fields("isdefaultcheckout").Value <> 0 Then .DefaultCheckOutCSS = not_null(RstCSS.Fields("cssname").Value, "")
+                                If not_null(RstCSS.Fields("isdefaultcheckin").Value, 0) <> 0 Then .DefaultCheckinCSS = not_null(RstCSS.Fields("cssname").Value, "")
+                                If not_null(RstCSS.Fields("isdefaultcheckout").Value, 0) <> 0 Then .DefaultCheckOutCSS = not_null(RstCSS.Fields("cssname").Value, "")
                                 RstCSS.MoveNext()
                             End While
                         End If
@@ -638,6 +638,8 @@ NextExtension:
         Catch ex As Exception
             Log.LogError(ex, "cls_main::fill_ccmsites")
             reconnect()
+        Finally
+            DbCloseRecordset(Rst_Site)
         End Try
     End Sub
 #End Region

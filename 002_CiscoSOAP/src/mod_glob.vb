@@ -67,11 +67,11 @@ Module mod_glob
             'Schreiben
             If strKeyword = "" Then
                 'Löschen der gesamten Sektion
-                CDB.Execute("delete * from CFG where [section] = '" & Replace(strSection, "'", "''") & "'")
+                CDB.Execute("delete from CFG where [section] = '" & Replace(strSection, "'", "''") & "'")
             Else
                 If strValue = "" Then
                     'Löschen eines einzelnen Eintrages
-                    CDB.Execute("delete * from CFG where [section] = '" & Replace(strSection, "'", "''") & "'" + _
+                    CDB.Execute("delete from CFG where [section] = '" & Replace(strSection, "'", "''") & "'" + _
                                 " and keyword = '" & Replace(strKeyword, "'", "''") & "'")
                 Else
                     strSQL = "select cfgvalue from CFG where [section] = '" & Replace(strSection, "'", "''") & "'" + _

@@ -154,6 +154,25 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
+  Public Sub C1_Start_TakesACssRowWhoseOtherDefaultFlagIsNull()
+    Sql("update css set isdefaultcheckin = null")
+    Dim main As cls_main = Start()
+    main.doCheckInCheckout(False)
+    Assert.Equal("201 Dr Guest|201 Dr Guest|Dr Guest|B_Locked|de|1", State("SEP0000000000B1", "201"))
+  End Sub
+
+  <Fact>
+  Public Sub Cfg_WriteCFG_DeletesASectionAKeyAndDuplicateKeys()
+    Dim main As cls_main = Start()
+    Dim writeCFG As Reflection.MethodInfo = GetType(cls_main).Assembly.GetType("CiscoSOAP.mod_glob").GetMethod("writeCFG")
+    Sql("insert into cfg (section, keyword, cfgvalue) values ('T5', 'A', '1'), ('T5', 'A', '2'), ('T5', 'B', '3'), ('T6', 'C', '4')")
+    Assert.True(writeCFG.Invoke(Nothing, {"T5", "A", "x"}))
+    Assert.True(writeCFG.Invoke(Nothing, {"T5", "B", ""}))
+    Assert.True(writeCFG.Invoke(Nothing, {"T6", "", ""}))
+    Assert.Equal("A=x", Sql("select string_agg(keyword + '=' + cfgvalue, ',') from cfg where section in ('T5', 'T6')"))
+  End Sub
+
+  <Fact>
   Public Sub C3_LookUps_AnswerFromTheRightSiteOrEmpty()
     Dim main As cls_main = Start()
     Assert.Equal("SEP0000000000A2", main.getMacByIp("127.0.1.2"))
@@ -241,5 +260,14 @@ Public Class CiscoJobsTests
     WaitFor(Function() File.Exists(log) AndAlso File.ReadAllText(log).Contains("CCM SOAP started"))
     Assert.True(File.Exists(Path.Combine(root, "CCM_SOAP.1.log.gz")))
     Assert.Contains("Found 1 Devices for Site", File.ReadAllText(log))
+  End Sub
+
+  <Fact>
+  Public Sub C7_Log_WritesTheReportOfAnExceptionThatWasNeverThrown()
+    Dim log As String = Path.Combine(root, "errors.log")
+    Dim logger As New cls_logging(log, 1)
+    GetType(cls_logging).GetMethod("LogError", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(logger, {New Exception("outer", New Exception("never thrown")), "Proc", False})
+    WaitFor(Function() File.Exists(log) AndAlso File.ReadAllText(log).Contains("never thrown"))
+    Assert.Contains("2: Error Description: never thrown", File.ReadAllText(log))
   End Sub
 End Class
