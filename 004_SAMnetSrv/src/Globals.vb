@@ -30,6 +30,7 @@ Namespace Messaging
         Const PIPE_TYPE_BYTE As Short = &H0S
         Const PIPE_WAIT As Short = &H0S
         Const ERROR_MORE_DATA As Long = 234
+        Const ERROR_PIPE_CONNECTED As Long = 535
         Const INVALID_HANDLE_VALUE As Short = -1
 
         ' Needed for the SECURITY_ATTRIBUTES structure, next.
@@ -105,18 +106,28 @@ Namespace Messaging
             Dim helpThread As Thread
             Dim sa As SECURITY_ATTRIBUTES
             Dim pSD As Long
+            Dim name As String
 
 
             Public Sub New(ByVal pipeName As String)
                 Dim r As Integer
+                Dim pAcl As Integer
 
+                name = pipeName
                 Try
                     ' Initialize the Security Descriptor for the Named Pipe.
                     pSD = GlobalAlloc(GPTR, SECURITY_DESCRIPTOR_MIN_LENGTH)
                     r = InitializeSecurityDescriptor(pSD, SECURITY_DESCRIPTOR_REVISION)
                     If r <> 0 Then
 
-                        r = SetSecurityDescriptorDacl(pSD, -1, Nothing, Nothing)
+                        ' The DACL gives LocalSystem and Administrators full control, and authenticated
+                        ' users the read and write access that a client's CallNamedPipe opens the pipe with.
+                        Dim acl As System.Security.AccessControl.RawAcl = New System.Security.AccessControl.RawSecurityDescriptor("D:(A;;GA;;;SY)(A;;GA;;;BA)(A;;GRGW;;;AU)").DiscretionaryAcl
+                        Dim aclBytes(acl.BinaryLength - 1) As Byte
+                        acl.GetBinaryForm(aclBytes, 0)
+                        pAcl = GlobalAlloc(GPTR, aclBytes.Length)
+                        System.Runtime.InteropServices.Marshal.Copy(aclBytes, 0, New IntPtr(pAcl), aclBytes.Length)
+                        r = SetSecurityDescriptorDacl(pSD, -1, pAcl, Nothing)
                         If r <> 0 Then
 
                             ' Create named PIPE
@@ -145,7 +156,19 @@ Namespace Messaging
 
                 Catch ex As Exception
                     LogError(ex, "Create PipeEndpont", False)
+                Finally
+                    ' The pipe keeps its own copy of the security descriptor.
+                    GlobalFree(pAcl) : GlobalFree(pSD)
                 End Try
+            End Sub
+
+            ''' <summary>
+            ''' Ends the reader thread: with doStop set, a message of our own wakes its
+            ''' ConnectNamedPipe, and the thread closes the pipe once its loop ends.
+            ''' </summary>
+            Public Sub Close()
+                doStop = True
+                sendMessage(name, "")
             End Sub
 
             Private Sub ReaderThread()
@@ -159,7 +182,8 @@ Namespace Messaging
                 Do
                     ' incoming connection
                     r = pipe.ConnectNamedPipe(hPipe, 0)
-                    If r Then
+                    ' A client that connected before the call is reported as ERROR_PIPE_CONNECTED.
+                    If r Or pipe.GetLastError() = ERROR_PIPE_CONNECTED Then
                         Do
                             r = pipe.ReadFile(hPipe, recvBuffer, BUFFSIZE, dwRead, 0)
                             If r = 0 Then
@@ -187,6 +211,7 @@ Namespace Messaging
                     End If
 
                 Loop Until doStop
+                pipe.CloseHandle(hPipe)
 
             End Sub
         End Class

@@ -3,9 +3,9 @@ Imports System.IO
 Imports Xunit
 
 ''' <summary>
-''' The child process of PipeTests: a MessageReceiver's reader thread runs until its process ends,
-''' so the Mono C# shell loads this assembly in a child and calls Listen, which ends the program
-''' once the test closes its input.
+''' The child process of PipeTests: the Mono C# shell loads this assembly in a child and calls
+''' Listen, which closes its receiver once the test closes its input; the program then ends only
+''' if Close ended the receiver's reader thread.
 ''' </summary>
 Public Module PipeChild
     Friend Const PipeName As String = "\\.\pipe\SAMnetTests"
@@ -15,7 +15,7 @@ Public Module PipeChild
         receiver = New Messaging.MessageReceiver(PipeName)
         Console.WriteLine("ready")
         Console.ReadLine()
-        Environment.Exit(0)
+        receiver.Close()
     End Sub
 
     Private Sub receiver_onVrsData(ByVal message As String) Handles receiver.onVrsData
