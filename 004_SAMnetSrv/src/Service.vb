@@ -18,6 +18,8 @@ Public Class Service
 
     Dim CheckinOutTimeout As Long = 300
     Dim WithEvents BackgroundTimer As System.Timers.Timer
+    Dim TimerStopped As Boolean
+    Private Timer_LockObject As Object = New Object
 
     Dim WithEvents INNO_SOAP As clsInnovaphone
     Dim WithEvents CCM_SOAP As cls_main
@@ -88,8 +90,8 @@ Public Class Service
     End Sub
     ''' <summary>
     ''' Order matters here. The database comes first because licence data is read from it, and the
-    ''' licence check comes before the SOAP objects and the timer, so a failed check returns before
-    ''' any sync starts.
+    ''' licence check comes before the SOAP objects and the timer, so a failed check stops the
+    ''' service before any sync starts.
     ''' </summary>
     Protected Overrides Sub OnStart(ByVal args() As String)
         Try
@@ -104,10 +106,10 @@ Public Class Service
 
             evtanexDB = New Fenvora.EvtaNexDB(dbServer, dbName)
 
-            ' Returning here leaves BackgroundTimer as Nothing, which OnStop allows for.
+            ' Stopping here leaves BackgroundTimer as Nothing, which OnStop allows for.
             If evtanexDB.GetSqlConnection Is Nothing Then
                 LogError(evtanexDB.GetLastError, "OnStart - GetSQLConnection", True)
-                MyBase.OnStop() : Exit Sub
+                Me.Stop() : Exit Sub
             End If
 
             '** DB and LIZENCE
@@ -122,7 +124,7 @@ Public Class Service
                     gtliz45 = LoadLizInfo45() : LizTest45(gtliz45)
             End Select
             '** Lizenzcheck
-            If CheckVersionLizOK() = False Then MyBase.OnStop() : Exit Sub
+            If CheckVersionLizOK() = False Then Me.Stop() : Exit Sub
 
             DEFAULT_EXTENSION = modCPND_HOT.getDEfaultNST_settings()
 
@@ -135,6 +137,7 @@ Public Class Service
             ' The interval is 1000 ms. The Elapsed handler stops and restarts the timer itself, so
             ' ticks never overlap.
             BackgroundTimer = New System.Timers.Timer(1000)
+            TimerStopped = False
             BackgroundTimer.Start()
 
         Catch ex As Exception
@@ -144,8 +147,12 @@ Public Class Service
     End Sub
 
     Protected Overrides Sub OnStop()
-        ' The timer is Nothing when OnStart returned before creating it.
-        If BackgroundTimer IsNot Nothing Then BackgroundTimer.Stop()
+        ' The timer is Nothing when OnStart returned before creating it. TimerStopped keeps a
+        ' tick that is running now from starting it again.
+        SyncLock Timer_LockObject
+            TimerStopped = True
+            If BackgroundTimer IsNot Nothing Then BackgroundTimer.Stop()
+        End SyncLock
         LogMsg(LogCat.LOG_SERVICE, "" & vbCrLf & vbCrLf & "------------------------------------------------------------------" & vbCrLf & "Stopping " & evtanexAppInfo.GetTitle() & " " & evtanexAppInfo.getVersion(True) & vbCrLf & "------------------------------------------------------------------" & vbCrLf)
         System.Threading.Thread.Sleep(200)
     End Sub
@@ -166,9 +173,9 @@ Public Class Service
         Try
             If LIZ_DT <= System.DateTime.Now.AddHours(-3) Then ' alle 3 Stunden liz checken
                 gtliz45 = LoadLizInfo45() : LizTest45(gtliz45)
-                If CheckVersionLizOK() = False Then MyBase.OnStop()
-                ' The stamp is set even when the check fails, so the next check comes three hours
-                ' later.
+                If CheckVersionLizOK() = False Then Me.Stop() : Exit Sub
+                ' A failed check stops the service, so the stamp is set only after a check
+                ' passes and the next check comes three hours later.
                 LIZ_DT = System.DateTime.Now
             End If
 
@@ -231,8 +238,11 @@ Public Class Service
             LogError(ex, "Background_Timer.Elapsed", True)
         End Try
 
-        ' This also runs after the Catch, so a failing tick never leaves the timer stopped.
-        BackgroundTimer.Start()
+        ' This also runs after the Catch, so a failing tick never leaves the timer stopped, unless
+        ' OnStop has stopped it.
+        SyncLock Timer_LockObject
+            If Not TimerStopped Then BackgroundTimer.Start()
+        End SyncLock
     End Sub
 
     '*** Innovaphone

@@ -10,10 +10,12 @@ Imports SAMnetSrv
 Public Class StartTests
     Private Class TestService
         Inherits Service
-        Public Sub StartAndStop()
+        ''' <summary>Returns what was logged before OnStop.</summary>
+        Public Function StartAndStop() As String
             OnStart(Nothing)
+            StartAndStop = LogText()
             OnStop()
-        End Sub
+        End Function
     End Class
 
     Public Sub New()
@@ -27,21 +29,21 @@ Public Class StartTests
         Registry.SetValue(Key, "dbServer", "127.0.0.1")
         Registry.SetValue(Key, "dbName", "srv_test")
         Cfg("Liz_Lizdate", MakeScramble(Now.AddDays(-daysAgo)))
-        Call New TestService().StartAndStop()
+        Dim log As String = New TestService().StartAndStop()
         Assert.Equal(daysLeft, gtliz45.LizDemoTage)
-        Dim log As String = LogText()
         Assert.Contains("Connecting to database: 127.0.0.1 - srv_test", log)
         Assert.Equal(started, log.Contains("Starting Background-Timer"))
-        Assert.Contains("Stopping SAMnetSrv", log)
+        Assert.Equal(Not started, log.Contains("Stopping SAMnetSrv")) ' a failed start stops the service itself
+        Assert.Contains("Stopping SAMnetSrv", LogText())
     End Sub
 
     <Fact>
     Public Sub MissingDatabaseEndsTheStartWithTheLoggedError()
         Registry.SetValue(Key, "dbServer", "127.0.0.1,1")
-        Call New TestService().StartAndStop()
-        Dim log As String = LogText()
+        Dim log As String = New TestService().StartAndStop()
         Assert.Contains("Procedure: OnStart - GetSQLConnection", log)
         Assert.DoesNotContain("Starting CCM_SOAP", log)
+        Assert.Contains("Stopping SAMnetSrv", log)
     End Sub
 
     <Fact>
