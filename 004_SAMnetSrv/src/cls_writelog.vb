@@ -71,6 +71,7 @@ Public Class cls_writelog
         Static RepeatMessageCount As Integer
         Dim i As Integer
         Dim di As DirectoryInfo = Nothing
+        Dim sw As StreamWriter = Nothing
 
         Try
             di = New System.IO.DirectoryInfo(m_logfile)
@@ -88,11 +89,11 @@ Public Class cls_writelog
                 End If
             End If
 
-            ' Any exception below is swallowed, and that entry is lost.
+            ' Any exception below is swallowed, and that entry is lost; the file is closed.
             If LastMessage.Equals(logentry) Then
                 RepeatMessageCount = RepeatMessageCount + 1
             Else
-                Dim sw As StreamWriter = File.AppendText(m_logfile)
+                sw = File.AppendText(m_logfile)
                 If RepeatMessageCount > 0 Then
                     i = RepeatMessageCount
                     RepeatMessageCount = 0
@@ -105,7 +106,11 @@ Public Class cls_writelog
             End If
 
         Catch ex As Exception
-
+            ' Closing flushes again and may fail the same way; the file is released all the same.
+            Try
+                If sw IsNot Nothing Then sw.Close()
+            Catch
+            End Try
         End Try
     End Sub
 
@@ -156,6 +161,7 @@ Public Class cls_writelog
     Private Function Compress(ByVal Filename As String, ByVal OutputName As String) As Boolean
         Dim bFile() As Byte
         Dim fs As System.IO.FileStream = New System.IO.FileStream(Filename, System.IO.FileMode.Open)
+        Dim msOut As System.IO.FileStream = Nothing
 
         ' The whole log is read into memory before compressing.
         ReDim bFile(CInt(fs.Length) - 1)
@@ -164,7 +170,6 @@ Public Class cls_writelog
             fs.Close()
 
             Dim gz As System.IO.Compression.GZipStream
-            Dim msOut As System.IO.FileStream
 
             msOut = New System.IO.FileStream(OutputName, System.IO.FileMode.Create)
             gz = New System.IO.Compression.GZipStream(msOut, System.IO.Compression.CompressionMode.Compress)
@@ -175,6 +180,9 @@ Public Class cls_writelog
             Return True
         Catch ex As Exception
             Return False
+        Finally
+            fs.Close()
+            If msOut IsNot Nothing Then msOut.Close()
         End Try
     End Function
 

@@ -106,9 +106,9 @@ exit_function:
 
         Dim dt As New DataTable
         Dim Row As DataRow
-        Dim selAdap As SqlDataAdapter
+        Dim selAdap As SqlDataAdapter = Nothing
         Dim sqlComBuild As SqlCommandBuilder
-        Dim sqlConn As SqlConnection
+        Dim sqlConn As SqlConnection = Nothing
         Dim DefNst As STRUCT_DEFNST
         Dim idx As Integer
         Dim id As Long
@@ -309,6 +309,8 @@ exit_function:
         Catch ex As Exception
             ' step_ holds the last stage reached, so the log shows where the failure happened.
             LogError(ex, "CPND_SetExtension Schritt:" & step_ & " Params: strExtnum:" & strExtNum & " strExtNam:" & strExtNam & " iSttID:" & iSttID, False)
+            If selAdap IsNot Nothing Then selAdap.Dispose()
+            If sqlConn IsNot Nothing Then sqlConn.Close()
             Return False
         End Try
 
