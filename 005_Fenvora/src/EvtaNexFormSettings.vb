@@ -44,8 +44,8 @@ Public Class EvtaNexFormSettings
     End Function
 
     ''' <summary>
-    ''' Returns Nothing when no row matches or on any error. The caller owns the returned stream and
-    ''' must close it.
+    ''' Returns Nothing when no row matches; an error is thrown, so init does not take it for no
+    ''' settings. The caller owns the returned stream and must close it.
     ''' </summary>
     Function load_blob(ByVal BlobKey As String, ByVal UsrId As Integer, Optional ByVal XmlFilePath As String = "") As IO.MemoryStream
         Try
@@ -74,7 +74,7 @@ Public Class EvtaNexFormSettings
                 load_blob = Nothing
             End If
         Catch ex As Exception
-            load_blob = Nothing
+            Throw
         Finally
 
         End Try
@@ -240,10 +240,9 @@ Public Class EvtaNexFormSettings
                         recCount = recCount + 1
                         load_controlsettings(CType(ctrl, Object), formname)
                     Case "System.Windows.Forms.TreeView"
-                        ' Jumping to ctrlexit leaves the whole loop. Controls after a fill-docked
-                        ' TreeView in the same container are not restored, although
-                        ' save_controlsettings still writes them.
-                        If ctrl.Dock = DockStyle.Fill Then GoTo ctrlexit
+                        ' A fill-docked TreeView takes its bounds from docking: it is skipped, and
+                        ' the controls after it are restored.
+                        If ctrl.Dock = DockStyle.Fill Then Continue For
                         saveXpath = "/formsettings/form[@name='" & formname & "']/Treeview[@name='" & ctrl.Name & "']"
                         get_controldata(saveXpath, ctrl)
                 End Select

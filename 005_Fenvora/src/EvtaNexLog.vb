@@ -122,8 +122,8 @@ Public Class EvtaNexLog
 
     Public Function Delete(ByVal PrintHeader As Boolean) As Boolean
         Try
-            ' Path and name are always joined with a backslash, even when the path is empty.
-            Dim l_strFileName As String = m_LOGFILEPATH & "\" & m_LOGFILENAME
+            ' As in MakeLogEntry, an empty path leaves the name relative to the current directory.
+            Dim l_strFileName As String = CStr(IIf(m_LOGFILEPATH = "", m_LOGFILENAME, m_LOGFILEPATH & "\" & m_LOGFILENAME))
             Dim l_objFileInfo As FileInfo = New FileInfo(l_strFileName)
             If l_objFileInfo.Exists Then
                 ' Taking the queue lock stops the timer from writing to the file while it is being
@@ -199,7 +199,7 @@ Public Class EvtaNexLog
                     strLogMessageWithoutHeader = strLogMessageWithoutHeader & lCounter & ": Error Description: " & ex.Message & vbCrLf
                     strLogMessageWithoutHeader = strLogMessageWithoutHeader & lCounter & ": Source: " & Replace(ex.Source, vbCrLf, vbCrLf & lCounter & ": ") & vbCrLf
                     strLogMessageWithoutHeader = strLogMessageWithoutHeader & lCounter & ": Stack Trace: " & Replace(ex.StackTrace, vbCrLf, vbCrLf & lCounter & ": ") & vbCrLf
-                    strLogMessageWithoutHeader = strLogMessageWithoutHeader & lCounter & ": Target Site: " & Replace(ex.TargetSite.ToString, vbCrLf, vbCrLf & lCounter & ": ") & vbCrLf
+                    strLogMessageWithoutHeader = strLogMessageWithoutHeader & lCounter & ": Target Site: " & Replace(Convert.ToString(ex.TargetSite), vbCrLf, vbCrLf & lCounter & ": ") & vbCrLf
                     ex = ex.InnerException
                 Loop
 
@@ -462,10 +462,11 @@ Public Class EvtaNexLog
 
                 Dim objFile As New FileInfo(strLogFileName)
                 ' Log appending
-                Dim fs As StreamWriter = objFile.AppendText
-                fs.Write(LogMsg)
-                fs.WriteLine()
-                fs.Close()
+                Using fs As StreamWriter = objFile.AppendText
+                    fs.Write(LogMsg)
+                    fs.WriteLine()
+                    fs.Close()
+                End Using
                 Return True
             Catch ex As Exception
                 Return False

@@ -36,12 +36,15 @@ Public Class EvtaNexLogTests
         log.LogMsg("plain line", False)
         log.LogMsg("headed line", True)
         log.LogError(Thrown("outer failure", Thrown("inner cause", Nothing)), "Sync", True)
-        Dim text = WaitForText(Path.Combine(dir, "app.log"), "inner cause")
+        log.LogError(New ArgumentException("made, not thrown"), "Check", True, 0, "room 101")
+        Dim text = WaitForText(Path.Combine(dir, "app.log"), "room 101")
 
         Assert.StartsWith("plain line" & vbLf, text.Replace(vbCr, ""))
         Assert.Matches("EvtaNex \(c\) \S+ \S+ SAMnet 1\.2 Test\r?\nheaded line", text)
         Assert.Matches("SAMnet 1\.2 Test \[Sync\]\r?\n1: Error Description: outer failure", text)
         Assert.Contains("2: Error Description: inner cause", text)
+        Assert.Matches("SAMnet 1\.2 Test \[Check\]\r?\n1: Error Description: made, not thrown", text)
+        Assert.Contains("Additional Information: room 101", text)
     End Sub
 
     ' A section added without a file name writes to the generated name under the item's path.
@@ -57,13 +60,19 @@ Public Class EvtaNexLogTests
         Assert.False(File.Exists(Path.Combine(dir, "app.log")))
     End Sub
 
-    <Fact>
-    Public Sub DeleteRemovesTheFileAndLogsIt()
-        Dim log As New EvtaNexLog("app.log", dir, "SAMnet", "1.2", "Test")
+    ' With an empty path the log is written to, and deleted from, the current directory.
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub DeleteRemovesTheFileAndLogsIt(ByVal inCurrentDirectory As Boolean)
+        Dim name = Path.GetFileName(dir) & ".log"
+        Dim file = If(inCurrentDirectory, name, Path.Combine(dir, name))
+        Dim log As New EvtaNexLog(name, If(inCurrentDirectory, "", dir), "SAMnet", "1.2", "Test")
         log.LogMsg("old line", False)
-        WaitForText(Path.Combine(dir, "app.log"), "old line")
+        WaitForText(file, "old line")
         Assert.True(log.Delete(False))
-        Dim text = WaitForText(Path.Combine(dir, "app.log"), "Logfile gelöscht...")
+        Dim text = WaitForText(file, "Logfile gelöscht...")
+        IO.File.Delete(file)
         Assert.DoesNotContain("old line", text)
     End Sub
 End Class

@@ -67,4 +67,24 @@ Public Class FormSettingsTests
         Assert.Equal(FormWindowState.Maximized, Loaded(901).WindowState)
     End Sub
 
+    ' A fill-docked tree view takes its bounds from docking; the panel after it is restored.
+    <Fact>
+    Public Sub PanelAfterFillDockedTreeViewIsRestored()
+        Dim make = Function(x As Integer)
+                       Dim frm As New Form With {.Name = "frmF4fill"}
+                       frm.Controls.Add(New TreeView With {.Name = "tvFill", .Dock = DockStyle.Fill})
+                       frm.Controls.Add(New Panel With {.Name = "pnl2", .Location = New Point(x, 5), .Size = New Size(x, x)})
+                       Return frm
+                   End Function
+        Dim settings As New EvtaNexFormSettings(conn, 901)
+        settings.init()
+        settings.save_formposition(make(40))
+        settings.save()
+        settings = New EvtaNexFormSettings(conn, 901)
+        settings.init()
+        Dim loaded As Form = make(10)
+        settings.load_formsettings(loaded)
+        Assert.Equal(New Rectangle(40, 5, 40, 40), loaded.Controls("pnl2").Bounds)
+    End Sub
+
 End Class

@@ -67,9 +67,14 @@ Public Class FtpTests
         Assert.True(Directory.Exists(Path.Combine(srv.Root, "archive")))
         ftp.FtpGetFile("report.csv", local & ".down", 0)
         Assert.Equal(data, File.ReadAllBytes(local & ".down"))
+        ' A declared size beyond the file's: the read ends when the server closes the data connection.
+        Assert.True(Task.Run(Sub() ftp.FtpGetFile("report.csv", local & ".down", data.Length + 1000)).Wait(20000))
+        Assert.Equal(data, File.ReadAllBytes(local & ".down"))
         Assert.True(ftp.FolderOp("archive", False))
         Assert.False(Directory.Exists(Path.Combine(srv.Root, "archive")))
         Assert.Contains("report.csv", ftp.FileDet("report.csv"))
+        ' A long session: its replies pass 32767 characters before the upload.
+        For n = 1 To 1000 : ftp.FtpCommand("NOOP") : Next
         ftp.FtpPutFile(local, "up.txt", 0)
         Assert.Equal("billing data 123", File.ReadAllText(Path.Combine(srv.Root, "up.txt")))
         Assert.True(ftp.RenameFile("up.txt", "moved.txt"))
@@ -79,6 +84,9 @@ Public Class FtpTests
         Assert.StartsWith("257 ", ftp.FtpCommand("PWD"))
         ftp.Close()
         Assert.False(ftp.Connected)
+        Assert.False(ftp.FolderOp("archive"))
+        Assert.False(ftp.RenameFile("report.csv", "moved.csv"))
+        Assert.False(ftp.DeleteFile("report.csv"))
         File.Delete(local) : File.Delete(local & ".down")
     End Sub
 
@@ -87,7 +95,42 @@ Public Class FtpTests
         Dim errors As New List(Of Integer)
         Dim ftp As New cFTP("127.0.0.1", FtpServerFixture.Port)
         AddHandler ftp.ErrorOccured, Sub(code, msg) errors.Add(code)
-        ftp.Connect("samnet", "wrong")
+        Assert.False(ftp.Connect("samnet", "wrong"))
         Assert.Equal({CInt(cFTP.EC.ServerRejectedPass)}, errors)
+        ' With no server at all there is no login either.
+        Assert.False(New cFTP("127.0.0.1", 1).Connect("samnet", "secret"))
+    End Sub
+
+    ' A server whose passive port cannot be reached (nothing listens on port 1): the listing fails
+    ' before LIST is sent, as a server waits for the data connection before it answers LIST.
+    <Fact>
+    Public Sub RefusedDataConnectionFailsTheListing()
+        Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
+        listener.Start()
+        Dim seen As New List(Of String)
+        Dim server = Task.Run(Sub()
+                                  Using c = listener.AcceptTcpClient(), r As New StreamReader(c.GetStream()), w As New StreamWriter(c.GetStream()) With {.AutoFlush = True}
+                                      w.Write("220 ready" & vbCrLf)
+                                      Dim line = r.ReadLine()
+                                      While line IsNot Nothing
+                                          seen.Add(line)
+                                          If line.StartsWith("USER") Then w.Write("331 password" & vbCrLf)
+                                          If line.StartsWith("PASS") Then w.Write("230 logged in" & vbCrLf)
+                                          If line = "PASV" Then w.Write("227 Entering Passive Mode (127,0,0,1,0,1)." & vbCrLf)
+                                          If line = "QUIT" Then w.Write("221 bye" & vbCrLf)
+                                          line = r.ReadLine()
+                                      End While
+                                  End Using
+                              End Sub)
+        Dim errors As New List(Of Integer)
+        Dim ftp As New cFTP("127.0.0.1", CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
+        AddHandler ftp.ErrorOccured, Sub(code, msg) errors.Add(code)
+        Assert.True(ftp.Connect("samnet", "secret"))
+        Assert.True(Task.Run(Sub() Assert.Equal("", ftp.DirList())).Wait(10000))
+        Assert.Equal({CInt(cFTP.EC.DirListFailed)}, errors)
+        Assert.DoesNotContain("LIST -aL", seen)
+        ftp.Close()
+        server.Wait(5000)
+        listener.Stop()
     End Sub
 End Class

@@ -142,8 +142,7 @@ Public Class cFTP
             If FTPStateConnected = True Then
                 Me.Close()
             End If
-            IdVerify(cUser, cPwd)
-            Return True
+            Return IdVerify(cUser, cPwd)
         Catch ex As Exception
             Return False
         End Try
@@ -154,7 +153,7 @@ Public Class cFTP
 #Region "Destroy"
     Protected Sub Dispose()
 
-        If mConnected = False Then
+        If mConnected = True Then
             Me.Close()
 
         End If
@@ -213,6 +212,7 @@ Public Class cFTP
         Catch ex As Exception
             RaiseEvent ErrorOccured(EC.ConnectionClosingFailed, ex.ToString)
         Finally
+            mTCPClient.Close()
             mConnected = False
         End Try
 
@@ -248,7 +248,8 @@ Public Class cFTP
 #End Region
 
 #Region "IDVerify"
-    Public Sub IdVerify(ByVal strID As String, ByVal strPW As String)
+    'returns TRUE once the server accepted user and password
+    Public Function IdVerify(ByVal strID As String, ByVal strPW As String) As Boolean
 
         Dim strCmd As String
         If mConnected Then
@@ -261,7 +262,7 @@ Public Class cFTP
             strCmd = MyClass.GetResponse()
             If strCmd.Substring(0, 4) <> "331 " Then
                 RaiseEvent ErrorOccured(EC.ServerRejectedUser, "Server rejected user " + strID + "!")
-                Exit Sub
+                Exit Function
             End If
 
             strCmd = "PASS " + strPW + vbNewLine
@@ -275,6 +276,7 @@ Public Class cFTP
                         "Incorrect password! " + _
                         "Server rejected password...")
             Else
+                IdVerify = True
                 System.Windows.Forms.Application.DoEvents()
                 If mNetStream.DataAvailable Then
                     strCmd = MyClass.GetResponse()
@@ -282,7 +284,7 @@ Public Class cFTP
             End If
         End If
 
-    End Sub
+    End Function
 #End Region
 
 #Region "DirList"
@@ -369,7 +371,7 @@ Public Class cFTP
             mDataStream = mTCPData.GetStream
 
         Catch ex As Exception
-
+            Throw
         End Try
 
     End Function
@@ -404,7 +406,7 @@ Public Class cFTP
                     System.Windows.Forms.Application.DoEvents()
                 End While
             Else
-                Do While BytesRecd < BytesWillRec
+                Do While BytesRecd < BytesWillRec And intBytesRec > 0
                     ReDim mBytes(mTCPData.ReceiveBufferSize)
                     intBytesRec = mDataStream.Read(mBytes, 0, _
                                                             mTCPData.ReceiveBufferSize)
@@ -440,6 +442,7 @@ Public Class cFTP
             Dim fsRead As FileStream
             fsRead = System.IO.File.OpenRead(strFN)
             intBytesRec = fsRead.Read(mBytes, 0, FileLen(strFN))
+            fsRead.Close()
             intBytesLeft = 16384
 
             While BytesRecd < mBytes.Length
@@ -448,7 +451,7 @@ Public Class cFTP
                 End If
                 mMemStream.Write(mBytes, CType(BytesRecd, Integer), intBytesLeft)
 
-                mMemStream.WriteTo(mDataStream)
+                mDataStream.Write(mBytes, CType(BytesRecd, Integer), intBytesLeft)
                 BytesRecd += intBytesLeft
                 System.Windows.Forms.Application.DoEvents()
             End While
@@ -478,6 +481,7 @@ Public Class cFTP
             Dim fsRead As FileStream
             fsRead = System.IO.File.OpenRead(strFN)
             intBytesRec = fsRead.Read(mBytes, 0, FileLen(strFN))
+            fsRead.Close()
 
             mMemStream.Write(mBytes, 0, mBytes.Length - 1)
             mMemStream.WriteTo(mDataStream)
@@ -572,12 +576,12 @@ Public Class cFTP
             Dim intPort As Integer = cmdPasv2Port()
 
             Dim strStor As String = FtpCommand("STOR " + strDest)
-            Dim i As Short
-            Dim j As Short
-            i = CType(mFTPResponse.LastIndexOf(")", (mFTPResponse.Length - 1)), Short)
-            j = CType(mFTPResponse.LastIndexOf("(", i), Short)
-            i = CType(mFTPResponse.IndexOf(" ", j), Short)
-            strResp = mFTPResponse.Substring(CType(j + 1, Short), CType(i - j - 1, Short))
+            Dim i As Integer
+            Dim j As Integer
+            i = CType(mFTPResponse.LastIndexOf(")", (mFTPResponse.Length - 1)), Integer)
+            j = CType(mFTPResponse.LastIndexOf("(", i), Integer)
+            i = CType(mFTPResponse.IndexOf(" ", j), Integer)
+            strResp = mFTPResponse.Substring(CType(j + 1, Integer), CType(i - j - 1, Integer))
 
             mMemstream = OtherPortPut(intPort, strFile, intSize)
             strResp = MyClass.GetTransferReply(strStor)
@@ -655,7 +659,7 @@ Public Class cFTP
                     System.Windows.Forms.Application.DoEvents()
                 End While
             Else
-                Do While BytesRecd < BytesWillRec
+                Do While BytesRecd < BytesWillRec And intBytesRec > 0
                     ReDim mBytes(mTCPData.ReceiveBufferSize)
                     intBytesRec = mDataStream.Read(mBytes, 0, _
                                                             mTCPData.ReceiveBufferSize)
@@ -678,9 +682,9 @@ Public Class cFTP
 #Region "FolderOp"
     Public Function FolderOp(ByVal cName As String, Optional ByVal bCreate As Boolean = True) As Boolean
         If bCreate Then 'Create a new Folder
-            Return (FtpCommand("MKD " & cName).Substring(0, 4) = "257 ")
+            Return (FtpCommand("MKD " & cName).StartsWith("257 "))
         Else ' Delete existing folder
-            Return (FtpCommand("RMD " & cName).Substring(0, 4) = "250 ")
+            Return (FtpCommand("RMD " & cName).StartsWith("250 "))
         End If
     End Function
 
@@ -688,8 +692,8 @@ Public Class cFTP
 
 #Region "RenameFile"
     Public Function RenameFile(ByVal cOldName As String, ByVal cNewName As String) As Boolean
-        Dim bMustRet As Boolean = (FtpCommand("RNFR " & cOldName).Substring(0, 4) = "350 ")
-        bMustRet = bMustRet And (FtpCommand("RNTO " & cNewName).Substring(0, 4) = "250 ")
+        Dim bMustRet As Boolean = (FtpCommand("RNFR " & cOldName).StartsWith("350 "))
+        bMustRet = bMustRet And (FtpCommand("RNTO " & cNewName).StartsWith("250 "))
         Return bMustRet
     End Function
 #End Region
@@ -698,7 +702,7 @@ Public Class cFTP
 
     Public Function DeleteFile(ByVal cFileName As String) As Boolean
 
-        Return (FtpCommand("DELE " & cFileName).Substring(0, 4) = "250 ")
+        Return (FtpCommand("DELE " & cFileName).StartsWith("250 "))
     End Function
 
 #End Region
