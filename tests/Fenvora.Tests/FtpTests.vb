@@ -101,8 +101,9 @@ Public Class FtpTests
         Assert.False(New cFTP("127.0.0.1", 1).Connect("samnet", "secret"))
     End Sub
 
-    ' A server whose passive port cannot be reached (nothing listens on port 1): the listing fails
-    ' before LIST is sent, as a server waits for the data connection before it answers LIST.
+    ' A server whose passive port cannot be reached (nothing listens on port 1), then one that
+    ' refuses PASV: each listing fails before LIST is sent (a server waits for the data connection
+    ' before it answers LIST), and no reply is awaited after the refusal.
     <Fact>
     Public Sub RefusedDataConnectionFailsTheListing()
         Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
@@ -116,7 +117,7 @@ Public Class FtpTests
                                           seen.Add(line)
                                           If line.StartsWith("USER") Then w.Write("331 password" & vbCrLf)
                                           If line.StartsWith("PASS") Then w.Write("230 logged in" & vbCrLf)
-                                          If line = "PASV" Then w.Write("227 Entering Passive Mode (127,0,0,1,0,1)." & vbCrLf)
+                                          If line = "PASV" Then w.Write(If(seen.FindAll(Function(l) l = "PASV").Count = 1, "227 Entering Passive Mode (127,0,0,1,0,1).", "550 Permission denied.") & vbCrLf)
                                           If line = "QUIT" Then w.Write("221 bye" & vbCrLf)
                                           line = r.ReadLine()
                                       End While
@@ -127,7 +128,8 @@ Public Class FtpTests
         AddHandler ftp.ErrorOccured, Sub(code, msg) errors.Add(code)
         Assert.True(ftp.Connect("samnet", "secret"))
         Assert.True(Task.Run(Sub() Assert.Equal("", ftp.DirList())).Wait(10000))
-        Assert.Equal({CInt(cFTP.EC.DirListFailed)}, errors)
+        Assert.True(Task.Run(Sub() Assert.Equal("", ftp.DirList())).Wait(10000))
+        Assert.Equal({CInt(cFTP.EC.DirListFailed), CInt(cFTP.EC.DirListFailed)}, errors)
         Assert.DoesNotContain("LIST -aL", seen)
         ftp.Close()
         server.Wait(5000)

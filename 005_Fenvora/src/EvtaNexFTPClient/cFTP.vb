@@ -340,8 +340,8 @@ Public Class cFTP
             mNetStream.Write(mBytes, 0, mBytes.Length)
 
             strPasv = MyClass.GetResponse() ' the message container of getresponse
-            If strPasv.Substring(0, 4) <> "227 " Then
-                strPasv = MyClass.GetResponse() ' for some computers, another feed is needed
+            If strPasv.Substring(0, 4) <> "227 " And strPasv.Substring(0, 1) < "4" Then
+                strPasv = MyClass.GetResponse() ' for some computers, another feed is needed (not after a 4xx/5xx answer)
             End If
             strPasv = mFTPResponse ' the message stored most recently by getresponse is needed
 
