@@ -172,7 +172,7 @@ Module Mod_glob
                 End If
 
                 errmeldung = errmeldung & cntr & ": Target Site: " & _
-                            Replace(ex.TargetSite?.ToString(), vbCrLf, vbCrLf & cntr & ": ") & vbCrLf & Space(1)
+                            Replace(Convert.ToString(ex.TargetSite), vbCrLf, vbCrLf & cntr & ": ") & vbCrLf & Space(1)
 
                 'zum Prozess
                 ex = ex.InnerException
