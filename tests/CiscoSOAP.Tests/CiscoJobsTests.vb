@@ -130,7 +130,7 @@ Public Class CiscoJobsTests
 
   Private Function LogCount(ByVal text As String) As Integer
     Dim log As String = Path.Combine(root, "CCM_SOAP.log")
-    Return If(File.Exists(log), (File.ReadAllText(log).Length - File.ReadAllText(log).Replace(text, "").Length) \ text.Length, 0)
+    Return If(File.Exists(log), (ReadLog(log).Length - ReadLog(log).Replace(text, "").Length) \ text.Length, 0)
   End Function
 
   Private Shared Sub WaitFor(ByVal condition As Func(Of Boolean))
@@ -257,9 +257,9 @@ Public Class CiscoJobsTests
       f.SetLength(10485761)
     End Using
     Dim main As New cls_main("127.0.0.1", "cisco_test", 1, False, root, 30, 1)
-    WaitFor(Function() File.Exists(log) AndAlso File.ReadAllText(log).Contains("CCM SOAP started"))
+    WaitFor(Function() File.Exists(log) AndAlso ReadLog(log).Contains("CCM SOAP started"))
     Assert.True(File.Exists(Path.Combine(root, "CCM_SOAP.1.log.gz")))
-    Assert.Contains("Found 1 Devices for Site", File.ReadAllText(log))
+    Assert.Contains("Found 1 Devices for Site", ReadLog(log))
   End Sub
 
   <Fact>
@@ -267,7 +267,7 @@ Public Class CiscoJobsTests
     Dim log As String = Path.Combine(root, "errors.log")
     Dim logger As New cls_logging(log, 1)
     GetType(cls_logging).GetMethod("LogError", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(logger, {New Exception("outer", New Exception("never thrown")), "Proc", False})
-    WaitFor(Function() File.Exists(log) AndAlso File.ReadAllText(log).Contains("never thrown"))
-    Assert.Contains("2: Error Description: never thrown", File.ReadAllText(log))
+    WaitFor(Function() File.Exists(log) AndAlso ReadLog(log).Contains("never thrown"))
+    Assert.Contains("2: Error Description: never thrown", ReadLog(log))
   End Sub
 End Class

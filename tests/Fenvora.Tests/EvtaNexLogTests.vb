@@ -11,10 +11,10 @@ Public Class EvtaNexLogTests
 
     Private Function WaitForText(file As String, text As String) As String
         For i = 1 To 50
-            If IO.File.Exists(file) AndAlso IO.File.ReadAllText(file).Contains(text) Then Exit For
+            If IO.File.Exists(file) AndAlso ReadLog(file).Contains(text) Then Exit For
             Threading.Thread.Sleep(100)
         Next
-        Return IO.File.ReadAllText(file)
+        Return ReadLog(file)
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose

@@ -57,7 +57,7 @@ Friend Module Srv
     Friend Function LogText() As String
         Threading.Thread.Sleep(200)
         Dim f As String = gLogPath & "SAMnetSrv.log"
-        Return If(File.Exists(f), File.ReadAllText(f), "")
+        Return If(File.Exists(f), ReadLog(f), "")
     End Function
 
     ''' <summary>The first row's values joined by "|" (null as empty).</summary>

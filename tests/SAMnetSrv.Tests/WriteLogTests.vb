@@ -14,13 +14,13 @@ Public Class WriteLogTests
         For Each m As String In {"one", "two", "two", "two", "three"}
             log.AddLogMessages(m)
         Next
-        WaitFor(Function() File.Exists(logFile) AndAlso File.ReadAllText(logFile).Contains("three"))
+        WaitFor(Function() File.Exists(logFile) AndAlso ReadLog(logFile).Contains("three"))
         Assert.Equal({"one", "two", "Last LogEntry repeated 2 times", "three"}, File.ReadAllLines(logFile))
 
         File.WriteAllText(Path.Combine(dir, "SAMnetSrv.1.log.gz"), "older archive")
         log.MaxSize = 10
         log.AddLogMessages("four")
-        WaitFor(Function() File.Exists(logFile) AndAlso File.ReadAllText(logFile).Contains("four"))
+        WaitFor(Function() File.Exists(logFile) AndAlso ReadLog(logFile).Contains("four"))
         Assert.Equal({"four"}, File.ReadAllLines(logFile))
         Assert.Equal("older archive", File.ReadAllText(Path.Combine(dir, "SAMnetSrv.2.log.gz")))
         Using gz As New GZipStream(File.OpenRead(Path.Combine(dir, "SAMnetSrv.1.log.gz")), CompressionMode.Decompress), r As New StreamReader(gz)
