@@ -150,6 +150,7 @@ Public Class clsInnovaphone
                     Log.LogMsg("Kein Innovaphone-Standort in der EVTANEX-Datenbank gefunden")
                 End If
             End If
+            RecStandorte.Close()
 
         Catch ex As Exception
             Log.LogError(ex, "ClsInnovaphone::INIT", True)
@@ -582,7 +583,7 @@ Public Class clsInnovaphone
                 'Durch die upzudatenden Nummern durchlaufen
                 While Nummern.EOF = False
                     nummer = Nummern.Fields("orgnum").Value
-                    nname = Nummern.Fields("orgnam").Value
+                    nname = not_null(Nummern.Fields("orgnam").Value, "")
                     'Nummern upzudaten
                     If makeCPNDNebenstelle(nummer, nname, innova_soap) Then
                         success = success + 1

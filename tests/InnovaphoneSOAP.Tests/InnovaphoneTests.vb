@@ -126,6 +126,17 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
+    Public Sub I2_UploadGoesOnPastAnExtensionWithoutName()
+        StartPbx(U("1", "Old", "old", "101"))
+        AddSite(1)
+        AddExt("100", Nothing, True, True)
+        AddExt("101", "Room 101 Smith", True, True)
+        StartInnoWithCPND(1)
+        inno.makeCPND()
+        Assert.Equal("Room 101 Smith", PbxUser("101")(1))
+    End Sub
+
+    <Fact>
     Public Sub I3_CheckInAndOutSetFiltersAndWriteStatus()
         StartPbx(U("1", "Room 101", "room101", "101"), U("2", "Room 102", "room102", "102"))
         AddSite(1)
