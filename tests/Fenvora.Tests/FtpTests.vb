@@ -90,6 +90,29 @@ Public Class FtpTests
         File.Delete(local) : File.Delete(local & ".down")
     End Sub
 
+    ' A listing or download that the server refuses (550, no such file) ends at once with its error
+    ' and leaves the local file as it was; a granted one (pyftpdlib answers 125 or 150) raises none.
+    <Fact>
+    Public Sub RefusedListingOrDownloadEndsAtOnce()
+        File.WriteAllText(Path.Combine(srv.Root, "here.csv"), "x")
+        Dim local = Path.Combine(srv.Root, "..", Guid.NewGuid().ToString("N") & ".txt")
+        File.WriteAllText(local, "kept")
+        Dim errors As New List(Of Integer)
+        Dim ftp As New cFTP("127.0.0.1", FtpServerFixture.Port)
+        AddHandler ftp.ErrorOccured, Sub(code, msg) errors.Add(code)
+        Assert.True(ftp.Connect("samnet", "secret"))
+        Assert.Contains("here.csv", ftp.FileDet("here.csv"))
+        Assert.Empty(errors)
+        Assert.True(Task.Run(Sub() Assert.Equal("", ftp.DirList("nosuch"))).Wait(10000))
+        Assert.True(Task.Run(Sub() Assert.Equal("", ftp.FileDet("nosuch.csv"))).Wait(10000))
+        Assert.True(Task.Run(Sub() Assert.Null(ftp.FtpGetFile("nosuch.csv", local, 0))).Wait(10000))
+        Assert.Equal("kept", File.ReadAllText(local))
+        Assert.Equal({CInt(cFTP.EC.DirListFailed), CInt(cFTP.EC.ServerDeniedDirList), CInt(cFTP.EC.FTPGetFileFailed)}, errors)
+        Assert.Contains("here.csv", ftp.DirList())
+        ftp.Close()
+        File.Delete(local)
+    End Sub
+
     <Fact>
     Public Sub WrongPasswordIsReported()
         Dim errors As New List(Of Integer)
@@ -101,9 +124,11 @@ Public Class FtpTests
         Assert.False(New cFTP("127.0.0.1", 1).Connect("samnet", "secret"))
     End Sub
 
-    ' A server whose passive port cannot be reached (nothing listens on port 1), then one that
-    ' refuses PASV: each listing fails before LIST is sent (a server waits for the data connection
-    ' before it answers LIST), and no reply is awaited after the refusal.
+    ' A server that greets and welcomes the login in two lines sent at once (as pyftpdlib does for a
+    ' banner or login message over 75 characters), whose passive port cannot be reached (nothing
+    ' listens on port 1), then that refuses PASV: each listing fails before LIST is sent (a server
+    ' waits for the data connection before it answers LIST), and no reply is awaited after the
+    ' greeting or the refusal.
     <Fact>
     Public Sub RefusedDataConnectionFailsTheListing()
         Dim listener As New TcpListener(Net.IPAddress.Loopback, 0)
@@ -111,12 +136,12 @@ Public Class FtpTests
         Dim seen As New List(Of String)
         Dim server = Task.Run(Sub()
                                   Using c = listener.AcceptTcpClient(), r As New StreamReader(c.GetStream()), w As New StreamWriter(c.GetStream()) With {.AutoFlush = True}
-                                      w.Write("220 ready" & vbCrLf)
+                                      w.Write("220-SAMnet test server" & vbCrLf & "220 ready" & vbCrLf)
                                       Dim line = r.ReadLine()
                                       While line IsNot Nothing
                                           seen.Add(line)
                                           If line.StartsWith("USER") Then w.Write("331 password" & vbCrLf)
-                                          If line.StartsWith("PASS") Then w.Write("230 logged in" & vbCrLf)
+                                          If line.StartsWith("PASS") Then w.Write("230-Welcome" & vbCrLf & "230 logged in" & vbCrLf)
                                           If line = "PASV" Then w.Write(If(seen.FindAll(Function(l) l = "PASV").Count = 1, "227 Entering Passive Mode (127,0,0,1,0,1).", "550 Permission denied.") & vbCrLf)
                                           If line = "QUIT" Then w.Write("221 bye" & vbCrLf)
                                           line = r.ReadLine()
@@ -124,7 +149,8 @@ Public Class FtpTests
                                   End Using
                               End Sub)
         Dim errors As New List(Of Integer)
-        Dim ftp As New cFTP("127.0.0.1", CType(listener.LocalEndpoint, Net.IPEndPoint).Port)
+        Dim ftp As cFTP = Nothing
+        Assert.True(Task.Run(Sub() ftp = New cFTP("127.0.0.1", CType(listener.LocalEndpoint, Net.IPEndPoint).Port)).Wait(10000))
         AddHandler ftp.ErrorOccured, Sub(code, msg) errors.Add(code)
         Assert.True(ftp.Connect("samnet", "secret"))
         Assert.True(Task.Run(Sub() Assert.Equal("", ftp.DirList())).Wait(10000))

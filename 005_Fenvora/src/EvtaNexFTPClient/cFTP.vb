@@ -181,7 +181,7 @@ Public Class cFTP
             If strResp.Substring(0, 4) <> "220 " Then
                 If strResp.Substring(0, 3) <> "220" Then
                     RaiseEvent ErrorOccured(EC.ServerImproper, "Serever replied improperly during connection!")
-                Else
+                ElseIf strResp.IndexOf(vbLf & "220 ") < 0 Then ' the greeting's last line is still to come
                     MyClass.GetResponse()
                 End If
             End If
@@ -271,7 +271,7 @@ Public Class cFTP
             mNetStream.Write(mBytes, 0, mBytes.Length)
 
             strCmd = MyClass.GetResponse()
-            If strCmd.Substring(0, 4) <> "230 " Then
+            If strCmd.Substring(0, 3) <> "230" Then ' also "230-", the first line of a longer welcome
                 RaiseEvent ErrorOccured(EC.ServerRejectedPass, _
                         "Incorrect password! " + _
                         "Server rejected password...")
@@ -310,6 +310,7 @@ Public Class cFTP
             mNetStream.Write(mBytes, 0, mBytes.Length)
 
             strCommand = MyClass.GetResponse()
+            If Not strCommand.StartsWith("1") Then mTCPData.Close() : Throw New IOException(strCommand) ' refused: no data comes
             mmMemStream = MyClass.GetInfo(intPort) ' get information
             MyClass.GetTransferReply(strCommand)
 
@@ -438,7 +439,7 @@ Public Class cFTP
 
         Try
             Dim BytesRecd As Long
-            ReDim mBytes(FileLen(strFN))
+            ReDim mBytes(FileLen(strFN) - 1) ' as many bytes as the file holds: no zero byte is sent after them
             Dim fsRead As FileStream
             fsRead = System.IO.File.OpenRead(strFN)
             intBytesRec = fsRead.Read(mBytes, 0, FileLen(strFN))
@@ -540,6 +541,7 @@ Public Class cFTP
             Dim intPort As Integer = cmdPasv2Port()
             strResp = "RETR " + strFile
             strResp = FtpCommand(strResp)
+            If Not strResp.StartsWith("1") Then mTCPData.Close() : Throw New IOException(strResp) ' refused: no data comes
 
             mMemstream = OtherPortGet(intPort, intSize)
             Dim ibiteArray As Byte()
@@ -613,15 +615,17 @@ Public Class cFTP
             mBytes = ASCIIEncoding.ASCII.GetBytes(strCommand)
             mNetStream.Write(mBytes, 0, mBytes.Length)
 
+            strCommand = MyClass.GetResponse()
+            If Not strCommand.StartsWith("1") Then ' 125 or 150 grants the listing; else no data comes
+                RaiseEvent ErrorOccured(EC.ServerDeniedDirList, "Server denied DirListCommand!")
+                mTCPData.Close()
+                Return String.Empty
+            End If
             mmMemStream = MyClass.GetInfo(intPort) ' get information
 
             Dim strDir As String
             strDir = ASCIIEncoding.ASCII.GetString(mmMemStream.ToArray(), 0, _
                                                     mmMemStream.Length)
-            strCommand = MyClass.GetResponse()
-            If strCommand.Substring(0, 4) <> "150 " Then
-                RaiseEvent ErrorOccured(EC.ServerDeniedDirList, "Server denied DirListCommand!")
-            End If
             MyClass.GetTransferReply(strCommand)
             Return strDir
         Catch ex As Exception
