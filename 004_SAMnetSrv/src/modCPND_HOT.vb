@@ -186,7 +186,7 @@ exit_function:
                     ' Rows flagged cpndnup keep their name and status, but the update is still
                     ' logged.
                     If dt.Rows(orgRowCount)("cpndnup") = False Then
-                        dt.Rows(orgRowCount)("OrgNam") = strExtNam
+                        dt.Rows(orgRowCount)("OrgNam") = Left(strExtNam, dt.Columns("orgnam").MaxLength)
                         dt.Rows(orgRowCount)("orgupdate") = Now
                         dt.Rows(orgRowCount)("usrnam") = varModifiedBy
                         dt.Rows(orgRowCount)("cpndstatus") = Left(varModifiedDescription, dt.Columns("cpndstatus").MaxLength)

@@ -305,9 +305,9 @@ Module Mod_glob
             RegKey.Close()
             If NetPath = String.Empty Then
                 'NO NET !
-                NetPath = "C:\WINDOWS\Microsoft.NET\Framework\v2.0.50727"
+                NetPath = "C:\WINDOWS\Microsoft.NET\Framework\v4.0.30319"
             Else
-                NetPath = NetPath & "v2.0.50727"
+                NetPath = NetPath & "v4.0.30319"
             End If
 
             If Not doRegister Then

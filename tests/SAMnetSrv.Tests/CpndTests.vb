@@ -21,6 +21,16 @@ Public Class CpndTests
         Assert.Equal(1, Sql("SELECT count(*) FROM org00 WHERE orgnam = 'Elsewhere'"))
     End Sub
 
+    ' A name longer than orgnam is cut to it when the extension is renamed, as when it was created.
+    <Fact>
+    Public Sub ExistingExtensionIsRenamedWithALongNameCutToItsColumn()
+        Globals()
+        Dim name As String = New String("n"c, 60)
+        Assert.True(modCPND_HOT.CPND_SetExtension("101", name, 7, Customer()))
+        Assert.True(modCPND_HOT.CPND_SetExtension("101", "x" & name, 7, Customer()))
+        Assert.Equal("x" & name.Substring(0, 49), Sql("SELECT orgnam FROM org00"))
+    End Sub
+
     <Theory>
     <InlineData("0", "True|1234.50")>
     <InlineData("1", "False|")>
