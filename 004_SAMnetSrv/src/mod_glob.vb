@@ -320,6 +320,8 @@ Module Mod_glob
             Process.Start(RegSvr32ProcessInfo)
         Catch ex As System.Exception
             LogError(ex, "RegisterService", True)
+            ' Main exits next: this gives the logger's timer the time to write the error.
+            System.Threading.Thread.Sleep(200)
         End Try
     End Sub
     Public Function CheckSlash(ByVal Stream As String) As String

@@ -96,6 +96,16 @@ Public Class StartTests
         End Try
     End Sub
 
+    ' S6: here InstallUtil cannot be found, and the exe ends right after; its error is in the log.
+    <Fact>
+    Public Sub RegisterWithoutInstallUtilLogsTheError()
+        Registry.SetValue(Key & "Logging", "_LogPathOverride", Path.Combine(Dir, "svc") & "/")
+        Registry.LocalMachine.OpenSubKey("SOFTWARE\EvtaNex\SAMnetSrv\Logging").Flush()
+        Dim p As Process = Process.Start(New ProcessStartInfo("mono", Path.Combine(Root, "004_SAMnetSrv/src/bin/Debug/net48/SAMnetSrv.exe") & " /service") With {.UseShellExecute = False})
+        Assert.True(p.WaitForExit(60000))
+        Assert.Contains("Procedure: RegisterService", File.ReadAllText(Path.Combine(Dir, "svc", "SAMnetSrv.log")))
+    End Sub
+
     ''' <summary>A Cisco site whose call manager (see CallManager) reports extension 101.</summary>
     Private Function CiscoSite() As Integer
         Dim cisco As Integer = OrgSite("cisco")
