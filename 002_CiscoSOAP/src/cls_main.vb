@@ -420,7 +420,7 @@ NextExtension:
                                 If Device.ContainsExtension(Rst_Checkin.Fields("orgnum").Value, UpdateStemaphoer) Then
                                     ' A true statreq means unlock. Both default CSS names are
                                     ' passed, and change_CCMDevice decides which one applies.
-                                    enabled = CBool(Rst_Checkin.Fields("statreq").Value)
+                                    enabled = CBool(not_null(Rst_Checkin.Fields("statreq").Value, 0))
                                     Log.LogMsg("Starting Checkin/Checkout of Extension " & Rst_Checkin.Fields("orgnum").Value)
 
                                     If m_site(i).DeviceList.change_CCMDevice(Device, Rst_Checkin.Fields("orgnum").Value, UpdateStemaphoer, CiscoDeviceList.EnumUpdateType.adTypeCheckInOut, m_site(i).DefaultCheckinCSS, m_site(i).DefaultCheckOutCSS, enabled) Then
@@ -435,9 +435,9 @@ NextExtension:
                                             Rst_Checkin.Fields("statmsg").Value = "Locked"
                                         End If
 
-                                        ' Once statakt equals statreq, the row no longer matches
-                                        ' get_CheckinCheckoutList.
-                                        Rst_Checkin.Fields("statakt").Value = Rst_Checkin.Fields("statreq").Value
+                                        ' Once statakt equals statreq (a null statreq counts as 0),
+                                        ' the row no longer matches get_CheckinCheckoutList.
+                                        Rst_Checkin.Fields("statakt").Value = enabled
                                     Else
                                         Log.LogMsg("Checkin/Checkout failed of Extension " & Rst_Checkin.Fields("orgnum").Value)
                                         ' Without isHotLiz, selection requires statmsg to start

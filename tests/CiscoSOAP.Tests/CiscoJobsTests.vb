@@ -229,6 +229,17 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
+  Public Sub C5_HotelRowWithNullStatus_IsLockedOnceAndLaterSitesStillRun()
+    Sql("update org00 set statreq = null, statakt = null, hotel = @p0 where orgnum = '101'", True)
+    Dim main As cls_main = Start()
+    main.doCheckInCheckout(True)
+    main.doCheckInCheckout(True)
+    Assert.Equal("101 Mr Guest|Mr Guest||A_Out_Row|en|2", State("SEP0000000000A1", "101"))
+    Assert.Equal("201 Dr Guest|201 Dr Guest|Dr Guest|B_Locked|de|1", State("SEP0000000000B1", "201"))
+    Assert.Equal(False, Sql("select statakt from org00 where orgnum = '101'"))
+  End Sub
+
+  <Fact>
   Public Sub C5_UnknownExtension_IsSkippedAfterThreeMissesUntilRefresh()
     Dim main As cls_main = Start()
     For i As Integer = 1 To 4
