@@ -248,9 +248,9 @@ Module mod_glob
             isActive = IIf(Right(temp, 1) = "1", True, False)
             CPNDcfgListFound = CPNDcfgListFound & Group & "|"
             ' CPNDcfgList holds the groups already handled, joined by "|". The value "1" counts
-            ' every group as handled. A group counts as handled when its name occurs anywhere in
-            ' the list text.
-            If Not (CPNDcfgList = "1" Or InStr(CPNDcfgList, Group) > 0) Then
+            ' every group as handled. A group counts as handled when its whole name stands
+            ' between "|" in the list text.
+            If Not (CPNDcfgList = "1" Or InStr("|" & CPNDcfgList & "|", "|" & Group & "|") > 0) Then
                'ok gefunden eine Cfg Nummer die noch nicht drin war
                isTreffer = True
                CPNDcfgList = CPNDcfgListFound

@@ -199,6 +199,17 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
+  Public Sub C4_ManualGroupWhoseNameIsPartOfAnotherStillDownloads()
+    Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'CPNDUpdateRichtung', '0')")
+    Dim main As cls_main = Start()
+    Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'DataExchangeCPNDTimerG12', @p0)", Now.AddSeconds(-1).ToString("yyyyMMddHHmmss") & "|1")
+    Group("G1")
+    main.makeCPND()
+    main.makeCPND()
+    Assert.Equal(6, seen.Count)
+  End Sub
+
+  <Fact>
   Public Sub C4_ManualUpload_RenamesTheLinesMarksTheRowAndSkipsUnchangedRows()
     Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'CPNDUpdateRichtung', '1'), ('System', 'RecCPNDAenderung', '1')")
     Dim main As cls_main = Start()
