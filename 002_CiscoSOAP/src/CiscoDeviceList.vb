@@ -283,8 +283,9 @@ Friend Class CiscoDeviceList
           device = devices.Item(DeviceName)
           device.ipAddress = ip
           ' Device is a structure, so the Hashtable holds a boxed copy. The updated IP only
-          ' sticks because the copy is written back here.
-          devices.Item(DeviceName) = device
+          ' sticks because the copy is written back here. A device the list does not hold (no
+          ' lines) is not added.
+          If devices.ContainsKey(DeviceName) Then devices.Item(DeviceName) = device
           Return True
         End If
 
@@ -317,8 +318,8 @@ Friend Class CiscoDeviceList
           device = devices.Item(devicename)
           device.ipAddress = ipAddress
           ' Device is a structure, so the change to the local copy must be stored back under the
-          ' device name to be cached.
-          devices.Item(devicename) = device
+          ' device name to be cached. A device the list does not hold (no lines) is not added.
+          If devices.ContainsKey(devicename) Then devices.Item(devicename) = device
           Return True
         End If
 

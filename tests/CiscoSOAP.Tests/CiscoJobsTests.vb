@@ -188,6 +188,18 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
+  Public Sub C3_LookUpsOfAPhoneWithoutLines_LeaveTheDownloadWhole()
+    Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'CPNDUpdateRichtung', '0')")
+    Dim main As cls_main = Start()
+    CallManager("A1", "insert into device (pkid, name, ipaddress) values ('{A3}', 'SEP0000000000A3', '127.0.1.4')")
+    Assert.Equal(sites("127.0.0.21"), main.getSttOrgIdByIp("127.0.1.4"))
+    Assert.Equal("127.0.1.4", main.getIPbyMac("SEP0000000000A3"))
+    Group("G1")
+    main.makeCPND()
+    Assert.Equal(3, seen.Count)
+  End Sub
+
+  <Fact>
   Public Sub C4_ManualDownload_RaisesEachDirectoryNumberOnceWithDisplayElseLabel()
     Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'CPNDUpdateRichtung', '0')")
     Dim main As cls_main = Start()
