@@ -675,16 +675,18 @@ NextExtension:
                         Dim Device As CiscoDeviceList.Device
                         Dim UpdateStemaphoer As Integer
                         Dim split() As String
+                        Dim changed As Boolean = True
                         split = site.DeviceList.item(orgnumId).Split("|")
                         'go through all devices having this extension and update it
                         For Each device_name As String In split
                             Device = site.DeviceList.getDevice(device_name)
                             If (Device.ContainsExtension(orgnumId, UpdateStemaphoer)) Then
-                                site.DeviceList.change_CCMDevice(Device, orgnumId, UpdateStemaphoer, CiscoDeviceList.EnumUpdateType.adTypeCPND)
+                                If Not site.DeviceList.change_CCMDevice(Device, orgnumId, UpdateStemaphoer, CiscoDeviceList.EnumUpdateType.adTypeCPND) Then changed = False
                             End If
                         Next
-                        ' Returns True once the site is found, whatever change_CCMDevice reported.
-                        Return True
+                        ' Once the site is found, returns False only when the change of one of its
+                        ' devices failed.
+                        Return changed
                     End If
                 Next
                 Return False

@@ -285,6 +285,13 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
+  Public Sub C6_UpdateDevice_ReportsAPushThatFailed()
+    Dim main As cls_main = Start()
+    CallManager("B1", "delete from device where name = 'SEP0000000000B1'")
+    Assert.False(main.updateDevice(ids("201")))
+  End Sub
+
+  <Fact>
   Public Sub C7_Log_IsWrittenAndRotatedPastItsSize()
     Dim log As String = Path.Combine(root, "CCM_SOAP.log")
     Using f As FileStream = File.Create(log)
