@@ -15,7 +15,6 @@ Public Class clsInnovaphoneSoap
     ''' Holds a single double-quote character, used to quote the cn attribute value.
     ''' </summary>
     Private Const Semi As String = """"
-    Private Const Leer As String = " "
     Public Sub New(ByVal InnovaphoneIP As String, ByVal Innovaphone_AdminUser As String, ByVal Innovaphone_Passwd As String, ByVal isDebug As Boolean)
         ' Defaults to application "evtanex" and allows name changes.
         Me.New(InnovaphoneIP, Innovaphone_AdminUser, Innovaphone_Passwd, isDebug, "evtanex", False)
@@ -81,9 +80,7 @@ Public Class clsInnovaphoneSoap
     'Downloads the Extensions of the PBX to Innova_Nbst(x)
     Friend Function Innovaphone_CPNDDOWNLOAD(ByRef Innova_Nbst() As INNO_NEBENSTELLE, ByVal CODEPrefix As String) As Boolean
         Dim GUID_FIRST As Boolean = False ' erster GUID der abgerufenen Serie von Benutzern
-        Dim Install_Model As String = ""
         Dim newINNO_NEBENSTELLE As INNO_NEBENSTELLE
-        Dim hash As New Hashtable()
         Dim ar As New ArrayList
         Dim ProcessStep As String = String.Empty
         Dim pbx As Innovaphone_SOAP.Innovaphone1.pbx = Nothing
@@ -433,7 +430,7 @@ Public Class clsInnovaphoneSoap
 
 
             ProcessStep = "initalize user"
-            Dim hgurg As Integer = pbx.UserInitialize(session_h, m_Innovaphone_AdminUser, False)
+            pbx.UserInitialize(session_h, m_Innovaphone_AdminUser, False)
             Return pbx
         Catch ex As Exception
             Log.LogError(ex, "Create_PBX_connection Step:" & ProcessStep, True)
