@@ -291,9 +291,9 @@ Public Class cls_main
                         Case 1 ' Upload von Jalnelia zum CUCM
                             Dim Rst_Extension As ADODB.Recordset
                             Dim Device As CiscoDeviceList.Device
-                            Dim UpdateStemaphoer As Integer
+                            Dim extIndex As Integer
                             Dim ChangeSuccess As Boolean
-                            Dim split() As String
+                            Dim deviceNames() As String
 
                             currentStep = "CPND Upload - Get Extension-List"
                             Rst_Extension = get_CPNDList(m_site(i), CheckManuellUpdate)
@@ -310,8 +310,8 @@ Public Class cls_main
                                     ' DeviceList.item returns the device names joined by "|". An
                                     ' empty string splits into a single empty element, which is
                                     ' what the check below catches.
-                                    split = m_site(i).DeviceList.item(CStr(Rst_Extension.Fields("orgnum").Value)).Split("|")
-                                    If (split(0).Equals(String.Empty)) Then
+                                    deviceNames = m_site(i).DeviceList.item(CStr(Rst_Extension.Fields("orgnum").Value)).Split("|")
+                                    If (deviceNames(0).Equals(String.Empty)) Then
                                         Log.LogMsg("Unable to make CPND-Upload for Extension: " & Rst_Extension.Fields("orgnum").Value & " - Extension not present in DeviceList")
                                         ' The row is not updated, so it stays selected for the
                                         ' next run.
@@ -320,16 +320,16 @@ Public Class cls_main
 
                                     ' go through all devices and update the entry
                                     currentStep = "go through all devices and update the entry"
-                                    For Each device_name As String In split
+                                    For Each device_name As String In deviceNames
                                         Device = m_site(i).DeviceList.getDevice(device_name)
-                                        If Device.ContainsExtension(Rst_Extension.Fields("orgnum").Value, UpdateStemaphoer) Then
+                                        If Device.ContainsExtension(Rst_Extension.Fields("orgnum").Value, extIndex) Then
                                             Log.LogMsg("Start CPND Upload for Extension " & Rst_Extension.Fields("orgnum").Value & " on Device " & device_name)
 
                                             'update device ...
                                             currentStep = "Update Device"
                                             ' One successful device is enough to mark the row as
                                             ' done.
-                                            If (m_site(i).DeviceList.change_CCMDevice(Device, Rst_Extension.Fields("orgnum").Value, UpdateStemaphoer, CiscoDeviceList.EnumUpdateType.adTypeCPND)) Then
+                                            If (m_site(i).DeviceList.change_CCMDevice(Device, Rst_Extension.Fields("orgnum").Value, extIndex, CiscoDeviceList.EnumUpdateType.adTypeCPND)) Then
                                                 ChangeSuccess = True
                                             End If
                                         End If
@@ -379,8 +379,8 @@ NextExtension:
             Dim Device As CiscoDeviceList.Device
             Dim enabled As Boolean
             Dim Rst_Checkin As ADODB.Recordset
-            Dim UpdateStemaphoer As Integer
-            Dim split() As String
+            Dim extIndex As Integer
+            Dim deviceNames() As String
             Dim orgnum As String
             Dim SkipMe As Boolean
             For i As Integer = 0 To m_site.Length - 1
@@ -405,8 +405,8 @@ NextExtension:
 
                         If SkipMe = False Then
 
-                            split = m_site(i).DeviceList.item(orgnum).Split("|")
-                            If (split(0).Equals(String.Empty)) Then
+                            deviceNames = m_site(i).DeviceList.item(orgnum).Split("|")
+                            If (deviceNames(0).Equals(String.Empty)) Then
                                 ' For an unknown key the Hashtable item is Nothing, and Nothing +
                                 ' 1 stores 1.
                                 m_site(i).CheckinCheckoutIgnoreList.Item(orgnum) += 1
@@ -415,15 +415,15 @@ NextExtension:
                             End If
 
                             ' go through all devices and update the entry
-                            For Each device_name As String In split
+                            For Each device_name As String In deviceNames
                                 Device = m_site(i).DeviceList.getDevice(device_name)
-                                If Device.ContainsExtension(Rst_Checkin.Fields("orgnum").Value, UpdateStemaphoer) Then
+                                If Device.ContainsExtension(Rst_Checkin.Fields("orgnum").Value, extIndex) Then
                                     ' A true statreq means unlock. Both default CSS names are
                                     ' passed, and change_CCMDevice decides which one applies.
                                     enabled = CBool(not_null(Rst_Checkin.Fields("statreq").Value, 0))
                                     Log.LogMsg("Starting Checkin/Checkout of Extension " & Rst_Checkin.Fields("orgnum").Value)
 
-                                    If m_site(i).DeviceList.change_CCMDevice(Device, Rst_Checkin.Fields("orgnum").Value, UpdateStemaphoer, CiscoDeviceList.EnumUpdateType.adTypeCheckInOut, m_site(i).DefaultCheckinCSS, m_site(i).DefaultCheckOutCSS, enabled) Then
+                                    If m_site(i).DeviceList.change_CCMDevice(Device, Rst_Checkin.Fields("orgnum").Value, extIndex, CiscoDeviceList.EnumUpdateType.adTypeCheckInOut, m_site(i).DefaultCheckinCSS, m_site(i).DefaultCheckOutCSS, enabled) Then
                                         Log.LogMsg("Checkin/Checkout successfully of Extension " & Rst_Checkin.Fields("orgnum").Value)
                                         ' Kept in the same format as the CPND upload, so this row
                                         ' is not treated as changed there.
@@ -673,15 +673,15 @@ NextExtension:
                         If gisDebug Then Log.LogMsg("Hole Devices für Nebenstelle " & orgnumId & " Standort:" & orgSiteId)
 
                         Dim Device As CiscoDeviceList.Device
-                        Dim UpdateStemaphoer As Integer
-                        Dim split() As String
+                        Dim extIndex As Integer
+                        Dim deviceNames() As String
                         Dim changed As Boolean = True
-                        split = site.DeviceList.item(orgnumId).Split("|")
+                        deviceNames = site.DeviceList.item(orgnumId).Split("|")
                         'go through all devices having this extension and update it
-                        For Each device_name As String In split
+                        For Each device_name As String In deviceNames
                             Device = site.DeviceList.getDevice(device_name)
-                            If (Device.ContainsExtension(orgnumId, UpdateStemaphoer)) Then
-                                If Not site.DeviceList.change_CCMDevice(Device, orgnumId, UpdateStemaphoer, CiscoDeviceList.EnumUpdateType.adTypeCPND) Then changed = False
+                            If (Device.ContainsExtension(orgnumId, extIndex)) Then
+                                If Not site.DeviceList.change_CCMDevice(Device, orgnumId, extIndex, CiscoDeviceList.EnumUpdateType.adTypeCPND) Then changed = False
                             End If
                         Next
                         ' Once the site is found, returns False only when the change of one of its
