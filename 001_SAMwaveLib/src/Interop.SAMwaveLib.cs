@@ -90,11 +90,11 @@ namespace SAMwaveLib
         /// COM calls this on playback completion with the device id. With no handler attached the
         /// event is ignored.
         /// </summary>
-        public void playDone(int a)
+        public void playDone(int devID)
         {
             if (this.m_playDoneDelegate != null)
             {
-                this.m_playDoneDelegate(a);
+                this.m_playDoneDelegate(devID);
             }
         }
 
@@ -146,17 +146,17 @@ namespace SAMwaveLib
                 {
                     this.Init();
                 }
-                _IWaveCtrlEvents_SinkHelper a = new _IWaveCtrlEvents_SinkHelper();
+                _IWaveCtrlEvents_SinkHelper helper = new _IWaveCtrlEvents_SinkHelper();
                 int pdwCookie = 0;
                 // Advise happens before the handler is attached, so an event fired in between
                 // reaches a sink whose delegate is still null; the null check in playDone drops
                 // it.
-                this.m_ConnectionPoint.Advise(a, out pdwCookie);
-                a.m_dwCookie = pdwCookie;
+                this.m_ConnectionPoint.Advise(helper, out pdwCookie);
+                helper.m_dwCookie = pdwCookie;
                 // Combining into a null delegate gives just the handler, so each sink holds
                 // exactly one handler and the Equals test in remove can match it.
-                a.m_playDoneDelegate = (_IWaveCtrlEvents_playDoneEventHandler) Delegate.Combine(a.m_playDoneDelegate, handler);
-                this.m_aEventSinkHelpers.Add(a);
+                helper.m_playDoneDelegate = (_IWaveCtrlEvents_playDoneEventHandler) Delegate.Combine(helper.m_playDoneDelegate, handler);
+                this.m_aEventSinkHelpers.Add(helper);
             }
             finally
             {
