@@ -1,7 +1,6 @@
 Imports ADODB
 
 Public Class cls_main
-    Private Const Leer = " "
     Private Const Password_Default As String = "YOUR_DB_PASSWORD"
 
     ''' <summary>
