@@ -131,7 +131,7 @@ namespace SAMwaveLib
             // must change with it or FindConnectionPoint will not find the event interface.
             Guid gUID = new Guid(new byte[] { 0x76, 0xf3, 0x95, 0xb1, 0xaf, 0x9e, 0xfc, 0x44, 0x87, 0xe0, 0xe2, 0x0b, 0x8c, 0xae, 0xae, 0xb9 });
             this.m_ConnectionPointContainer.FindConnectionPoint(ref gUID, out ppCP);
-            this.m_ConnectionPoint = (IConnectionPoint) ppCP;
+            this.m_ConnectionPoint = ppCP;
             this.m_aEventSinkHelpers = new ArrayList();
         }
 
