@@ -14,7 +14,7 @@ Public Class clsInnovaphoneSoap
     ''' <summary>
     ''' Holds a single double-quote character, used to quote the cn attribute value.
     ''' </summary>
-    Private Const Semi As String = """"
+    Private Const DoubleQuote As String = """"
     Public Sub New(ByVal InnovaphoneIP As String, ByVal Innovaphone_AdminUser As String, ByVal Innovaphone_Passwd As String, ByVal isDebug As Boolean)
         ' Defaults to application "evtanex" and allows name changes.
         Me.New(InnovaphoneIP, Innovaphone_AdminUser, Innovaphone_Passwd, isDebug, "evtanex", False)
@@ -81,14 +81,14 @@ Public Class clsInnovaphoneSoap
     Friend Function Innovaphone_CPNDDOWNLOAD(ByRef Innova_Nbst() As INNO_NEBENSTELLE, ByVal CODEPrefix As String) As Boolean
         Dim GUID_FIRST As Boolean = False ' erster GUID der abgerufenen Serie von Benutzern
         Dim newINNO_NEBENSTELLE As INNO_NEBENSTELLE
-        Dim ar As New ArrayList
+        Dim extensions As New ArrayList
         Dim ProcessStep As String = String.Empty
         Dim pbx As Innovaphone_SOAP.Innovaphone1.pbx = Nothing
         Dim session_h As Integer
         Try
             Dim pbxUserInfo() As Innovaphone1.UserInfo
-            Dim bsuccess As Boolean
-            Dim filter2 As String = "User"
+            Dim nonblock As Boolean
+            Dim userFilter As String = "User"
 
             'Hashtable aufbauen um doppelte Nummern auszuschließen
             Dim hashExistingGUIDs As New Hashtable()
@@ -107,7 +107,7 @@ Public Class clsInnovaphoneSoap
                 Log.LogMsg("Begin CPND Download")
             End If
             ' Users come in pages of 100; an empty start cn begins at the first user.
-            pbxUserInfo = pbx.FindUser(filter2, "", "", "", 100, bsuccess)
+            pbxUserInfo = pbx.FindUser(userFilter, "", "", "", 100, nonblock)
             If m_isdebug Then
                 Log.LogMsg(String.Format("Got {0} UserInfo-Objects", pbxUserInfo.Length))
             End If
@@ -147,7 +147,7 @@ Public Class clsInnovaphoneSoap
                         End Try
                         If isValidType Then
                             ProcessStep = "Retrieve Info"
-                            ' INNO_NEBENSTELLE is a structure, so ar.Add stores a boxed copy and
+                            ' INNO_NEBENSTELLE is a structure, so extensions.Add stores a boxed copy and
                             ' reusing newINNO_NEBENSTELLE for the next row does not change earlier
                             ' entries.
                             With newINNO_NEBENSTELLE
@@ -163,7 +163,7 @@ Public Class clsInnovaphoneSoap
                                         Log.LogMsg(String.Format("Found CodePrefix {0} in Extension {1}:'{2}' - ignoring", CODEPrefix, .Number, .Name))
                                         Continue For
                                     End If
-                                    ar.Add(newINNO_NEBENSTELLE)
+                                    extensions.Add(newINNO_NEBENSTELLE)
                                 End If
                             End With
                         End If
@@ -194,7 +194,7 @@ Public Class clsInnovaphoneSoap
                     ' added twice.
                     lastEntry = pbxUserInfo(pbxUserInfo.GetUpperBound(0)).cn
                     firstEntry = pbxUserInfo(0).cn
-                    pbxUserInfo = pbx.FindUser(filter2, lastEntry, "", "", 100, bsuccess)
+                    pbxUserInfo = pbx.FindUser(userFilter, lastEntry, "", "", 100, nonblock)
                     ' An empty page has no users after the last one read: paging ends there too.
                     If pbxUserInfo.Length = 0 Then Exit Do
                     If m_isdebug Then
@@ -220,14 +220,14 @@ Public Class clsInnovaphoneSoap
             ProcessStep = "Generate Ret_val"
             ' A nonzero count converts to True. With no extensions, Innova_Nbst is left as passed
             ' and False is returned.
-            If ar.Count Then
+            If extensions.Count Then
                 Dim objRet As INNO_NEBENSTELLE()
                 'Rückgabearray definieren
-                ReDim objRet(ar.Count - 1)
+                ReDim objRet(extensions.Count - 1)
                 ProcessStep = "Get through UserInfoArray"
                 'Array füllen
-                For objCtr As Integer = 0 To ar.Count - 1
-                    objRet(objCtr) = ar(objCtr)
+                For objCtr As Integer = 0 To extensions.Count - 1
+                    objRet(objCtr) = extensions(objCtr)
                 Next
                 'Array zurückgeben
                 Innova_Nbst = objRet
@@ -246,7 +246,7 @@ Public Class clsInnovaphoneSoap
 
     Friend Function Innovaphone_HardWareID(ByVal sRoom_Number As String, ByVal sVirtualNumber As String, ByVal new_HardWareID As String, ByVal NewDescription As String, ByVal isCheckin As Boolean) As Boolean
         Try
-            Dim sResult As Boolean
+            Dim result As Boolean
             ' The virtual number is renamed on both check-in and check-out unless names are
             ' suppressed for this instance.
             If m_suppressnamechange = False Then
@@ -261,19 +261,19 @@ Public Class clsInnovaphoneSoap
                 Call Innovaphone_ChangeUserObject(sRoom_Number, Innovaphone_UserAttribute.HardWareID, "")
                 ' The room number's hw-id is cleared first, so the device is not registered on
                 ' both numbers at once.
-                sResult = Innovaphone_ChangeUserObject(sVirtualNumber, Innovaphone_UserAttribute.HardWareID, new_HardWareID)
+                result = Innovaphone_ChangeUserObject(sVirtualNumber, Innovaphone_UserAttribute.HardWareID, new_HardWareID)
 
             Else
                 'Mawi-PKey ablegen und Casio-PKeys anmelden
                 Call Innovaphone_ChangeUserObject(sVirtualNumber, Innovaphone_UserAttribute.HardWareID, "")
                 ' Mirror of check-in: the virtual number is cleared first, then the room number
                 ' gets the device.
-                sResult = Innovaphone_ChangeUserObject(sRoom_Number, Innovaphone_UserAttribute.HardWareID, new_HardWareID)
+                result = Innovaphone_ChangeUserObject(sRoom_Number, Innovaphone_UserAttribute.HardWareID, new_HardWareID)
 
             End If
             ' Only the final hw-id assignment decides the result; failures clearing the other
             ' number are not reported.
-            Return sResult
+            Return result
         Catch ex As Exception
             Log.LogError(ex, "Innovaphone_HardWareID", True)
             Return False
@@ -317,8 +317,8 @@ Public Class clsInnovaphoneSoap
         Dim session_h As Integer
         Try
             Dim pbxUserInfo As Innovaphone_SOAP.Innovaphone1.UserInfo
-            Dim doc As XmlNode
-            Dim ln_modify_must As String
+            Dim userNode As XmlNode
+            Dim modifyXml As String
 
             pbx = Create_PBX_connection(session_h)
 
@@ -334,57 +334,57 @@ Public Class clsInnovaphoneSoap
             If Not pbxUserInfo Is Nothing Then
 
                 ProcessStep = "get xml"
-                Dim xmlSettings As New XmlDocument()
+                Dim xmlDoc As New XmlDocument()
                 ' With no resolver, external DTDs and entities in the PBX reply are not fetched
                 ' while parsing.
-                xmlSettings.XmlResolver = Nothing
-                Dim xmlID As XmlNamespaceManager
-                Dim oAfterOK As String
+                xmlDoc.XmlResolver = Nothing
+                Dim nsManager As XmlNamespaceManager
+                Dim showReply As String
 
                 ' SecurityElement.Escape turns quotes, ampersands and angle brackets in the cn
                 ' into entities, so the value cannot end the attribute early.
-                Dim ln_show As String = "<show><user cn=" & Semi & System.Security.SecurityElement.Escape(pbxUserInfo.cn) & Semi & "/></show>"
+                Dim showXml As String = "<show><user cn=" & DoubleQuote & System.Security.SecurityElement.Escape(pbxUserInfo.cn) & DoubleQuote & "/></show>"
                 'Get XML:
-                oAfterOK = pbx.Admin(ln_show)
+                showReply = pbx.Admin(showXml)
                 ' Wrapping the reply in one root with a default namespace makes it parse as a
                 ' single document and puts every unprefixed element in that namespace, which is
                 ' why the XPath below uses the "data" prefix.
-                oAfterOK = "<root xmlns=""http://www.localnamespace.org"">" & oAfterOK & "</root>"
+                showReply = "<root xmlns=""http://www.localnamespace.org"">" & showReply & "</root>"
 
-                xmlSettings.LoadXml(oAfterOK)
+                xmlDoc.LoadXml(showReply)
                 'Use of Namespace in XPath
-                xmlID = New XmlNamespaceManager(xmlSettings.NameTable)
-                xmlID.AddNamespace("data", "http://www.localnamespace.org")
+                nsManager = New XmlNamespaceManager(xmlDoc.NameTable)
+                nsManager.AddNamespace("data", "http://www.localnamespace.org")
                 'Now the XML-Document is selected. Now we have to change the Attributes:
-                doc = xmlSettings.SelectSingleNode("//data:root/data:show/data:user", xmlID)
+                userNode = xmlDoc.SelectSingleNode("//data:root/data:show/data:user", nsManager)
 
                 ProcessStep = "change attribut"
                 ' A missing attribute is created with no namespace and added, so setting a value
                 ' the user never had, such as hw-id, still works.
-                Dim docAttrNode As XmlAttribute = doc.Attributes(sAttribute)
+                Dim docAttrNode As XmlAttribute = userNode.Attributes(sAttribute)
                 If Not docAttrNode Is Nothing Then
                     docAttrNode.InnerText = sNewValue
                 Else
                     Dim docAttr As XmlNode
-                    docAttr = xmlSettings.CreateNode(XmlNodeType.Attribute, sAttribute, "")
+                    docAttr = xmlDoc.CreateNode(XmlNodeType.Attribute, sAttribute, "")
                     docAttr.Value = sNewValue
-                    doc.Attributes.SetNamedItem(docAttr)
+                    userNode.Attributes.SetNamedItem(docAttr)
                 End If
                 'The new UserObject is written now to the XML-Document:
                 ProcessStep = "send xml"
                 ' The whole user element goes back with all its other attributes, so the PBX gets
                 ' the full object with only the one attribute changed.
-                ln_modify_must = "<modify>" & doc.OuterXml & "</modify>"
+                modifyXml = "<modify>" & userNode.OuterXml & "</modify>"
                 Dim respModify As String
 
                 'Send XML:
-                respModify = pbx.Admin(ln_modify_must)
+                respModify = pbx.Admin(modifyXml)
                 ProcessStep = "end session"
                 End_PBX_connection(pbx, session_h)
 
                 ' This uses the global gisDebug flag, not the instance's m_isdebug.
                 If gisDebug Then
-                    Log.LogMsg(String.Format("ModifyXML:'{0}' Answer:'{1}'", ln_modify_must, respModify))
+                    Log.LogMsg(String.Format("ModifyXML:'{0}' Answer:'{1}'", modifyXml, respModify))
                 End If
                 ' Any "ok" anywhere in the reply, in any case, counts as success.
                 If InStr(LCase(respModify), "ok", CompareMethod.Text) > 0 Then
@@ -415,7 +415,7 @@ Public Class clsInnovaphoneSoap
         Try
             'Create Webservice:
             Dim pbx As Innovaphone_SOAP.Innovaphone1.pbx
-            Dim bsuccess As Integer
+            Dim key As Integer
             ProcessStep = "Create HTTP Connection"
             pbx = New Innovaphone_SOAP.Innovaphone1.pbx
             ' The SOAP endpoint is plain HTTP on the configured address.
@@ -426,7 +426,7 @@ Public Class clsInnovaphoneSoap
             ProcessStep = "initalize session"
             ' The session is opened under m_ModifyApplication as the application name; the handle
             ' goes back to the caller through session_h.
-            session_h = pbx.Initialize(m_Innovaphone_AdminUser, m_ModifyApplication, True, True, bsuccess)
+            session_h = pbx.Initialize(m_Innovaphone_AdminUser, m_ModifyApplication, True, True, key)
 
 
             ProcessStep = "initalize user"
@@ -439,8 +439,8 @@ Public Class clsInnovaphoneSoap
         End Try
     End Function
     Private Function getuser_by_number(ByRef pbx As Innovaphone_SOAP.Innovaphone1.pbx, ByVal number As String) As Innovaphone_SOAP.Innovaphone1.UserInfo
-        Const filter2 As String = "User"
-        Dim bsuccess As Boolean
+        Const userFilter As String = "User"
+        Dim nonblock As Boolean
         Dim returnValue As Innovaphone_SOAP.Innovaphone1.UserInfo = Nothing
         Dim foundPhoneNum As Boolean
         foundPhoneNum = False
@@ -453,7 +453,7 @@ Public Class clsInnovaphoneSoap
             Log.LogMsg("Begin search for Extension:" & number)
 
         End If
-        Dim pbxUserInfo() As Innovaphone_SOAP.Innovaphone1.UserInfo = pbx.FindUser(filter2, "", "", "", 100, bsuccess)
+        Dim pbxUserInfo() As Innovaphone_SOAP.Innovaphone1.UserInfo = pbx.FindUser(userFilter, "", "", "", 100, nonblock)
         While Not foundPhoneNum
             For ctr As Integer = pbxUserInfo.GetLowerBound(0) To pbxUserInfo.GetUpperBound(0)
                 'If check not yet performed:
@@ -485,7 +485,7 @@ Public Class clsInnovaphoneSoap
                 Dim firstEntry As String
                 lastEntry = pbxUserInfo(pbxUserInfo.GetUpperBound(0)).cn
                 firstEntry = pbxUserInfo(0).cn
-                pbxUserInfo = pbx.FindUser(filter2, lastEntry, "", "", 100, bsuccess)
+                pbxUserInfo = pbx.FindUser(userFilter, lastEntry, "", "", 100, nonblock)
                 If firstEntry = pbxUserInfo(0).cn Then
                     'we most probably reached the end, because the next record was equal to our sorting row
 
