@@ -3,7 +3,7 @@ Imports SAMwaveLib
 Imports Xunit
 
 ''' <summary>
-''' W1: playDone handlers reach the control's connection point through _IWaveCtrlEvents_EventProvider.
+''' playDone handlers reach the control's connection point through _IWaveCtrlEvents_EventProvider.
 ''' The connection point belongs to the COM control, which is not on this machine; this one only
 ''' keeps the advised sinks so the test can fire playDone on them.
 ''' </summary>
