@@ -228,27 +228,27 @@ Friend Class CiscoDeviceList
   ''' enumerated. Results are appended to the caller's list, which is not cleared.
   ''' </summary>
   Public Function getCPNDDownloadExtensions(ByRef Extensions As ArrayList) As Boolean
-    Dim tmpList As New Hashtable
+    Dim seenNumbers As New Hashtable
     Dim dev As Device
     Dim ext As Extension
-    Dim cppnd As CPNDDownloadExtension
+    Dim cpnd As CPNDDownloadExtension
 
     Try
       SyncLock lockObject
         For Each dev In devices.Values
           For Each ext In dev.extensions
-            If Not tmpList.ContainsKey(ext.directoryNumber) Then
-              tmpList.Add(ext.directoryNumber, "")
+            If Not seenNumbers.ContainsKey(ext.directoryNumber) Then
+              seenNumbers.Add(ext.directoryNumber, "")
               ' Resetting the structure clears the fields left over from the previous entry.
-              cppnd = Nothing
-              cppnd.Extnum = ext.directoryNumber
+              cpnd = Nothing
+              cpnd.Extnum = ext.directoryNumber
               ' An empty display name falls back to the line label.
-              cppnd.ExtName = ext.display
-              If cppnd.ExtName.Equals(String.Empty) Then
-                cppnd.ExtName = ext.label
+              cpnd.ExtName = ext.display
+              If cpnd.ExtName.Equals(String.Empty) Then
+                cpnd.ExtName = ext.label
               End If
-              cppnd.MandantenID = m_config.CustomerID
-              Extensions.Add(cppnd)
+              cpnd.MandantenID = m_config.CustomerID
+              Extensions.Add(cpnd)
             End If
           Next
         Next
@@ -442,8 +442,11 @@ Friend Class CiscoDeviceList
   Public Function change_CCMDevice(ByVal CCMdevice As Device, ByVal orgnum As String, ByVal ExtIndex As Integer, ByVal UpdateType As EnumUpdateType, Optional ByVal DefCheckin As String = "", Optional ByVal DefCheckout As String = "", Optional ByVal isCheckin As Boolean = False) As Boolean
     Dim rs As New ADODB.Recordset
     Dim sql As String
-    Dim returnValue As String
-    Dim strDummy As String
+    Dim css As String
+    Dim userState As String
+    Dim siteColumn As String
+    Dim orgName As String
+    Dim language As String
     Dim strLine As String
     Dim doc As New Xml.XmlDocument
     Dim req As Xml.XmlDocument
@@ -455,7 +458,7 @@ Friend Class CiscoDeviceList
 
       ' The site column name is built from SITETABLE with two digits, so SITETABLE 3 gives
       ' "ORG03".
-      strDummy = "ORG" & Me.m_config.SITETABLE.ToString("00")
+      siteColumn = "ORG" & Me.m_config.SITETABLE.ToString("00")
       If gisDebug Then Log.LogMsg("Hole getPhone-XML für Device " & CCMdevice.macAddress)
 
       req = SoapRequest.createSoapMessage_getPhone(CCMdevice.macAddress)
@@ -478,7 +481,7 @@ Friend Class CiscoDeviceList
           sql = "SELECT TOP 1 ORG00.ORGNUM,ORG00.ORGNAM, ORG00.USERSTATE, ORG00.CCMLANGUAGE, ORG00.fld_hotorigname" & vbCrLf
           sql = sql & ",org00.statreq as checkin,org00.ccmcsscheckin as csscheckin, org00.ccmcsscheckout as csscheckout" & vbCrLf
         End If
-        sql = sql & "FROM ORG00 WHERE " & strDummy & "=" & Me.m_config.STTORGID & vbCrLf
+        sql = sql & "FROM ORG00 WHERE " & siteColumn & "=" & Me.m_config.STTORGID & vbCrLf
         ' Single quotes are doubled so orgnum stays inside the SQL string literal.
         sql = sql & "AND ORGNUM = '" & Replace(orgnum, "'", "''") & "'"
 
@@ -495,25 +498,25 @@ Friend Class CiscoDeviceList
             ' back to the default passed in. HasChanged is forced, so the phone is updated and
             ' reset even when the labels are identical.
             If not_null(rs.Fields("checkin").Value, 0) <> 0 Then
-              returnValue = not_null(rs.Fields("csscheckin").Value, "")
-              If returnValue.Equals(String.Empty) Then
-                returnValue = DefCheckin
+              css = not_null(rs.Fields("csscheckin").Value, "")
+              If css.Equals(String.Empty) Then
+                css = DefCheckin
               End If
             Else
 
-              returnValue = not_null(rs.Fields("csscheckout").Value, "")
-              If returnValue.Equals(String.Empty) Then
-                returnValue = DefCheckout
+              css = not_null(rs.Fields("csscheckout").Value, "")
+              If css.Equals(String.Empty) Then
+                css = DefCheckout
               End If
             End If
 
-            devUpdate.CSS = returnValue
+            devUpdate.CSS = css
             devUpdate.HasChanged = True
           Else
             devUpdate.CSS = ""
           End If
 
-          returnValue = not_null(rs.Fields("userstate").Value, "")
+          userState = not_null(rs.Fields("userstate").Value, "")
 
 
           ' nl.Count is at least 1 here, so there is one Lines entry per line node returned by
@@ -524,7 +527,7 @@ Friend Class CiscoDeviceList
             node = nl.Item(i)
 
 
-            strDummy = String.Empty
+            orgName = String.Empty
 
             devUpdate.Lines(i).index = node.Attributes("index").InnerText
 
@@ -540,9 +543,9 @@ Friend Class CiscoDeviceList
               ' On check-out the stored original name is shown. On check-in and in CPND mode the
               ' current ORG00 name is used.
               If Not isCheckin And UpdateType = EnumUpdateType.adTypeCheckInOut Then
-                strDummy = not_null(rs.Fields("fld_hotorigname").Value, "")
+                orgName = not_null(rs.Fields("fld_hotorigname").Value, "")
               Else
-                strDummy = not_null(rs.Fields("orgnam").Value, "")
+                orgName = not_null(rs.Fields("orgnam").Value, "")
               End If
 
               If Not node("label") Is Nothing Then
@@ -551,9 +554,9 @@ Friend Class CiscoDeviceList
                 ' otherwise "Mr Smith". Trim drops the gap when userstate is empty, so " Smith"
                 ' becomes "Smith".
                 If node("label").InnerText.IndexOf(orgnum) <> -1 Then
-                  strLine = orgnum & " " & returnValue & " " & strDummy
+                  strLine = orgnum & " " & userState & " " & orgName
                 Else
-                  strLine = returnValue & " " & strDummy
+                  strLine = userState & " " & orgName
                 End If
                 devUpdate.Lines(i).hasLabel = True
               Else
@@ -564,16 +567,16 @@ Friend Class CiscoDeviceList
               devUpdate.Lines(i).Label = strLine.Trim()
 
               If node("display").InnerText.IndexOf(orgnum) <> -1 Then
-                strLine = orgnum & " " & returnValue & " " & strDummy
+                strLine = orgnum & " " & userState & " " & orgName
               Else
-                strLine = returnValue & " " & strDummy
+                strLine = userState & " " & orgName
               End If
               devUpdate.Lines(i).Display = strLine.Trim()
 
               If CCMdevice.extensions(ExtIndex).alertingname.IndexOf(orgnum) <> -1 Then
-                strLine = orgnum & " " & returnValue & " " & strDummy
+                strLine = orgnum & " " & userState & " " & orgName
               Else
-                strLine = returnValue & " " & strDummy
+                strLine = userState & " " & orgName
               End If
               devUpdate.Lines(i).Alerting = strLine.Trim()
             Else
@@ -612,10 +615,10 @@ Friend Class CiscoDeviceList
             If gisDebug Then Log.LogMsg("Got Answer from updatePhone-XML:" & doc.InnerText)
 
             If UpdateType = EnumUpdateType.adTypeCheckInOut Then
-              strDummy = not_null(rs.Fields("ccmlanguage").Value, String.Empty)
+              language = not_null(rs.Fields("ccmlanguage").Value, String.Empty)
               ' A blank or null CCMLANGUAGE falls back to "en".
-              If strDummy.Trim.Equals(String.Empty) Then
-                strDummy = "en"
+              If language.Trim.Equals(String.Empty) Then
+                language = "en"
               End If
 
               If gisDebug Then Log.LogMsg("Trying to change CCM-Language")
@@ -625,7 +628,7 @@ Friend Class CiscoDeviceList
               ' explicitly.
               If (CCMVersion >= EnumCCMVersion.CCMVersion5x) And (CCMVersion <> EnumCCMVersion.CCMVersionNotFound) Then
                 Try
-                  doUpdatePhoneLanguage(CCMdevice.macAddress, strDummy)
+                  doUpdatePhoneLanguage(CCMdevice.macAddress, language)
                 Catch ex As Exception
                   Log.LogError(ex, "change_CCMDEvice - doUpdatePhoneLanguage", True)
 
@@ -670,7 +673,7 @@ Friend Class CiscoDeviceList
 
   Private Sub doUpdateAlertingName(ByVal pkid As String, ByVal strAlertingName As String)
     Dim sql As String
-    Dim nl As Xml.XmlDocument = Nothing
+    Dim response As Xml.XmlDocument = Nothing
     Dim req As Xml.XmlDocument
 
     sql = "update NumPlan set alertingname='" & Replace(strAlertingName, "'", "''") & "'" & vbCrLf
@@ -679,15 +682,15 @@ Friend Class CiscoDeviceList
 
     req = SoapRequest.createSoapMessage_executeUpdateSQL(sql)
 
-    If soap.doRequest(req, nl, "doUpdateAlertingName") Then
-      If gisDebug Then Log.LogMsg("Got Answer from doUpdateAlertingName:" & nl.InnerText)
+    If soap.doRequest(req, response, "doUpdateAlertingName") Then
+      If gisDebug Then Log.LogMsg("Got Answer from doUpdateAlertingName:" & response.InnerText)
     End If
 
   End Sub
 
   Private Sub doUpdatePhoneLanguage(ByVal deviceName As String, ByVal strLanguage As String)
     Dim sql As String
-    Dim nl As Xml.XmlDocument = Nothing
+    Dim response As Xml.XmlDocument = Nothing
     Dim req As Xml.XmlDocument
 
     ' The locale is looked up by language code through the browser-language map.
@@ -697,8 +700,8 @@ Friend Class CiscoDeviceList
 
     req = SoapRequest.createSoapMessage_executeUpdateSQL(sql)
 
-    If soap.doRequest(req, nl, "doUpdatePhoneLanguage") Then
-      If gisDebug Then Log.LogMsg("Got Answer from doUpdatePhoneLanguage-XML:" & nl.InnerText)
+    If soap.doRequest(req, response, "doUpdatePhoneLanguage") Then
+      If gisDebug Then Log.LogMsg("Got Answer from doUpdatePhoneLanguage-XML:" & response.InnerText)
     End If
 
 
@@ -712,26 +715,26 @@ Friend Class CiscoDeviceList
   Private Function getCCmVersion() As EnumCCMVersion
     Dim response As New Xml.XmlDocument()
 
-    Dim ccmSoap4 As SoapRequest
+    Dim probe As SoapRequest
     Try
 
-      ccmSoap4 = New SoapRequest("http://" & Me.m_config.cucm & "/CCMApi/AXL/V1/soapisapi.dll", Me.m_config.user, Me.m_config.pass)
+      probe = New SoapRequest("http://" & Me.m_config.cucm & "/CCMApi/AXL/V1/soapisapi.dll", Me.m_config.user, Me.m_config.pass)
 
       Log.LogMsg("Trying to connect to:http://" & Me.m_config.cucm & "/CCMApi/AXL/V1/soapisapi.dll")
 
-      ccmSoap4.doRequest(SoapRequest.createSoapMessage_executeQuerySql("select top 1 name from device"), response, "getCCMVersion CCM 4 HTTP")
-      If Not ccmSoap4.Status = System.Net.WebExceptionStatus.Success Then
+      probe.doRequest(SoapRequest.createSoapMessage_executeQuerySql("select top 1 name from device"), response, "getCCMVersion CCM 4 HTTP")
+      If Not probe.Status = System.Net.WebExceptionStatus.Success Then
 
         Log.LogMsg("Trying to connect to:https://" & Me.m_config.cucm & "/CCMApi/AXL/V1/soapisapi.dll")
-        ccmSoap4 = New SoapRequest("https://" & Me.m_config.cucm & "/CCMApi/AXL/V1/soapisapi.dll", Me.m_config.user, Me.m_config.pass)
+        probe = New SoapRequest("https://" & Me.m_config.cucm & "/CCMApi/AXL/V1/soapisapi.dll", Me.m_config.user, Me.m_config.pass)
 
-        ccmSoap4.doRequest(SoapRequest.createSoapMessage_executeQuerySql("select top 1 name from device"), response, "getCCMVersion CCM 4 HTTPS")
-        If Not ccmSoap4.Status = System.Net.WebExceptionStatus.Success Then
+        probe.doRequest(SoapRequest.createSoapMessage_executeQuerySql("select top 1 name from device"), response, "getCCMVersion CCM 4 HTTPS")
+        If Not probe.Status = System.Net.WebExceptionStatus.Success Then
 
           Log.LogMsg("Trying to connect to:https://" & Me.m_config.cucm & ":8443/axl/")
-          ccmSoap4 = New SoapRequest("https://" & Me.m_config.cucm & ":8443/axl/", Me.m_config.user, Me.m_config.pass)
-          ccmSoap4.doRequest(SoapRequest.createSoapMessage_executeQuerySql("select top 1 name from device"), response, "getCCMVersion CCM 5")
-          If Not ccmSoap4.Status = System.Net.WebExceptionStatus.Success Then
+          probe = New SoapRequest("https://" & Me.m_config.cucm & ":8443/axl/", Me.m_config.user, Me.m_config.pass)
+          probe.doRequest(SoapRequest.createSoapMessage_executeQuerySql("select top 1 name from device"), response, "getCCMVersion CCM 5")
+          If Not probe.Status = System.Net.WebExceptionStatus.Success Then
             Log.LogMsg("Could not get CallmanagerVersion")
             Return EnumCCMVersion.CCMVersionNotFound
           End If
