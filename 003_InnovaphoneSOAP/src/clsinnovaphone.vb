@@ -261,7 +261,7 @@ Public Class clsInnovaphone
         If isHotLiz = False Then Exit Sub
 
         ' The site column name comes from the table ID, e.g. SiteTableID 3 gives "ORG03".
-        Dim sITECOLUMN As String = "ORG" & SiteTableID.ToString("00")
+        Dim siteColumn As String = "ORG" & SiteTableID.ToString("00")
 
         Dim SQL, UIState, BaseSQL As String
         Dim selFilter As Integer
@@ -272,7 +272,7 @@ Public Class clsInnovaphone
 
             For i = m_standort.GetLowerBound(0) To m_standort.GetUpperBound(0)
                 Dim j As Integer = i
-                SQL = BaseSQL & " AND autcod = 0 AND " & sITECOLUMN & "=" & m_standort(j).ORGID
+                SQL = BaseSQL & " AND autcod = 0 AND " & siteColumn & "=" & m_standort(j).ORGID
 
                 ' Version strings compare as text. "4.01.10" is greater than "4.01", but "4.01"
                 ' itself is not, so the customer filter applies only to versions sorting after
@@ -355,7 +355,7 @@ Public Class clsInnovaphone
         If initdone = False Then Exit Sub
         If isHotLiz = False Then Exit Sub
 
-        Dim sITECOLUMN As String = "ORG" & SiteTableID.ToString("00")
+        Dim siteColumn As String = "ORG" & SiteTableID.ToString("00")
 
         Dim SQL, UIState, BaseSQL As String
         Dim selFilter As Integer
@@ -370,7 +370,7 @@ Public Class clsInnovaphone
 
             For i = m_standort.GetLowerBound(0) To m_standort.GetUpperBound(0)
                 Dim j As Integer = i
-                SQL = BaseSQL & " AND org00.autcod = 0 AND " & sITECOLUMN & "=" & m_standort(j).ORGID
+                SQL = BaseSQL & " AND org00.autcod = 0 AND " & siteColumn & "=" & m_standort(j).ORGID
 
                 If m_Dbversion > "4.01" Then
                     ' Qualified with org00 so the condition applies to the extension row and not
@@ -441,7 +441,7 @@ Public Class clsInnovaphone
         If initdone = False Then Exit Sub
         If isHotLiz = False Then Exit Sub
 
-        Dim sITECOLUMN As String = "ORG" & SiteTableID.ToString("00")
+        Dim siteColumn As String = "ORG" & SiteTableID.ToString("00")
 
         Dim SQL, UIState, BaseSQL As String
         Dim selFilter As Integer
@@ -456,7 +456,7 @@ Public Class clsInnovaphone
                 Dim j As Integer = i
                 ' autcod = 1 selects code rows carrying a virtual number, while autcod = 0
                 ' elsewhere selects plain extensions.
-                SQL = BaseSQL & " AND autcod = 1 AND " & sITECOLUMN & "=" & m_standort(j).ORGID
+                SQL = BaseSQL & " AND autcod = 1 AND " & siteColumn & "=" & m_standort(j).ORGID
                 If m_Dbversion > "4.01" Then
                     SQL = SQL & " AND fld_customerid=" & get_defaultMandantID()
                 End If
@@ -475,7 +475,7 @@ Public Class clsInnovaphone
                         SQL = "SELECT * FROM org00 WHERE statakt = statreq"
                         ' The extension a code points to through autnst must be a settled
                         ' extension row (autcod 0, no pending request) on the same site.
-                        SQL = SQL & " AND autcod = 0 AND " & sITECOLUMN & "=" & m_standort(j).ORGID
+                        SQL = SQL & " AND autcod = 0 AND " & siteColumn & "=" & m_standort(j).ORGID
                         SQL = SQL & " AND ID = " & not_null(RS.Fields("autnst").Value, 0)
                         If m_Dbversion > "4.01" Then
                             SQL = SQL & " AND fld_customerid=" & get_defaultMandantID()
@@ -570,15 +570,15 @@ Public Class clsInnovaphone
     ''' Uploads each number from get_CPNDList for the site. A manual run passes IsManuellCPND
     ''' through to that list.
     ''' </summary>
-    Private Sub Innovaphone_CPNDUpLoad(ByVal m_site As standort_config, ByRef innova_soap As clsInnovaphoneSoap, ByVal IsManuellCPND As Boolean)
+    Private Sub Innovaphone_CPNDUpLoad(ByVal site As standort_config, ByRef innova_soap As clsInnovaphoneSoap, ByVal IsManuellCPND As Boolean)
         Dim failure, success As Integer
         Dim nummer, nname As String
         Dim Nummern As New Recordset
 
         Try
-            Nummern = get_CPNDList(m_site.STTID, IsManuellCPND)
+            Nummern = get_CPNDList(site.STTID, IsManuellCPND)
             If Nummern.EOF = False Then
-                If gisDebug Then Log.LogMsg("Innovaphone: CPND Upload Listcount: " & Nummern.RecordCount & " STTID:" & m_site.STTID)
+                If gisDebug Then Log.LogMsg("Innovaphone: CPND Upload Listcount: " & Nummern.RecordCount & " STTID:" & site.STTID)
 
                 'Durch die upzudatenden Nummern durchlaufen
                 While Nummern.EOF = False
@@ -597,7 +597,7 @@ Public Class clsInnovaphone
             Nummern.Close()
 
             'Fehlermeldung und Ende
-            Log.LogMsg("Innovaphone: CPND Abgleich abgeschlossen. Upload: " & FormatNumber(success, 0) & "/" & FormatNumber(failure + success, 0) & " STTID:" & m_site.STTID)
+            Log.LogMsg("Innovaphone: CPND Abgleich abgeschlossen. Upload: " & FormatNumber(success, 0) & "/" & FormatNumber(failure + success, 0) & " STTID:" & site.STTID)
         Catch ex As Exception
             Log.LogError(ex, "Innovaphone_CPNDUpLoad", True)
         End Try
@@ -610,17 +610,17 @@ Public Class clsInnovaphone
     Private Sub create_nbst_innovaphone(ByVal inno_nbst() As clsInnovaphoneSoap.INNO_NEBENSTELLE, ByVal sttORGID As Integer)
         Dim failure, success As Integer
         Dim actNebenstelle As clsInnovaphoneSoap.INNO_NEBENSTELLE
-        Dim Success1 As Boolean
+        Dim entryStored As Boolean
         Try
             Log.LogMsg("Innovaphone: CPND Download Listcount: " & inno_nbst.GetLength(0) & " STTORGID:" & sttORGID)
             For Each actNebenstelle In inno_nbst
                 ' Termination is only checked here. Extensions not yet processed are left out of
                 ' the counts.
                 If m_terminate = True Then Exit For
-                ' Handlers must set Success for every extension, because Success1 is not reset
+                ' Handlers must set Success for every extension, because entryStored is not reset
                 ' between iterations. With no handler it stays False.
-                RaiseEvent CheckExtension(actNebenstelle.Number, actNebenstelle.Name, sttORGID, get_defaultMandantID, Success1)
-                If Success1 = True Then
+                RaiseEvent CheckExtension(actNebenstelle.Number, actNebenstelle.Name, sttORGID, get_defaultMandantID, entryStored)
+                If entryStored = True Then
                     success = success + 1
                 Else
                     failure = failure + 1
@@ -649,17 +649,17 @@ Public Class clsInnovaphone
     ''' Switches an extension for a code: it sets the filter on the real extension, then relabels
     ''' that extension's directory entry.
     ''' </summary>
-    Private Function makeHotelCheckinCheckoutVirtualNumber(ByVal ExtensionNumber As String, ByVal ExtensionDescription As String, ByVal VirtualNumber As String, ByVal CODEDescription As String, ByVal CODEPREfix As String, ByVal FIlter As String, ByVal isCheckin As Boolean, ByRef innova_soap As clsInnovaphoneSoap) As Boolean
+    Private Function makeHotelCheckinCheckoutVirtualNumber(ByVal ExtensionNumber As String, ByVal ExtensionDescription As String, ByVal VirtualNumber As String, ByVal CODEDescription As String, ByVal codePrefix As String, ByVal filter As String, ByVal isCheckin As Boolean, ByRef innova_soap As clsInnovaphoneSoap) As Boolean
         Dim status As Boolean
         Try
             If isCheckin = True Then
-                innova_soap.Innovaphone_HotelFilter(ExtensionNumber, ExtensionDescription, FIlter, True)
+                innova_soap.Innovaphone_HotelFilter(ExtensionNumber, ExtensionDescription, filter, True)
                 ' The extension takes the code's description and the prefixed virtual number, e.g.
                 ' prefix "9" and number "123" give "9123". Only this upload decides the result,
                 ' and the filter call's return value is not used.
-                status = innova_soap.Innovaphone_CPNDUPLOAD(ExtensionNumber, CODEDescription, CODEPREfix & VirtualNumber)
+                status = innova_soap.Innovaphone_CPNDUPLOAD(ExtensionNumber, CODEDescription, codePrefix & VirtualNumber)
             Else
-                innova_soap.Innovaphone_HotelFilter(ExtensionNumber, ExtensionDescription, FIlter, True)
+                innova_soap.Innovaphone_HotelFilter(ExtensionNumber, ExtensionDescription, filter, True)
                 ' Check-out puts the extension's own description back into both name fields.
                 status = innova_soap.Innovaphone_CPNDUPLOAD(ExtensionNumber, ExtensionDescription, ExtensionDescription)
             End If
