@@ -1,7 +1,7 @@
 Imports Fenvora
 Imports Xunit
 
-' F2: EvtaNexAppInfos on this test assembly (SDK defaults: title = assembly name, version 1.0.0.0).
+' EvtaNexAppInfos on this test assembly (SDK defaults: title = assembly name, version 1.0.0.0).
 Public Class AppInfosTests
 
     <Fact>

@@ -3,7 +3,7 @@ Imports System.Data.SqlClient
 Imports Fenvora
 Imports Xunit
 
-' F1: EvtaNexDB against the database fenvora_test (db/schema.sql) through the SQL Server stand-in.
+' EvtaNexDB against the database fenvora_test (db/schema.sql) through the SQL Server stand-in.
 Public Class EvtaNexDBTests
 
     Private ReadOnly db As New EvtaNexDB(TestDb.Server, TestDb.Name)

@@ -3,7 +3,7 @@ Imports Fenvora
 Imports Xunit
 
 ''' <summary>
-''' F3: EvtaNexLog queues messages and errors and its timer writes them to "path\name".
+''' EvtaNexLog queues messages and errors and its timer writes them to "path\name".
 ''' </summary>
 Public Class EvtaNexLogTests
     Implements IDisposable

@@ -4,7 +4,7 @@ Imports System.Windows.Forms
 Imports Fenvora
 Imports Xunit
 
-' F4: EvtaNexFormSettings stores the layout in tbl_ams_formsettings of fenvora_test (run under xvfb-run).
+' EvtaNexFormSettings stores the layout in tbl_ams_formsettings of fenvora_test (run under xvfb-run).
 Public Class FormSettingsTests
     Implements IDisposable
 

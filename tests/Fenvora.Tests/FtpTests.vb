@@ -4,7 +4,7 @@ Imports Fenvora.EvtaNexFTPClient
 Imports Xunit
 
 ''' <summary>
-''' F5: cFTP against a real FTP server (pyftpdlib from Debian's packages) on a loopback port.
+''' cFTP against a real FTP server (pyftpdlib from Debian's packages) on a loopback port.
 ''' </summary>
 Public Class FtpServerFixture
     Implements IDisposable
