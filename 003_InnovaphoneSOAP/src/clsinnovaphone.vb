@@ -216,18 +216,17 @@ Public Class clsInnovaphone
             If doit = False Then Exit Sub
 
             For i = m_standort.GetLowerBound(0) To m_standort.GetUpperBound(0)
-                Dim j As Integer = i
-                Log.LogMsg("Starte CPND-Abgleich für Innovaphone-Standort " & m_standort(j).STTID)
-                SITESOAP = New clsInnovaphoneSoap(m_standort(j).serveradr, m_standort(j).user, m_standort(j).passwd, gisDebug, m_suppressnamechange)
+                Log.LogMsg("Starte CPND-Abgleich für Innovaphone-Standort " & m_standort(i).STTID)
+                SITESOAP = New clsInnovaphoneSoap(m_standort(i).serveradr, m_standort(i).user, m_standort(i).passwd, gisDebug, m_suppressnamechange)
                 If CPNDCONF.Direction = EnumCPNDDir.EnumdirUpload Then
                     Call Innovaphone_CPNDUpLoad(m_standort(i), SITESOAP, ManualDo)
                 ElseIf CPNDCONF.Direction = EnumCPNDDir.EnumDirDownload Then
                     ' A failed download ends the whole run. Later sites are skipped, and no
                     ' CheckCPNDSiteFinished is raised for this one.
-                    If SITESOAP.Innovaphone_CPNDDOWNLOAD(IPHONEORGLIST, m_standort(j).CODE_Prefix) = False Then Exit Sub
-                    Call create_nbst_innovaphone(IPHONEORGLIST, m_standort(j).ORGID)
+                    If SITESOAP.Innovaphone_CPNDDOWNLOAD(IPHONEORGLIST, m_standort(i).CODE_Prefix) = False Then Exit Sub
+                    Call create_nbst_innovaphone(IPHONEORGLIST, m_standort(i).ORGID)
                 End If
-                Log.LogMsg("Beende CPND-Abgleich für Innovaphone-Standort " & m_standort(j).STTID)
+                Log.LogMsg("Beende CPND-Abgleich für Innovaphone-Standort " & m_standort(i).STTID)
                 RaiseEvent CheckCPNDSiteFinished()
             Next
         Catch ex As Exception
@@ -271,8 +270,7 @@ Public Class clsInnovaphone
             BaseSQL = SQL
 
             For i = m_standort.GetLowerBound(0) To m_standort.GetUpperBound(0)
-                Dim j As Integer = i
-                SQL = BaseSQL & " AND autcod = 0 AND " & siteColumn & "=" & m_standort(j).ORGID
+                SQL = BaseSQL & " AND autcod = 0 AND " & siteColumn & "=" & m_standort(i).ORGID
 
                 ' Version strings compare as text. "4.01.10" is greater than "4.01", but "4.01"
                 ' itself is not, so the customer filter applies only to versions sorting after
@@ -289,18 +287,18 @@ Public Class clsInnovaphone
 
                 If RS.EOF = False Then
                     If gisDebug Then Log.LogMsg("Innovaphone: Checkin/Checkout Hotel-Extensions - Listcount:" & RS.RecordCount & " Site-ID:" & m_standort(i).ORGID)
-                    INNOSOAP = New clsInnovaphoneSoap(m_standort(j).serveradr, m_standort(j).user, m_standort(j).passwd, gisDebug, m_suppressnamechange)
+                    INNOSOAP = New clsInnovaphoneSoap(m_standort(i).serveradr, m_standort(i).user, m_standort(i).passwd, gisDebug, m_suppressnamechange)
 
                     While RS.EOF = False
                         ' Any non-zero statreq requests check-in with the check-in filter. Zero
                         ' requests check-out.
                         If not_null(RS.Fields("statreq").Value, 0) <> 0 Then
-                            filter = m_standort(j).CheckinFilter
+                            filter = m_standort(i).CheckinFilter
                             UIState = "Freigegeben"
                             selFilter = 1
                         Else
                             UIState = "Gesperrt"
-                            filter = m_standort(j).CheckOutFilter
+                            filter = m_standort(i).CheckOutFilter
                             selFilter = 0
                         End If
 
@@ -369,8 +367,7 @@ Public Class clsInnovaphone
             BaseSQL = SQL
 
             For i = m_standort.GetLowerBound(0) To m_standort.GetUpperBound(0)
-                Dim j As Integer = i
-                SQL = BaseSQL & " AND org00.autcod = 0 AND " & siteColumn & "=" & m_standort(j).ORGID
+                SQL = BaseSQL & " AND org00.autcod = 0 AND " & siteColumn & "=" & m_standort(i).ORGID
 
                 If m_Dbversion > "4.01" Then
                     ' Qualified with org00 so the condition applies to the extension row and not
@@ -386,11 +383,11 @@ Public Class clsInnovaphone
 
                 If RS.EOF = False Then
                     If gisDebug Then Log.LogMsg("Innovaphone: Checkin/Checkout Old Extensions - Listcount:" & RS.RecordCount & " Site-ID:" & m_standort(i).ORGID)
-                    INNOSOAP = New clsInnovaphoneSoap(m_standort(j).serveradr, m_standort(j).user, m_standort(j).passwd, gisDebug, m_suppressnamechange)
+                    INNOSOAP = New clsInnovaphoneSoap(m_standort(i).serveradr, m_standort(i).user, m_standort(i).passwd, gisDebug, m_suppressnamechange)
 
                     While RS.EOF = False
                         UIState = "Gesperrt"
-                        filter = m_standort(j).CheckOutFilter
+                        filter = m_standort(i).CheckOutFilter
                         selFilter = 0
 
                         If makeHotelCheckinCheckoutNebenstelle(not_null(RS.Fields("orgnum").Value, ""), not_null(RS.Fields("orgnam").Value, ""), filter, INNOSOAP) Then
@@ -453,10 +450,9 @@ Public Class clsInnovaphone
 
             'Standortübergreifend durchlaufen
             For i = m_standort.GetLowerBound(0) To m_standort.GetUpperBound(0)
-                Dim j As Integer = i
                 ' autcod = 1 selects code rows carrying a virtual number, while autcod = 0
                 ' elsewhere selects plain extensions.
-                SQL = BaseSQL & " AND autcod = 1 AND " & siteColumn & "=" & m_standort(j).ORGID
+                SQL = BaseSQL & " AND autcod = 1 AND " & siteColumn & "=" & m_standort(i).ORGID
                 If m_Dbversion > "4.01" Then
                     SQL = SQL & " AND fld_customerid=" & get_defaultMandantID()
                 End If
@@ -468,14 +464,14 @@ Public Class clsInnovaphone
 
                 If RS.EOF = False Then
                     If gisDebug Then Log.LogMsg("Innovaphone: Checkin/Checkout Hotel-Codes - Listcount:" & RS.RecordCount & " Site-ID:" & m_standort(i).ORGID)
-                    INNOSOAP = New clsInnovaphoneSoap(m_standort(j).serveradr, m_standort(j).user, m_standort(j).passwd, gisDebug, m_suppressnamechange)
+                    INNOSOAP = New clsInnovaphoneSoap(m_standort(i).serveradr, m_standort(i).user, m_standort(i).passwd, gisDebug, m_suppressnamechange)
 
                     While RS.EOF = False
                         'Lese erst CDBX Datensatz
                         SQL = "SELECT * FROM org00 WHERE statakt = statreq"
                         ' The extension a code points to through autnst must be a settled
                         ' extension row (autcod 0, no pending request) on the same site.
-                        SQL = SQL & " AND autcod = 0 AND " & siteColumn & "=" & m_standort(j).ORGID
+                        SQL = SQL & " AND autcod = 0 AND " & siteColumn & "=" & m_standort(i).ORGID
                         SQL = SQL & " AND ID = " & not_null(RS.Fields("autnst").Value, 0)
                         If m_Dbversion > "4.01" Then
                             SQL = SQL & " AND fld_customerid=" & get_defaultMandantID()
@@ -505,8 +501,8 @@ Public Class clsInnovaphone
                                 Extensiontxt = not_null(RSExtension.Fields("orgnam").Value, "")
                                 VirtualNum = not_null(RS.Fields("orgnum").Value, "")
                                 VirtualNumTxt = not_null(RS.Fields("orgnam").Value, "")
-                                filter = m_standort(j).CheckinFilter
-                                prefix = m_standort(j).CODE_Prefix
+                                filter = m_standort(i).CheckinFilter
+                                prefix = m_standort(i).CODE_Prefix
                                 UIState = "Freigegeben"
                                 selFilter = 1
                             Else
@@ -516,8 +512,8 @@ Public Class clsInnovaphone
                                 Extensiontxt = not_null(RSExtension.Fields("orgnam").Value, "")
                                 VirtualNum = not_null(RS.Fields("orgnum").Value, "")
                                 VirtualNumTxt = not_null(RS.Fields("orgnam").Value, "")
-                                filter = m_standort(j).CheckOutFilter
-                                prefix = m_standort(j).CODE_Prefix
+                                filter = m_standort(i).CheckOutFilter
+                                prefix = m_standort(i).CODE_Prefix
                                 selFilter = 0
                             End If
 
