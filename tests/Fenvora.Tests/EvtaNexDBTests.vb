@@ -10,24 +10,24 @@ Public Class EvtaNexDBTests
 
     <Fact>
     Public Sub CfgValuesAreKeptPerCustomerAndGlobal()
-        TestDb.Exec("DELETE FROM cfg WHERE section = @p0", "F1")
-        Assert.True(db.WriteCfg("F1", "Key", "old", -1, -1))
-        Assert.True(db.WriteCfg("F1", "Key", "cust1", -1, 1))
-        Assert.True(db.WriteCfg("F1", "Key", "global", -1, -1))
+        TestDb.Exec("DELETE FROM cfg WHERE section = @p0", "DbTests")
+        Assert.True(db.WriteCfg("DbTests", "Key", "old", -1, -1))
+        Assert.True(db.WriteCfg("DbTests", "Key", "cust1", -1, 1))
+        Assert.True(db.WriteCfg("DbTests", "Key", "global", -1, -1))
 
-        Assert.Equal("global", db.ReadCfg("F1", "Key", "dflt", -1, -1))
-        Assert.Equal("cust1", db.ReadCfg("F1", "Key", "dflt", -1, 1))
-        Assert.Equal("dflt", db.ReadCfg("F1", "Key", "dflt", -1, 2))
-        Assert.Equal("dflt", db.ReadCfg("F1", "Missing", "dflt", -1, -1))
-        Assert.Equal(1, TestDb.Scalar("SELECT count(*) FROM cfg WHERE section = @p0 AND customerid = -1", "F1"))
+        Assert.Equal("global", db.ReadCfg("DbTests", "Key", "dflt", -1, -1))
+        Assert.Equal("cust1", db.ReadCfg("DbTests", "Key", "dflt", -1, 1))
+        Assert.Equal("dflt", db.ReadCfg("DbTests", "Key", "dflt", -1, 2))
+        Assert.Equal("dflt", db.ReadCfg("DbTests", "Missing", "dflt", -1, -1))
+        Assert.Equal(1, TestDb.Scalar("SELECT count(*) FROM cfg WHERE section = @p0 AND customerid = -1", "DbTests"))
     End Sub
 
     <Fact>
     Public Sub ReaderGivesValuesAndDefaultForNull()
-        TestDb.Exec("DELETE FROM cfg WHERE section = @p0", "F1")
-        TestDb.Exec("INSERT INTO cfg (section, keyword) VALUES (@p0, 'Null')", "F1")
+        TestDb.Exec("DELETE FROM cfg WHERE section = @p0", "DbTests")
+        TestDb.Exec("INSERT INTO cfg (section, keyword) VALUES (@p0, 'Null')", "DbTests")
 
-        Dim rdr As SqlDataReader = db.ExecuteReader("SELECT fld_keyword, fld_value FROM tbl_cfg WHERE fld_section = 'F1'", CommandType.Text)
+        Dim rdr As SqlDataReader = db.ExecuteReader("SELECT fld_keyword, fld_value FROM tbl_cfg WHERE fld_section = 'DbTests'", CommandType.Text)
         Assert.True(rdr.Read())
         Assert.Equal("Null", db.GetColumnVal(rdr, "fld_keyword", "dflt"))
         Assert.Equal("dflt", db.GetColumnVal(rdr, "fld_value", "dflt"))

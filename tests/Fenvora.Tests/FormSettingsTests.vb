@@ -20,7 +20,7 @@ Public Class FormSettingsTests
 
     ' A form with a panel holding a tree view, all named as the settings name them.
     Private Shared Function MakeForm(ByVal x As Integer, ByVal size As Integer, ByVal state As FormWindowState) As Form
-        Dim frm As New Form With {.Name = "frmF4", .StartPosition = FormStartPosition.Manual}
+        Dim frm As New Form With {.Name = "frmLayout", .StartPosition = FormStartPosition.Manual}
         Dim pnl As New Panel With {.Name = "pnl", .Location = New Point(x, 5), .Size = New Size(size, size)}
         pnl.Controls.Add(New TreeView With {.Name = "tv", .Location = New Point(x, 7), .Size = New Size(size, 40)})
         frm.Controls.Add(pnl)
@@ -71,7 +71,7 @@ Public Class FormSettingsTests
     <Fact>
     Public Sub PanelAfterFillDockedTreeViewIsRestored()
         Dim make = Function(x As Integer)
-                       Dim frm As New Form With {.Name = "frmF4fill"}
+                       Dim frm As New Form With {.Name = "frmLayoutFill"}
                        frm.Controls.Add(New TreeView With {.Name = "tvFill", .Dock = DockStyle.Fill})
                        frm.Controls.Add(New Panel With {.Name = "pnl2", .Location = New Point(x, 5), .Size = New Size(x, x)})
                        Return frm
