@@ -223,7 +223,7 @@ Module mod_glob
    'und liefert die nächste noch nicht verarbeitete Gruppe zurück
    Public Function GetCPNDcfgList() As String
       Dim isActive As Boolean, isTreffer As Boolean
-      Dim temp As String, Group As String, CPNDcfgListFound As String
+      Dim cfgValue As String, Group As String, CPNDcfgListFound As String
       Dim rsCFG As New Recordset
       Group = String.Empty
       CPNDcfgListFound = String.Empty
@@ -244,8 +244,8 @@ Module mod_glob
              CDB, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
          While Not rsCFG.EOF()
             Group = Mid(rsCFG.Fields.Item("KeyWord").Value, Len("DataExchangeCPNDTimer") + 1)
-            temp = rsCFG.Fields.Item("CFGValue").Value
-            isActive = IIf(Right(temp, 1) = "1", True, False)
+            cfgValue = rsCFG.Fields.Item("CFGValue").Value
+            isActive = IIf(Right(cfgValue, 1) = "1", True, False)
             CPNDcfgListFound = CPNDcfgListFound & Group & "|"
             ' CPNDcfgList holds the groups already handled, joined by "|". The value "1" counts
             ' every group as handled. A group counts as handled when its whole name stands
@@ -284,7 +284,7 @@ Module mod_glob
       Dim TS As Date
       Dim rs As New Recordset
       Dim strVal As String
-      Dim str As String
+      Dim stampText As String
 
       Dim strKeywords As String
 
@@ -295,13 +295,13 @@ Module mod_glob
          While Not rs.EOF()
 
             strVal = rs.Fields.Item("CFGValue").Value
-            str = Left(strVal, Len(strVal) - 2)
+            stampText = Left(strVal, Len(strVal) - 2)
             ' The value starts with a 14-digit timestamp: year in digits 1-4, month 5-6, day 7-8,
             ' then hours, minutes and seconds. The last two characters are cut off before parsing.
             ' A value that does not parse ends the whole pass in the Catch, so nothing is deleted
             ' in that run.
-            TS = DateSerial(Mid(str, 1, 4), Mid(str, 5, 2), Mid(str, 7, 2))
-            TS = CDate(TS & " " & TimeSerial(Mid(str, 9, 2), Mid(str, 11, 2), Mid(str, 13, 2)))
+            TS = DateSerial(Mid(stampText, 1, 4), Mid(stampText, 5, 2), Mid(stampText, 7, 2))
+            TS = CDate(TS & " " & TimeSerial(Mid(stampText, 9, 2), Mid(stampText, 11, 2), Mid(stampText, 13, 2)))
 
             ' DateDiff with "h" counts hour boundaries crossed, not elapsed minutes divided by 60.
             If DateDiff("h", TS, Now()) > 6 Then
