@@ -580,10 +580,10 @@ Public Class cFTP
             Dim strStor As String = FtpCommand("STOR " + strDest)
             Dim i As Integer
             Dim j As Integer
-            i = CType(mFTPResponse.LastIndexOf(")", (mFTPResponse.Length - 1)), Integer)
-            j = CType(mFTPResponse.LastIndexOf("(", i), Integer)
-            i = CType(mFTPResponse.IndexOf(" ", j), Integer)
-            strResp = mFTPResponse.Substring(CType(j + 1, Integer), CType(i - j - 1, Integer))
+            i = mFTPResponse.LastIndexOf(")", (mFTPResponse.Length - 1))
+            j = mFTPResponse.LastIndexOf("(", i)
+            i = mFTPResponse.IndexOf(" ", j)
+            strResp = mFTPResponse.Substring(j + 1, i - j - 1)
 
             mMemstream = OtherPortPut(intPort, strFile, intSize)
             strResp = MyClass.GetTransferReply(strStor)
