@@ -32,7 +32,6 @@ Module mod_cpnd
     Function GetCPNDcfgList() As String
         Dim tmpisActiv As String
         Dim tmpTimerGroup As String
-        Dim tmpBoolAktiv As Boolean
         Dim isTreffer As Boolean
         Dim rs As New Recordset
         Dim sTimerList As String
@@ -42,7 +41,6 @@ Module mod_cpnd
         Try
             ResetCPNDcfgList()
             isTreffer = False
-            Dim inzahl As String = ""
             ' A leading "-" is dropped before matching against the group names.
             If Left(CPNDcfgList, 1) = "-" Then CPNDcfgList = Mid(CPNDcfgList, 2)
             rs.Open("Select * from cfg where keyword like 'DataExchangeCPNDTimer%' order by cfgvalue", CDB, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly)
@@ -51,7 +49,6 @@ Module mod_cpnd
                 ' keyword.
                 tmpTimerGroup = Mid(rs.Fields("KeyWord").Value, Len("DataExchangeCPNDTimer") + 1)
                 tmpisActiv = rs.Fields("CFGValue").Value
-                tmpBoolAktiv = IIf(Right(tmpisActiv, 1) = "1", True, False)
                 sTimerList = sTimerList & tmpTimerGroup & "|"
                 ' Whole names between "|" are matched, so a group whose name sits inside a longer
                 ' listed name is not taken as seen.
@@ -83,7 +80,6 @@ Module mod_cpnd
         Dim tmpTimerStamp As Date
         Dim ciTimer, FullTimer As String
         Dim rs As New Recordset
-        Dim isTreffer As Boolean
         Dim inzahl As String
         Try
             inzahl = ""
