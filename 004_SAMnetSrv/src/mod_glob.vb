@@ -2,11 +2,7 @@ Option Strict Off
 Option Explicit On 
 
 Imports SAMnetSrv.modCPND_HOT
-Imports Cls_helper
 Imports Fenvora.EvtaNexDB
-Imports Fenvora.EvtaNexApplicationInfos
-Imports Fenvora.EvtaNexConstants
-Imports Fenvora.EvtaNexMethodes.methodes
 Imports SAMnetSrv.modLiz45
 Imports SAMnetSrv.modLiz51
 
