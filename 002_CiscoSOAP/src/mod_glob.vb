@@ -232,7 +232,6 @@ Module mod_glob
          isTreffer = False
          ' Stale entries are removed first so an expired group is never picked.
          ResetCPNDcfgList()
-         Dim strTrans As String = ""
          ' A leading "-" is dropped before the list is compared.
          If Left(CPNDcfgList, 1) = "-" Then
             CPNDcfgList = Mid(CPNDcfgList, 2)
