@@ -164,7 +164,7 @@ Public Class cFTP
 #Region "BuildConnection"
     Private Sub BuildConnection(ByVal ServerAddr As IPAddress, ByVal FtpPort As Integer)
 
-        If (FtpPort <= 0 Or FtpPort > 65535) Then
+        If (FtpPort <= 0 Or FtpPort > IPEndPoint.MaxPort) Then
             RaiseEvent ErrorOccured(EC.InvalidEntry, "Port number must be between 1 and 65535!")
             Exit Sub
         End If
