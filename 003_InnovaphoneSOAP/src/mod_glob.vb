@@ -14,14 +14,14 @@ Module mod_glob
     ''' An empty path puts INNO_SOAP.log in the application base directory.
     ''' </summary>
     Public Sub init_logging(ByVal LogPath As String, ByVal MaxSizeMB As Integer, ByVal MaxArchive As Integer)
-        Dim aStr As String
+        Dim logDir As String
         If LogPath.Length = 0 Then
-            aStr = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
-            aStr = System.AppDomain.CurrentDomain.BaseDirectory
+            logDir = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly.Location)
+            logDir = System.AppDomain.CurrentDomain.BaseDirectory
         Else
-            aStr = LogPath
+            logDir = LogPath
         End If
-        Log = New cls_logging(aStr & "\INNO_SOAP.log", MaxSizeMB, MaxArchive)
+        Log = New cls_logging(logDir & "\INNO_SOAP.log", MaxSizeMB, MaxArchive)
     End Sub
 
     ''' <summary>
