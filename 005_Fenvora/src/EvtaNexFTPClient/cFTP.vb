@@ -544,11 +544,11 @@ Public Class cFTP
             If Not strResp.StartsWith("1") Then mTCPData.Close() : Throw New IOException(strResp) ' refused: no data comes
 
             mMemstream = OtherPortGet(intPort, intSize)
-            Dim ibiteArray As Byte()
-            ibiteArray = mMemstream.ToArray
+            Dim fileBytes As Byte()
+            fileBytes = mMemstream.ToArray
             Dim flstr As System.IO.FileStream = System.IO.File.OpenWrite(strDest)
-            flstr.Write(ibiteArray, 0, ibiteArray.Length)
-            flstr.SetLength(ibiteArray.Length)
+            flstr.Write(fileBytes, 0, fileBytes.Length)
+            flstr.SetLength(fileBytes.Length)
             flstr.Close()
             strResp = MyClass.GetTransferReply(strResp)
             If strResp.Substring(0, 4) <> "226 " Then _
