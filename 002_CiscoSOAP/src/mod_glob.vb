@@ -222,7 +222,7 @@ Module mod_glob
    'Liest die CPND-Konfiguration aus der Config-Tabelle
    'und liefert die nächste noch nicht verarbeitete Gruppe zurück
    Public Function GetCPNDcfgList() As String
-      Dim isActive As Boolean, isTreffer As Boolean
+      Dim isTreffer As Boolean
       Dim cfgValue As String, Group As String, CPNDcfgListFound As String
       Dim rsCFG As New Recordset
       Group = String.Empty
@@ -244,7 +244,6 @@ Module mod_glob
          While Not rsCFG.EOF()
             Group = Mid(rsCFG.Fields.Item("KeyWord").Value, Len("DataExchangeCPNDTimer") + 1)
             cfgValue = rsCFG.Fields.Item("CFGValue").Value
-            isActive = IIf(Right(cfgValue, 1) = "1", True, False)
             CPNDcfgListFound = CPNDcfgListFound & Group & "|"
             ' CPNDcfgList holds the groups already handled, joined by "|". The value "1" counts
             ' every group as handled. A group counts as handled when its whole name stands
