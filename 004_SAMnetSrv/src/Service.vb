@@ -54,14 +54,12 @@ Public Class Service
         gLogPath = queryRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\EvtaNex\SAMnetSrv\Logging", "_LogPathOverride", "")
         gIsDebug = IIf(Val(queryRegistryValue("HKEY_LOCAL_MACHINE\SOFTWARE\EvtaNex\SAMnetSrv\Logging", "DebugLogging", 0)) <> 0, True, False)
 
-        Dim S As String = String.Empty
-
         ' Out-of-range values are corrected and written back to the registry. A size of 0 becomes
         ' 100, not the read default of 50, and 0 or 1 rotations become 30.
         If logSize <= 0 Then logSize = 100 : Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\EvtaNex\SAMnetSrv\Logging", "_MaxFileSize", logSize)
         If logRot <= 1 Then logRot = 30 : Microsoft.Win32.Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\EvtaNex\SAMnetSrv\Logging", "_MaxRotations", logRot)
         ' An empty override puts the log in a trace folder below the program directory.
-        If gLogPath.Length = 0 Then gLogPath = System.AppDomain.CurrentDomain.BaseDirectory.ToString() & "\trace\"
+        If gLogPath.Length = 0 Then gLogPath = System.AppDomain.CurrentDomain.BaseDirectory & "\trace\"
 
         evtanexAppInfo = New Fenvora.EvtaNexAppInfos(Assembly.GetExecutingAssembly())
         initLogger(gLogPath & "SAMnetSrv.log", logSize, logRot)
@@ -69,10 +67,10 @@ Public Class Service
         ' The switches are compared exactly and case-sensitively. Both register and unregister
         ' exit without running, and any other argument starts the service normally.
         If args.Length > 0 Then
-            If args(0).ToString = "/service" Then
+            If args(0) = "/service" Then
                 RegisterService(True)
                 Exit Sub
-            ElseIf args(0).ToString = "/unregserver" Then
+            ElseIf args(0) = "/unregserver" Then
                 RegisterService(False)
                 Exit Sub
             End If
