@@ -8,7 +8,7 @@ Imports Innovaphone_SOAP
 Imports Xunit
 
 ''' <summary>
-''' Jobs I1-I6: clsInnovaphone created as the service creates it, against the database stand-in
+''' clsInnovaphone created as the service creates it, against the database stand-in
 ''' (inno_test) and a PBX stand-in started for each test on a free loopback port.
 ''' </summary>
 Public Class InnovaphoneTests
@@ -40,7 +40,7 @@ Public Class InnovaphoneTests
     <Theory>
     <InlineData("4.05.00", "in")>
     <InlineData("4.00.30", "ini-in")>
-    Public Sub I1_StartFindsInnovaphoneSitesAndTheirFilters(ByVal version As String, ByVal checkinFilter As String)
+    Public Sub StartFindsInnovaphoneSitesAndTheirFilters(ByVal version As String, ByVal checkinFilter As String)
         StartPbx(U("1", "Room 101", "room101", "101"))
         Sql("UPDATE ver SET vernum = @p0", version)
         Dim stt = AddSite(1)
@@ -56,7 +56,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I2_DownloadPagesAndRaisesCheckExtensionPerUser()
+    Public Sub DownloadPagesAndRaisesCheckExtensionPerUser()
         Dim users = Enumerable.Range(1001, 105).Select(Function(i) U("g" & i, "Phone " & i, "p" & i, i.ToString)).ToList()
         users.Add(U("m", "Reception", "reception", "100", "map"))
         users.Add(U("x", "Custom", "custom", "700", "xyz"))
@@ -79,7 +79,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I2_DailyScheduleDownloadsOnceInItsHour()
+    Public Sub DailyScheduleDownloadsOnceInItsHour()
         If Now.AddSeconds(5).Hour <> Now.Hour Then Threading.Thread.Sleep(6000)
         StartPbx(U("1", "Room 101", "room101", "101"))
         AddSite(1)
@@ -92,7 +92,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I2_DownloadWithRefusedLoginEndsTheRun()
+    Public Sub DownloadWithRefusedLoginEndsTheRun()
         StartPbx(U("1", "Room 101", "room101", "101"))
         AddSite(1)
         Sql("UPDATE stt SET CPNDTcpipPwd = 'x'")
@@ -103,7 +103,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I2_ManualGroupWhoseNameIsPartOfAnotherStillDownloads()
+    Public Sub ManualGroupWhoseNameIsPartOfAnotherStillDownloads()
         StartPbx(U("1", "Room 101", "room101", "101"))
         AddSite(1)
         Cfg("System", "CPNDUpdateRichtung", "0")
@@ -116,7 +116,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I2_UploadWritesOrg00NamesToThePbx()
+    Public Sub UploadWritesOrg00NamesToThePbx()
         StartPbx(U("1", "Old", "old", "101"))
         AddSite(1)
         AddExt("101", "Room 101 Smith", True, True)
@@ -126,7 +126,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I2_UploadGoesOnPastAnExtensionWithoutName()
+    Public Sub UploadGoesOnPastAnExtensionWithoutName()
         StartPbx(U("1", "Old", "old", "101"))
         AddSite(1)
         AddExt("100", Nothing, True, True)
@@ -137,7 +137,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I3_CheckInAndOutSetFiltersAndWriteStatus()
+    Public Sub CheckInAndOutSetFiltersAndWriteStatus()
         StartPbx(U("1", "Room 101", "room101", "101"), U("2", "Room 102", "room102", "102"))
         AddSite(1)
         Dim checkin = AddExt("101", "Guest A", False, True)
@@ -158,7 +158,7 @@ Public Class InnovaphoneTests
     <Theory>
     <InlineData(True)>
     <InlineData(False)>
-    Public Sub I3_CheckInOfANumberThePbxLacksEndsItsSessions(ByVal pbxHasUsers As Boolean)
+    Public Sub CheckInOfANumberThePbxLacksEndsItsSessions(ByVal pbxHasUsers As Boolean)
         StartPbx(If(pbxHasUsers, {U("1", "Room 101", "room101", "101")}, {}))
         AddSite(1)
         Dim unknown = AddExt("999", "Nowhere", False, True)
@@ -169,7 +169,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I3_SuppressNameChangeKeepsThePbxNamesOnCheckIn()
+    Public Sub SuppressNameChangeKeepsThePbxNamesOnCheckIn()
         StartPbx(U("1", "Room 101", "room101", "101"))
         AddSite(1)
         AddExt("101", "Guest A", False, True)
@@ -179,7 +179,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I4_ReleasedExtensionWithoutCodeGetsCheckOutFilter()
+    Public Sub ReleasedExtensionWithoutCodeGetsCheckOutFilter()
         StartPbx(U("1", "Room 101", "room101", "101"), U("2", "Room 102", "room102", "102"))
         AddSite(1)
         Dim free = AddExt("101", "Room 101", True, True)
@@ -194,7 +194,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I5_CodeRenamesItsExtensionOnCheckInAndRestoresItOnCheckOut()
+    Public Sub CodeRenamesItsExtensionOnCheckInAndRestoresItOnCheckOut()
         StartPbx(U("1", "Room 101", "room101", "101"))
         Dim stt = AddSite(1)
         Cfg("InnovaCODE", "Prefix" & stt, "9")
@@ -212,7 +212,7 @@ Public Class InnovaphoneTests
     End Sub
 
     <Fact>
-    Public Sub I6_TerminateProgramStopsTheDownloadBetweenExtensions()
+    Public Sub TerminateProgramStopsTheDownloadBetweenExtensions()
         StartPbx(U("1", "Room 101", "room101", "101"), U("2", "Room 102", "room102", "102"))
         AddSite(1)
         StartInnoWithCPND(0)
