@@ -202,17 +202,17 @@ Public Class EvtaNexFormSettings
                         saveXpath = "/formsettings/form[@name='" & formname & "']/Panel[@name='" & ctrl.Name & "']"
                         get_controldata(saveXpath, ctrl)
                         recCount = recCount + 1
-                        load_controlsettings(CType(ctrl, Object), formname)
+                        load_controlsettings(ctrl, formname)
                     Case "Infragistics.Win.UltraWinTabControl.UltraTabControl"
                         saveXpath = "/formsettings/form[@name='" & formname & "']/InfraTabCtrl[@name='" & ctrl.Name & "']"
                         get_controldata(saveXpath, ctrl)
                         recCount = recCount + 1
-                        load_controlsettings(CType(ctrl, Object), formname)
+                        load_controlsettings(ctrl, formname)
                     Case "Infragistics.Win.UltraWinTabControl.UltraTabPageControl"
                         saveXpath = "/formsettings/form[@name='" & formname & "']/InfraTabPageCtrl[@name='" & ctrl.Name & "']"
                         get_controldata(saveXpath, ctrl)
                         recCount = recCount + 1
-                        load_controlsettings(CType(ctrl, Object), formname)
+                        load_controlsettings(ctrl, formname)
                     Case "Infragistics.Win.Misc.UltraLabel"
                         saveXpath = "/formsettings/form[@name='" & formname & "']/InfraLabel[@name='" & ctrl.Name & "']"
                         get_controldata(saveXpath, ctrl)
@@ -233,12 +233,12 @@ Public Class EvtaNexFormSettings
                         saveXpath = "/formsettings/form[@name='" & formname & "']/InfraDock[@name='" & ctrl.Name & "']"
                         get_controldata(saveXpath, ctrl)
                         recCount = recCount + 1
-                        load_controlsettings(CType(ctrl, Object), formname)
+                        load_controlsettings(ctrl, formname)
                     Case "Infragistics.Win.UltraWinDock.DockableWindow"
                         saveXpath = "/formsettings/form[@name='" & formname & "']/InfraDockWindow[@name='" & ctrl.Name & "']"
                         get_controldata(saveXpath, ctrl)
                         recCount = recCount + 1
-                        load_controlsettings(CType(ctrl, Object), formname)
+                        load_controlsettings(ctrl, formname)
                     Case "System.Windows.Forms.TreeView"
                         ' A fill-docked TreeView takes its bounds from docking: it is skipped, and
                         ' the controls after it are restored.
@@ -397,7 +397,7 @@ ctrlexit:
                         write_elementdata(xmlelem, isnew, ctrl.Name, panelpos, panelsize, FormWindowState.Normal)
                         If isnew Then parent.AppendChild(xmlelem)
                         recCount = recCount + 1
-                        save_controlsettings(CType(ctrl, Object), formname, parent)
+                        save_controlsettings(ctrl, formname, parent)
                     Case "Infragistics.Win.UltraWinTabControl.UltraTabControl"
                         Dim panelpos As Point = ctrl.Location
                         Dim panelsize As Size = ctrl.Size
@@ -406,7 +406,7 @@ ctrlexit:
                         write_elementdata(xmlelem, isnew, ctrl.Name, panelpos, panelsize, FormWindowState.Normal)
                         If isnew Then parent.AppendChild(xmlelem)
                         recCount = recCount + 1
-                        save_controlsettings(CType(ctrl, Object), formname, parent)
+                        save_controlsettings(ctrl, formname, parent)
                     Case "Infragistics.Win.UltraWinTabControl.UltraTabPageControl"
                         Dim panelpos As Point = ctrl.Location
                         Dim panelsize As Size = ctrl.Size
@@ -415,7 +415,7 @@ ctrlexit:
                         write_elementdata(xmlelem, isnew, ctrl.Name, panelpos, panelsize, FormWindowState.Normal)
                         If isnew Then parent.AppendChild(xmlelem)
                         recCount = recCount + 1
-                        save_controlsettings(CType(ctrl, Object), formname, parent)
+                        save_controlsettings(ctrl, formname, parent)
                     Case "Infragistics.Win.UltraWinDock.WindowDockingArea"
                         Dim panelpos As Point = ctrl.Location
                         Dim panelsize As Size = ctrl.Size
@@ -424,7 +424,7 @@ ctrlexit:
                         write_elementdata(xmlelem, isnew, ctrl.Name, panelpos, panelsize, FormWindowState.Normal)
                         If isnew Then parent.AppendChild(xmlelem)
                         recCount = recCount + 1
-                        save_controlsettings(CType(ctrl, Object), formname, parent)
+                        save_controlsettings(ctrl, formname, parent)
                     Case "Infragistics.Win.UltraWinDock.DockableWindow"
                         Dim panelpos As Point = ctrl.Location
                         Dim panelsize As Size = ctrl.Size
@@ -433,7 +433,7 @@ ctrlexit:
                         write_elementdata(xmlelem, isnew, ctrl.Name, panelpos, panelsize, FormWindowState.Normal)
                         If isnew Then parent.AppendChild(xmlelem)
                         recCount = recCount + 1
-                        save_controlsettings(CType(ctrl, Object), formname, parent)
+                        save_controlsettings(ctrl, formname, parent)
                     Case "Infragistics.Win.UltraWinGrid.UltraGrid"
                         Dim panelpos As Point = ctrl.Location
                         Dim panelsize As Size = ctrl.Size
