@@ -133,9 +133,9 @@ Public Class clsInnovaphoneSoap
                             objType = UserInfoRecord.type
                             If objType Is Nothing Then objType = String.Empty
                             Select Case objType.ToLower
-                                Case "ep".ToLower
+                                Case "ep"
                                     isValidType = True
-                                Case "map".ToLower
+                                Case "map"
                                     isValidType = True
                                 Case Else
                                     ' A custom type is accepted only if it appears in CustomTypes
