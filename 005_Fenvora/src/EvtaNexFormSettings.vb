@@ -9,7 +9,6 @@ Public Class EvtaNexFormSettings
     ''' </summary>
     Private Const m_BlobKey As String = "EvtaNexAMS3_Manager"
     Private init_done As Boolean
-    Private m_datafile As String = "forms.xml" 'xmlfilepath
     Private m_haschanged As Boolean = False
     Private m_SqlConnection As SqlClient.SqlConnection
     Private m_UserId As Integer
@@ -247,7 +246,6 @@ Public Class EvtaNexFormSettings
                         get_controldata(saveXpath, ctrl)
                 End Select
             Next
-ctrlexit:
         Catch ex As Exception
         Finally
 
