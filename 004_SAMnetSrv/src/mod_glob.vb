@@ -101,7 +101,6 @@ Module Mod_glob
     End Sub
 
     Friend Sub LogMsg(ByVal cat As LogCat, ByVal Msg As String)
-        Dim now_string As String = String.Empty
         Try
             'Nachricht ermitteln
             Select Case cat
@@ -126,8 +125,7 @@ Module Mod_glob
                 Case Else
                     Msg = "???? - " & Msg
             End Select
-            now_string = Now.ToString & "." & Now.Millisecond.ToString("000") & " - "
-            Msg = now_string & Msg
+            Msg = Now.ToString & "." & Now.Millisecond.ToString("000") & " - " & Msg
             m_logger.AddLogMessages(Msg)
             'jetzt mit writelog
         Catch ex As Exception
@@ -269,7 +267,6 @@ Module Mod_glob
     Public Function queryRegistryValue(ByVal keyName As String, ByVal valueName As String, ByRef defaultValue As Object) As Object
         Dim regVal As Object = Nothing
         Try
-            Dim val_string As String = String.Empty
             regVal = Microsoft.Win32.Registry.GetValue(keyName, valueName, Nothing)
             If regVal Is Nothing Then
                 regVal = defaultValue
