@@ -17,9 +17,9 @@ Public Class cls_logging
     End Sub
 
     Sub New(ByVal logFile As String, ByVal maxsizeMB As Integer, ByVal maxArchive As Integer)
-        Dim o As AutoResetEvent
+        Dim timerState As AutoResetEvent
         Dim cb As New TimerCallback(AddressOf Timer_Elapsed)
-        o = New AutoResetEvent(False)
+        timerState = New AutoResetEvent(False)
         Me.m_logfile = logFile
         ' maxsizeMB is in units of DEFAULT_MAXSIZE bytes, so 2 gives 20971520. Values above 204
         ' overflow Integer and the constructor throws.
@@ -27,7 +27,7 @@ Public Class cls_logging
         m_maxArchiveCount = maxArchive
         logmessages = New System.Collections.Queue
         'Init timer
-        Timer = New Threading.Timer(cb, o, 1, 1)
+        Timer = New Threading.Timer(cb, timerState, 1, 1)
     End Sub
 #End Region
 
@@ -168,21 +168,21 @@ Public Class cls_logging
 
         Try
             Dim NewFileName As String
-            Dim archive As New System.IO.FileInfo(Path)
+            Dim liveLog As New System.IO.FileInfo(Path)
 
             ' Rotation must run before compressing so the .1 slot is free. For example, with a
             ' count of 3: .3 is deleted, .2 becomes .3, .1 becomes .2, then a new .1 is written.
-            LogRotate(archive.Directory.FullName)
+            LogRotate(liveLog.Directory.FullName)
 
             ' "app.log" becomes "app.1.log.gz". LogRotate rebuilds the base by cutting four
             ' characters, so both names agree when the log ends in .log.
-            NewFileName = archive.FullName.Substring(0, archive.FullName.Length - archive.Extension.Length)
+            NewFileName = liveLog.FullName.Substring(0, liveLog.FullName.Length - liveLog.Extension.Length)
             NewFileName &= ".1.log.gz"
 
             ' The live log is removed only after a successful compress. Otherwise it stays, and
             ' the next write retries archiving.
             If Compress(Path, NewFileName) Then
-                archive.Delete()
+                liveLog.Delete()
             End If
 
         Catch ex As Exception
@@ -195,14 +195,14 @@ Public Class cls_logging
         Dim path As String
         Dim item As String
         Dim target As String
-        Dim archive As System.IO.DirectoryInfo
+        Dim logFolder As System.IO.DirectoryInfo
 
         Try
-            archive = New IO.DirectoryInfo(DirectoryName)
+            logFolder = New IO.DirectoryInfo(DirectoryName)
             Dim currentLog As IO.FileInfo = New System.IO.FileInfo(m_logfile)
             ' Rotation needs exactly one match. Otherwise nothing shifts, and Compress overwrites
             ' any existing .1 archive because it uses FileMode.Create.
-            Dim items() As IO.FileInfo = archive.GetFiles(currentLog.Name)
+            Dim items() As IO.FileInfo = logFolder.GetFiles(currentLog.Name)
             If items.Length = 1 Then
                 'Get FullPath of File
                 currentLog = New IO.FileInfo(items(0).FullName)
