@@ -443,14 +443,14 @@ Public Class EvtaNexFormSettings
                         With CType(ctrl, Object)
                             For Each grdband In .DisplayLayout.Bands
                                 For Each grdcol In grdband.Columns
-                                    Dim hide As Boolean = False
+                                    Dim skip As Boolean = False
                                     ' Columns tagged "NoFormSetting" are not written. Load still
                                     ' looks them up and finds only an element written before they
                                     ' were tagged.
                                     If TypeOf grdcol.Tag Is String Then
-                                        If grdcol.Tag = "NoFormSetting" Then hide = True
+                                        If grdcol.Tag = "NoFormSetting" Then skip = True
                                     End If
-                                    If Not hide Then
+                                    If Not skip Then
                                         ' Key and band index together identify a column, so the
                                         ' same key in two bands gets two elements.
                                         saveXpath = "/formsettings/form[@name='" & formname & "']/InfraGrid[@name='" & ctrl.Name & "']" & "/GridColumn[@column_key='" & grdcol.Key & "'][@Band_Index='" & grdband.Index & "']"
