@@ -75,7 +75,6 @@ Public Class EvtaNexLog
 
     Public Sub LogError(ByVal objErr As Exception, ByVal strSubName As String, ByVal WriteHeader As Boolean, Optional ByVal lErrorID As Integer = 0, Optional ByVal strAddInfo As String = "")
         Dim objEntry As CLogError
-        Dim objEntryNull As CLogError = Nothing
 
         ' Failures are swallowed, so logging never throws into the caller. A failed entry is
         ' simply lost.
@@ -83,7 +82,7 @@ Public Class EvtaNexLog
             Try
 
                 objEntry = New CLogError(objErr, m_LOGFILENAME, m_LOGFILEPATH, WriteHeader, strSubName, lErrorID, strAddInfo)
-                If objEntry Is objEntryNull Then
+                If objEntry Is Nothing Then
                     Exit Sub
                 End If
                 SyncLock m_LogQueue_Lock
@@ -103,14 +102,13 @@ Public Class EvtaNexLog
                       Optional ByVal bDebugModeOnly As Boolean = False)
 
         Dim objEntry As CLogMessage
-        Dim objEntryNull As CLogMessage = Nothing
 
         ' Failures are swallowed here as well. The message is queued and written by the timer, not
         ' in this call.
         Try
             ' Insert an entry
             objEntry = New CLogMessage(strLogMsg, m_LOGFILENAME, m_LOGFILEPATH, WriteHeader, eLogSection, bDebugModeOnly, gcolDebugSections)
-            If objEntry Is objEntryNull Then
+            If objEntry Is Nothing Then
                 Exit Sub
             End If
             SyncLock m_LogQueue_Lock
