@@ -245,9 +245,9 @@ Module Mod_glob
     '------------------------------------------------------------------------------------------------------------
     Public Sub get_DBVersion()
         Try
-            Dim aRd As SqlClient.SqlDataReader = evtanexDB.ExecuteReader("SELECT vernum from ver order by vernum desc", CommandType.Text)
-            aRd.Read()
-            gDBVersion = evtanexDB.GetColumnVal(aRd, "vernum", "1.00.00")
+            Dim reader As SqlClient.SqlDataReader = evtanexDB.ExecuteReader("SELECT vernum from ver order by vernum desc", CommandType.Text)
+            reader.Read()
+            gDBVersion = evtanexDB.GetColumnVal(reader, "vernum", "1.00.00")
         Catch ex As System.Exception
             LogError(ex, "get_DBversion", True)
         Finally
@@ -307,23 +307,23 @@ Module Mod_glob
                 params = "-u "
             End If
             params = params & ControlChars.Quote & CheckSlash(evtanexAppInfo.GetPath) & "SAMnetSrv.exe" & ControlChars.Quote
-            Dim RegSvr32ProcessInfo As New ProcessStartInfo(CheckSlash(NetPath) & "InstallUtil.exe")
-            RegSvr32ProcessInfo.Arguments = params
-            RegSvr32ProcessInfo.WindowStyle = ProcessWindowStyle.Hidden
-            Process.Start(RegSvr32ProcessInfo)
+            Dim installUtilInfo As New ProcessStartInfo(CheckSlash(NetPath) & "InstallUtil.exe")
+            installUtilInfo.Arguments = params
+            installUtilInfo.WindowStyle = ProcessWindowStyle.Hidden
+            Process.Start(installUtilInfo)
         Catch ex As System.Exception
             LogError(ex, "RegisterService", True)
             ' Main exits next: this gives the logger's timer the time to write the error.
             System.Threading.Thread.Sleep(200)
         End Try
     End Sub
-    Public Function CheckSlash(ByVal Stream As String) As String
-        If Stream Is Nothing Then
+    Public Function CheckSlash(ByVal path As String) As String
+        If path Is Nothing Then
             Return String.Empty
-        ElseIf Stream = "" Then
+        ElseIf path = "" Then
             Return String.Empty
         End If
-        Return Stream & IIf(Right$(Stream, 1) = "\", "", "\")
+        Return path & IIf(Right$(path, 1) = "\", "", "\")
     End Function
 
     Public Function StateToString(ByVal callstate As Integer) As String
