@@ -9,7 +9,7 @@ Imports CiscoSOAP
 Imports Xunit
 
 ''' <summary>
-''' The Cisco jobs (C1-C7) through cls_main as the service creates it, against the database stand-in
+''' The Cisco jobs through cls_main as the service creates it, against the database stand-in
 ''' (cisco_test) and a call-manager stand-in started per test: site A answers as v4 (http) on
 ''' 127.0.0.21, site B as v5x (https:8443) on 127.0.0.22, and nothing answers for the first site,
 ''' 127.0.0.23. Needs MONO_IOMAP=all (the log path is built with "\").
@@ -141,7 +141,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C1_C2_StartAndRefresh_FindTheDevicesOfEachSite()
+  Public Sub StartAndRefresh_FindTheDevicesOfEachSite()
     Dim main As cls_main = Start()
     Assert.Equal("SEP0000000000A1|SEP0000000000A2", main.getMacById(ids("101")))
     Assert.Equal("SEP0000000000B1", main.getMacById(ids("201")))
@@ -154,7 +154,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C1_Start_TakesACssRowWhoseOtherDefaultFlagIsNull()
+  Public Sub Start_TakesACssRowWhoseOtherDefaultFlagIsNull()
     Sql("update css set isdefaultcheckin = null")
     Dim main As cls_main = Start()
     main.doCheckInCheckout(False)
@@ -173,7 +173,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C3_LookUps_AnswerFromTheRightSiteOrEmpty()
+  Public Sub LookUps_AnswerFromTheRightSiteOrEmpty()
     Dim main As cls_main = Start()
     Assert.Equal("SEP0000000000A2", main.getMacByIp("127.0.1.2"))
     Assert.Equal("SEP0000000000B1", main.getMacByIp("127.0.1.3"))
@@ -188,7 +188,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C3_LookUpsOfAPhoneWithoutLines_LeaveTheDownloadWhole()
+  Public Sub LookUpsOfAPhoneWithoutLines_LeaveTheDownloadWhole()
     Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'CPNDUpdateRichtung', '0')")
     Dim main As cls_main = Start()
     CallManager("A1", "insert into device (pkid, name, ipaddress) values ('{A3}', 'SEP0000000000A3', '127.0.1.4')")
@@ -200,7 +200,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C4_ManualDownload_RaisesEachDirectoryNumberOnceWithDisplayElseLabel()
+  Public Sub ManualDownload_RaisesEachDirectoryNumberOnceWithDisplayElseLabel()
     Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'CPNDUpdateRichtung', '0')")
     Dim main As cls_main = Start()
     Group("G1")
@@ -211,7 +211,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C4_ManualGroupWhoseNameIsPartOfAnotherStillDownloads()
+  Public Sub ManualGroupWhoseNameIsPartOfAnotherStillDownloads()
     Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'CPNDUpdateRichtung', '0')")
     Dim main As cls_main = Start()
     Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'DataExchangeCPNDTimerG12', @p0)", Now.AddSeconds(-1).ToString("yyyyMMddHHmmss") & "|1")
@@ -222,7 +222,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C4_ManualUpload_RenamesTheLinesMarksTheRowAndSkipsUnchangedRows()
+  Public Sub ManualUpload_RenamesTheLinesMarksTheRowAndSkipsUnchangedRows()
     Sql("insert into cfg (section, keyword, cfgvalue) values ('System', 'CPNDUpdateRichtung', '1'), ('System', 'RecCPNDAenderung', '1')")
     Dim main As cls_main = Start()
     Group("G1", "101", "201")
@@ -241,7 +241,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C5_Lock_SwitchesToTheCheckoutCssResetsAndWritesTheStatus()
+  Public Sub Lock_SwitchesToTheCheckoutCssResetsAndWritesTheStatus()
     Dim main As cls_main = Start()
     main.doCheckInCheckout(False)
     ' v4: the row's check-out CSS (A1 is reset for 101 and 102); v5x: the site's default, the row's language and the alerting name.
@@ -252,7 +252,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C5_HotelRowWithNullStatus_IsLockedOnceAndLaterSitesStillRun()
+  Public Sub HotelRowWithNullStatus_IsLockedOnceAndLaterSitesStillRun()
     Sql("update org00 set statreq = null, statakt = null, hotel = @p0 where orgnum = '101'", True)
     Dim main As cls_main = Start()
     main.doCheckInCheckout(True)
@@ -263,7 +263,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C5_UnknownExtension_IsSkippedAfterThreeMissesUntilRefresh()
+  Public Sub UnknownExtension_IsSkippedAfterThreeMissesUntilRefresh()
     Dim main As cls_main = Start()
     For i As Integer = 1 To 4
       main.doCheckInCheckout(False)
@@ -277,7 +277,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C6_UpdateDevice_PushesOneExtensionsNameOrFailsForAnUnknownId()
+  Public Sub UpdateDevice_PushesOneExtensionsNameOrFailsForAnUnknownId()
     Dim main As cls_main = Start()
     Assert.True(main.updateDevice(ids("201")))
     Assert.Equal("201 Dr Jones|201 Dr Jones|Dr Jones||en|1", State("SEP0000000000B1", "201"))
@@ -285,14 +285,14 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C6_UpdateDevice_ReportsAPushThatFailed()
+  Public Sub UpdateDevice_ReportsAPushThatFailed()
     Dim main As cls_main = Start()
     CallManager("B1", "delete from device where name = 'SEP0000000000B1'")
     Assert.False(main.updateDevice(ids("201")))
   End Sub
 
   <Fact>
-  Public Sub C7_Log_IsWrittenAndRotatedPastItsSize()
+  Public Sub Log_IsWrittenAndRotatedPastItsSize()
     Dim log As String = Path.Combine(root, "CCM_SOAP.log")
     Using f As FileStream = File.Create(log)
       f.SetLength(10485761)
@@ -304,7 +304,7 @@ Public Class CiscoJobsTests
   End Sub
 
   <Fact>
-  Public Sub C7_Log_WritesTheReportOfAnExceptionThatWasNeverThrown()
+  Public Sub Log_WritesTheReportOfAnExceptionThatWasNeverThrown()
     Dim log As String = Path.Combine(root, "errors.log")
     Dim logger As New cls_logging(log, 1)
     GetType(cls_logging).GetMethod("LogError", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).Invoke(logger, {New Exception("outer", New Exception("never thrown")), "Proc", False})
