@@ -17,7 +17,6 @@ Public Class EvtaNexLog
     End Structure
 
     Private gcolDebugSections As CLogMessage.CColDebugSections
-    Private gszEventLogSource As String = ""
     Private gszLogFile As String = ""
 
     ''' <summary>
