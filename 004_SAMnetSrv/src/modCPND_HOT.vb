@@ -362,7 +362,6 @@ exit_function:
     Private Function getdefaultnstSettingMandant(ByVal Mandant As Integer) As STRUCT_DEFNST
         Dim RetValue As STRUCT_DEFNST
         Dim tmpvar As String
-        Dim idx As Integer
         Dim idx1 As Integer
         Dim idx2 As Integer
 
@@ -403,19 +402,15 @@ exit_function:
             If tmpvar.IndexOf(",") <> -1 Then tmpvar = US_Num_Format(tmpvar)
             RetValue.nstlimit = CDec(Val(tmpvar))
 
-            idx = 2
             ' Indices run from 0 to MAX_ORGANZ, and index 0 is never filled.
             ReDim RetValue.org(MAX_ORGANZ)
-            idx = 3
             For idx1 = 1 To MAX_ORGANZ
                 RetValue.org(idx1) = CInt(Val(evtanexDB.ReadCfg("System", "def_org" & idx1.ToString, "0", -1, Mandant)))
                 ' A stored -1 is kept as 0.
                 If RetValue.org(idx1) = -1 Then RetValue.org(idx1) = 0
             Next
 
-            idx = 4
             ReDim RetValue.orgfeld(0 To 9)
-            idx = 5
             For idx2 = 0 To 9
                 RetValue.orgfeld(idx2) = evtanexDB.ReadCfg("System", "def_feld" & (idx2 + 1).ToString, "", -1, Mandant)
             Next
