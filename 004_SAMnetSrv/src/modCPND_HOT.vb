@@ -53,7 +53,7 @@ Module modCPND_HOT
         ' pending.
         Dim RetVal As Boolean = True
         Try
-            Dim vdt As DateTime
+            Dim referenceTime As DateTime
             Dim maxdt As String
             Dim rdr As SqlDataReader
 
@@ -78,11 +78,11 @@ Module modCPND_HOT
             If cnt = 0 Then RetVal = False : GoTo exit_function
             ' With an empty value the reference time is Now, so the difference is 0 and the result
             ' stays pending unless the timeout is 0 or less.
-            If Len(maxdt) Then vdt = evtanexDB.SQLtoDate(maxdt) Else vdt = Now
+            If Len(maxdt) Then referenceTime = evtanexDB.SQLtoDate(maxdt) Else referenceTime = Now
             ' Abs makes a reference time in the future count like one in the past. Example: with a
             ' timeout of 300, a value 400 s old gives 400 >= 300 and nothing is pending, while one
             ' 120 s old still counts as pending.
-            If Math.Abs(DateDiff("s", vdt, Now)) >= CheckinOutTimeout Then RetVal = False
+            If Math.Abs(DateDiff("s", referenceTime, Now)) >= CheckinOutTimeout Then RetVal = False
 
 
         Catch ex As Exception
@@ -112,7 +112,7 @@ exit_function:
         Dim DefNst As STRUCT_DEFNST
         Dim idx As Integer
         Dim id As Long
-        Dim strHotInfo As String
+        Dim strTimestamp As String
         Dim strNote As String
         Dim strFieldName As String
         Dim sqlRead As SqlDataReader
@@ -177,9 +177,9 @@ exit_function:
             If strExtNam.Length = 0 Then strExtNam = DefNst.nbstnam
 
             varModifiedBy = "CPND Abgleich"
-            strHotInfo = Date.Now.ToLongDateString() & _
+            strTimestamp = Date.Now.ToLongDateString() & _
                                 " " & Date.Now.ToLongTimeString
-            varModifiedDescription = "Abgleich erfolgreich um " & strHotInfo
+            varModifiedDescription = "Abgleich erfolgreich um " & strTimestamp
 
             If dt.Rows.Count > 0 Then
                 For orgRowCount = 0 To dt.Rows.Count - 1
@@ -199,7 +199,7 @@ exit_function:
                 'Nebenstelle ist nicht vorhanden und wird nun angelegt
                 step_ = "Nebenstelle anlegen"
 
-                strNote = "Automatisch angelegt von CPND Abgleich am: " & strHotInfo
+                strNote = "Automatisch angelegt von CPND Abgleich am: " & strTimestamp
                 Row = dt.NewRow
 
                 Row("orgnum") = Left(strExtNum, dt.Columns("orgnum").MaxLength)
@@ -361,7 +361,7 @@ exit_function:
     ''' <remarks></remarks>
     Private Function getdefaultnstSettingMandant(ByVal Mandant As Integer) As STRUCT_DEFNST
         Dim RetValue As STRUCT_DEFNST
-        Dim tmpvar As String
+        Dim valueText As String
         Dim idx1 As Integer
         Dim idx2 As Integer
 
@@ -394,13 +394,13 @@ exit_function:
             ' The default factor is built with the Windows decimal separator, giving "0,07674" on
             ' a comma locale. The comma is then turned into "." because Val only accepts "." as
             ' the decimal point.
-            tmpvar = CStr(evtanexDB.ReadCfg("System", "def_faktor", "0" & GetWinIniWert("intl", "sdecimal", ".") & "07674", -1, Mandant))
-            If tmpvar.IndexOf(",") <> -1 Then tmpvar = US_Num_Format(tmpvar)
-            RetValue.charge = CDec(Val(tmpvar))
+            valueText = CStr(evtanexDB.ReadCfg("System", "def_faktor", "0" & GetWinIniWert("intl", "sdecimal", ".") & "07674", -1, Mandant))
+            If valueText.IndexOf(",") <> -1 Then valueText = US_Num_Format(valueText)
+            RetValue.charge = CDec(Val(valueText))
 
-            tmpvar = CStr(evtanexDB.ReadCfg("System", "def_HotelLimit", 0, -1, Mandant))
-            If tmpvar.IndexOf(",") <> -1 Then tmpvar = US_Num_Format(tmpvar)
-            RetValue.nstlimit = CDec(Val(tmpvar))
+            valueText = CStr(evtanexDB.ReadCfg("System", "def_HotelLimit", 0, -1, Mandant))
+            If valueText.IndexOf(",") <> -1 Then valueText = US_Num_Format(valueText)
+            RetValue.nstlimit = CDec(Val(valueText))
 
             ' Indices run from 0 to MAX_ORGANZ, and index 0 is never filled.
             ReDim RetValue.org(MAX_ORGANZ)
@@ -443,9 +443,9 @@ exit_function:
         End If
         Return (retval)
     End Function
-    Private Function US_Num_Format(ByVal intnum As String) As String
+    Private Function US_Num_Format(ByVal numText As String) As String
         Dim ret As String
-        Dim tmp As String
+        Dim character As String
         Dim Decsep As Char
         Dim Tousep As Char
 
@@ -462,14 +462,14 @@ exit_function:
         ' Each decimal separator becomes "." and thousand separators are dropped. Example:
         ' "1.234,5" with "," as the decimal separator gives "1234.5". If both separators are the
         ' same character, Case Decsep matches first and it is read as decimal.
-        For i As Integer = 1 To intnum.Length
-            tmp = Mid(intnum, i, 1)
-            Select Case tmp
+        For i As Integer = 1 To numText.Length
+            character = Mid(numText, i, 1)
+            Select Case character
                 Case Decsep
                     ret = ret & "."
                 Case Tousep
                 Case Else
-                    ret = ret & Mid(intnum, i, 1)
+                    ret = ret & Mid(numText, i, 1)
             End Select
         Next
 
@@ -484,15 +484,15 @@ exit_function:
     Private Function get_mandantids() As Integer()
         Dim retval(0) As Integer
         Dim rdr As SqlDataReader
-        Dim tmpVal As Collections.ArrayList
-        tmpVal = New Collections.ArrayList
+        Dim ids As Collections.ArrayList
+        ids = New Collections.ArrayList
         Try
             Dim SQL As String
             SQL = "SELECT id from tbl_customer"
             rdr = evtanexDB.ExecuteReader(SQL, CommandType.Text)
 
             While rdr.Read
-                tmpVal.Add(evtanexDB.GetColumnVal(rdr, "id", 0))
+                ids.Add(evtanexDB.GetColumnVal(rdr, "id", 0))
             End While
 
             evtanexDB.CloseReader()
@@ -505,11 +505,11 @@ exit_function:
         Try
             ' Ids read before a failure are still returned. With none read, the result is a single
             ' 0.
-            If tmpVal.Count > 0 Then
-                ReDim retval(tmpVal.Count - 1)
+            If ids.Count > 0 Then
+                ReDim retval(ids.Count - 1)
                 Dim idx As Integer
-                For idx = 0 To tmpVal.Count - 1
-                    retval(idx) = CInt(tmpVal(idx))
+                For idx = 0 To ids.Count - 1
+                    retval(idx) = CInt(ids(idx))
                 Next
             Else
                 ReDim retval(0)
@@ -524,7 +524,7 @@ exit_function:
     ''' This caches the lowest customer id for the module. A value of 0 counts as not fetched, so
     ''' the query runs again on the next call.
     ''' </summary>
-    Private m As Long
+    Private cachedDefaultMandantID As Long
     Private Function get_DefaultExtensionForMandant(ByVal MandantID As Long) As STRUCT_DEFNST
         Dim idx As Integer
         For idx = 0 To DEFAULT_EXTENSION.Length - 1
@@ -541,11 +541,11 @@ exit_function:
         Dim RetValue As Long
         Dim rdr As SqlDataReader
         Try
-            If m = 0 Then
+            If cachedDefaultMandantID = 0 Then
                 rdr = evtanexDB.ExecuteReader("SELECT min(id) as MinID FROM tbl_customer", CommandType.Text, 30)
-                If rdr.Read Then m = CLng(evtanexDB.GetColumnVal(rdr, "MinID", 0))
+                If rdr.Read Then cachedDefaultMandantID = CLng(evtanexDB.GetColumnVal(rdr, "MinID", 0))
             End If
-            RetValue = m
+            RetValue = cachedDefaultMandantID
 
         Catch ex As Exception
             LogError(ex, "get_defaultMandantID", False)
