@@ -64,14 +64,14 @@ Public Class MessageReceiver
         Try
             ' Exactly one CR is allowed. For "x=VRS  " CR "hi" the receiver is "VRS  " and the
             ' message is "hi". A header without "=" throws and returns False.
-            Dim temp() As String = rawMessage.Split(vbCr)
+            Dim parts() As String = rawMessage.Split(vbCr)
 
             receiver = ""
             message = ""
 
-            If temp.Length = 2 Then
-                message = temp(1)
-                receiver = temp(0).Split("=")(1)
+            If parts.Length = 2 Then
+                message = parts(1)
+                receiver = parts(0).Split("=")(1)
 
                 getReceiver = True
             Else
