@@ -2,7 +2,7 @@ Imports System.IO
 Imports Xunit
 Imports SAMnetSrv
 
-' S3 (CPND_SetExtension) and the check-in/out pending rule of S2, called as the service's timer calls them.
+' CPND_SetExtension and the check-in/out pending rule, called as the service's timer calls them.
 Public Class CpndTests
     Public Sub New()
         Reset()

@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 Imports Xunit
 Imports SAMnetSrv
 
-' S1/S5 and the licence: OnStart and OnStop of the service in this process, and (Run) the built
+' The licence, OnStart and OnStop of the service in this process, and (Run) the built
 ' SAMnetSrv.exe started by 004_SAMnetSrv/start-service.sh under mono-service against the stand-ins.
 Public Class StartTests
     Private Class TestService
@@ -96,7 +96,7 @@ Public Class StartTests
         End Try
     End Sub
 
-    ' S6: here InstallUtil cannot be found, and the exe ends right after; its error is in the log.
+    ' Here InstallUtil cannot be found, and the exe ends right after; its error is in the log.
     <Fact>
     Public Sub RegisterWithoutInstallUtilLogsTheError()
         Registry.SetValue(Key & "Logging", "_LogPathOverride", Path.Combine(Dir, "svc") & "/")

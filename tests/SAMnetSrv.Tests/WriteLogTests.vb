@@ -4,7 +4,7 @@ Imports System.Threading
 Imports Xunit
 Imports SAMnetSrv
 
-' S8: cls_writelog writes queued messages from its timer, collapses repeats, rotates past its size.
+' cls_writelog writes queued messages from its timer, collapses repeats, rotates past its size.
 Public Class WriteLogTests
     <Fact>
     Public Sub WritesCollapsesRepeatsAndRotates()
