@@ -161,7 +161,7 @@ Public Class cls_writelog
     Private Function Compress(ByVal Filename As String, ByVal OutputName As String) As Boolean
         Dim bFile() As Byte
         Dim fs As System.IO.FileStream = New System.IO.FileStream(Filename, System.IO.FileMode.Open)
-        Dim msOut As System.IO.FileStream = Nothing
+        Dim outStream As System.IO.FileStream = Nothing
 
         ' The whole log is read into memory before compressing.
         ReDim bFile(CInt(fs.Length) - 1)
@@ -171,18 +171,18 @@ Public Class cls_writelog
 
             Dim gz As System.IO.Compression.GZipStream
 
-            msOut = New System.IO.FileStream(OutputName, System.IO.FileMode.Create)
-            gz = New System.IO.Compression.GZipStream(msOut, System.IO.Compression.CompressionMode.Compress)
+            outStream = New System.IO.FileStream(OutputName, System.IO.FileMode.Create)
+            gz = New System.IO.Compression.GZipStream(outStream, System.IO.Compression.CompressionMode.Compress)
             gz.Write(bFile, 0, bFile.Length)
             gz.Close()
 
-            msOut.Close()
+            outStream.Close()
             Return True
         Catch ex As Exception
             Return False
         Finally
             fs.Close()
-            If msOut IsNot Nothing Then msOut.Close()
+            If outStream IsNot Nothing Then outStream.Close()
         End Try
     End Function
 
