@@ -125,8 +125,6 @@ Module mod_glob
          LogPath = System.IO.Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location)
          LogPath = System.AppDomain.CurrentDomain.BaseDirectory
 
-      Else
-         LogPath = LogPath
       End If
 
          ' Logging
