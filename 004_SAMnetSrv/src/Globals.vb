@@ -228,7 +228,6 @@ Namespace Messaging
                 ' convert message to bytes
                 ReDim outBuff(0)
                 asc = New System.Text.ASCIIEncoding
-                ReDim inBuff(message.Length)
                 inBuff = asc.GetBytes(message.ToCharArray, 0, message.Length)
 
                 ' send message

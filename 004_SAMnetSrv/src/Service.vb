@@ -62,7 +62,7 @@ Public Class Service
         If gLogPath.Length = 0 Then gLogPath = System.AppDomain.CurrentDomain.BaseDirectory & "\trace\"
 
         evtanexAppInfo = New Fenvora.EvtaNexAppInfos(Assembly.GetExecutingAssembly())
-        initLogger(gLogPath & "SAMnetSrv.log", logSize, logRot)
+        initLogger(gLogPath & logFilename, logSize, logRot)
 
         ' The switches are compared exactly and case-sensitively. Both register and unregister
         ' exit without running, and any other argument starts the service normally.

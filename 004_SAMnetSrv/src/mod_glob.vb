@@ -10,7 +10,6 @@ Module Mod_glob
     '-----------------------------------------------------------------------------------------------------
     ' Definitions
     '-----------------------------------------------------------------------------------------------------
-    Public Const leer As String = " "
     Public Const logFilename As String = "SAMnetSrv.log"
     Private m_logger As cls_writelog
 
@@ -141,7 +140,6 @@ Module Mod_glob
         Dim ex As System.Exception
         Dim errmeldung As String
         Try
-            errmeldung = String.Empty
             ex = procex
 
             errmeldung = "EvtaNex (c) " & _
