@@ -161,7 +161,7 @@ Public Class Service
         ' first tick.
         Static CPND_DT As System.DateTime = System.DateTime.MinValue
         Static LIZ_DT As System.DateTime = System.DateTime.MinValue
-        Static NCC_CC_DT As System.DateTime = System.DateTime.MinValue
+        Static CHECKINOUT_DT As System.DateTime = System.DateTime.MinValue
         Static CCM_DT As System.DateTime = System.DateTime.MinValue
 
         ' Elapsed fires on pool threads, so stopping here keeps a slow SOAP call from overlapping
@@ -204,7 +204,7 @@ Public Class Service
             End If
 
             '** CheckinCheckout
-            If NCC_CC_DT <= System.DateTime.Now.AddSeconds(-5) Then
+            If CHECKINOUT_DT <= System.DateTime.Now.AddSeconds(-5) Then
                 ' While a check-in or check-out is pending, nothing runs and the stamp is not
                 ' updated, so the check repeats every tick.
                 If checkCheckinOut_Pending(CheckinOutTimeout) = False Then
@@ -228,7 +228,7 @@ Public Class Service
                             INNO_SOAP.makeHotCheckInOutCodes(getHotLiz)
                         End If
                     End SyncLock
-                    NCC_CC_DT = System.DateTime.Now
+                    CHECKINOUT_DT = System.DateTime.Now
                 End If
             End If
 
