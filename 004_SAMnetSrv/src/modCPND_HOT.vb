@@ -118,7 +118,7 @@ exit_function:
         Dim sqlRead As SqlDataReader
         Dim step_ As String = String.Empty
         Dim strSearchExtNum As String
-        Dim tableName As String
+        Dim siteColumn As String
         Dim varModifiedBy As String
         Dim varModifiedDescription As String
         Dim orgRowCount As Integer
@@ -126,12 +126,12 @@ exit_function:
             step_ = "SQL generieren"
             ' The site column name comes from gSiteTableID padded to two digits, e.g. 3 gives
             ' ORG03.
-            tableName = "ORG" & gSiteTableID.ToString("00")
+            siteColumn = "ORG" & gSiteTableID.ToString("00")
 
             ' Rows with autcod = 1 are excluded, and a null autcod counts as 0. Only the extension
             ' number is a parameter; the site and customer ids are integers written into the text.
             strSearchExtNum = "select * from org00 where orgnum=@orgnum and isnull(autcod,0)<>1" + _
-                        " and " & tableName & "=" & iSttID
+                        " and " & siteColumn & "=" & iSttID
             If CustomerID <> -1 Then
                 ' only entries for the given customer
                 strSearchExtNum = strSearchExtNum & " and org00.fld_customerid =" & CustomerID
@@ -293,8 +293,8 @@ exit_function:
                 step_ = "standortzuordnung"
                 ' This is written after the site loop, so it overrides any default already put
                 ' into the same orgNN column.
-                If iSttID <> 0 And tableName <> "" Then
-                    Row(tableName) = iSttID
+                If iSttID <> 0 And siteColumn <> "" Then
+                    Row(siteColumn) = iSttID
                 End If
 
                 LogMsg(LogCat.LOG_MSG, "Nebenstelle automatisch angelegt von CPND Import! Nebenstelle: " & strExtNum & " " & strExtNam)
@@ -422,16 +422,16 @@ exit_function:
     End Function
     Private Function GetWinIniWert(ByVal sektion As String, ByVal KeyWord As String, ByVal [default] As String) As String
         Dim buffer, retval As String
-        Dim l As Integer
+        Dim length As Integer
 
         ' An empty section or key returns "" without calling the API.
         If sektion = "" Then Return ""
         If KeyWord = "" Then Return ""
         '.. /* check parameters */
         buffer = Space(80)
-        l = GetProfileString(sektion, KeyWord, [default], buffer, 80)
+        length = GetProfileString(sektion, KeyWord, [default], buffer, 80)
         ' A zero length means nothing was copied, and the trimmed default is returned.
-        If l = 0 Then
+        If length = 0 Then
             retval = [default].Trim
         Else
             buffer = buffer.Trim
