@@ -63,25 +63,25 @@ Module mod_glob
     ''' </summary>
     Function MakeScrambleUnDo(ByVal Scramble As String) As String
         If Len(Scramble) > 255 Then Scramble = Left(Scramble, 255)
-        Dim LFSR As Integer
+        Dim xorKey As Integer
         Dim ciBase As Integer = 100
         Dim UnScrambleZeichen As Integer
         Dim ReturnWert As String = ""
-        Dim p As String
+        Dim charCode As String
 
         For UnScrambleZeichen = 1 To Len(Scramble)
-            LFSR = UnScrambleZeichen + ciBase
-            LFSR = LFSR Mod 32
-            LFSR = LFSR + 256 - 32
-            p = Asc(Mid(Scramble, UnScrambleZeichen, 1))
-            p = (CLng(p) Xor LFSR) - ciBase
-            p = CDbl(p) Mod 256
+            xorKey = UnScrambleZeichen + ciBase
+            xorKey = xorKey Mod 32
+            xorKey = xorKey + 256 - 32
+            charCode = Asc(Mid(Scramble, UnScrambleZeichen, 1))
+            charCode = (CLng(charCode) Xor xorKey) - ciBase
+            charCode = CDbl(charCode) Mod 256
             ' Mod can leave zero or a negative value. Adding 256 makes it positive before Chr.
-            While Not p > 0
-                p = CDbl(p) + 256
+            While Not charCode > 0
+                charCode = CDbl(charCode) + 256
             End While
 
-            ReturnWert = ReturnWert & Chr(p)
+            ReturnWert = ReturnWert & Chr(charCode)
         Next UnScrambleZeichen
 
         MakeScrambleUnDo = ReturnWert
