@@ -290,7 +290,7 @@ Public Class cFTP
 #Region "DirList"
     Public Function DirList(Optional ByVal cDirectory As String = "..") As String
 
-        Dim mmMemStream As New MemoryStream
+        Dim memStream As New MemoryStream
         Dim strDir As String = String.Empty
 
         If mConnected = False Then Return String.Empty
@@ -311,11 +311,11 @@ Public Class cFTP
 
             strCommand = MyClass.GetResponse()
             If Not strCommand.StartsWith("1") Then mTCPData.Close() : Throw New IOException(strCommand) ' refused: no data comes
-            mmMemStream = MyClass.GetInfo(intPort) ' get information
+            memStream = MyClass.GetInfo(intPort) ' get information
             MyClass.GetTransferReply(strCommand)
 
-            strDir = ASCIIEncoding.ASCII.GetString(mmMemStream.ToArray(), 0, _
-                                                    mmMemStream.Length)
+            strDir = ASCIIEncoding.ASCII.GetString(memStream.ToArray(), 0, _
+                                                    memStream.Length)
             Return strDir
         Catch ex As Exception
             RaiseEvent ErrorOccured(EC.DirListFailed, ex.ToString)
@@ -381,7 +381,7 @@ Public Class cFTP
 #Region "OtherPortGet"
     Private Function OtherPortGet(ByVal intDataPort As Integer, Optional ByVal BytesWillRec As Long = 0) As MemoryStream
 
-        Dim mMemStream As New MemoryStream
+        Dim memStream As New MemoryStream
         If BytesWillRec < 0 Then
             RaiseEvent ErrorOccured(EC.InvalidFileLength, "Invalid file length!")
             Exit Function
@@ -392,7 +392,7 @@ Public Class cFTP
             ReDim mBytes(mTCPData.ReceiveBufferSize)
             intBytesRec = mDataStream.Read(mBytes, 0, _
                                                    mTCPData.ReceiveBufferSize)
-            mMemStream.Write(mBytes, 0, intBytesRec)
+            memStream.Write(mBytes, 0, intBytesRec)
             BytesRecd = intBytesRec
             RaiseEvent Transferring(BytesRecd, BytesWillRec)
             If BytesWillRec = 0 Then
@@ -400,7 +400,7 @@ Public Class cFTP
                     ReDim mBytes(mTCPData.ReceiveBufferSize)
                     intBytesRec = mDataStream.Read(mBytes, 0, _
                                                        mTCPData.ReceiveBufferSize)
-                    mMemStream.Write(mBytes, 0, intBytesRec)
+                    memStream.Write(mBytes, 0, intBytesRec)
                     BytesRecd += intBytesRec
                     RaiseEvent Transferring(BytesRecd, BytesWillRec)
                     Beep()
@@ -411,14 +411,14 @@ Public Class cFTP
                     ReDim mBytes(mTCPData.ReceiveBufferSize)
                     intBytesRec = mDataStream.Read(mBytes, 0, _
                                                             mTCPData.ReceiveBufferSize)
-                    mMemStream.Write(mBytes, 0, intBytesRec)
+                    memStream.Write(mBytes, 0, intBytesRec)
                     BytesRecd += intBytesRec
                     RaiseEvent Transferring(BytesRecd, BytesWillRec)
                 Loop
             End If
 
             mTCPData.Close()
-            Return mMemStream
+            Return memStream
 
         Catch ex As Exception
             RaiseEvent ErrorOccured(EC.DownloadFailed, ex.ToString)
@@ -430,7 +430,7 @@ Public Class cFTP
 #Region "OtherPortPut1"
     Private Function OtherPortPut1(ByVal intDataPort As Integer, ByVal strFN As String, Optional ByVal BytesWillRec As Long = 0) As MemoryStream
         
-        Dim mMemStream As New MemoryStream
+        Dim memStream As New MemoryStream
         Dim intBytesLeft As Integer
         If BytesWillRec < 0 Then
             RaiseEvent ErrorOccured(EC.InvalidFileLength, "Invalid declared file length!")
@@ -450,7 +450,7 @@ Public Class cFTP
                 If mBytes.Length - BytesRecd < 16384 Then
                     intBytesLeft = CType(mBytes.Length - BytesRecd, Integer)
                 End If
-                mMemStream.Write(mBytes, CType(BytesRecd, Integer), intBytesLeft)
+                memStream.Write(mBytes, CType(BytesRecd, Integer), intBytesLeft)
 
                 mDataStream.Write(mBytes, CType(BytesRecd, Integer), intBytesLeft)
                 BytesRecd += intBytesLeft
@@ -459,7 +459,7 @@ Public Class cFTP
 
             mDataStream.Close()
             mTCPData.Close()
-            Return mMemStream
+            Return memStream
 
         Catch ex As Exception
             RaiseEvent ErrorOccured(EC.UploadFailed, ex.ToString)
@@ -470,7 +470,7 @@ Public Class cFTP
 
 #Region "OtherPortPut"
     Private Function OtherPortPut(ByVal intDataPort As Integer, ByVal strFN As String, Optional ByVal BytesWillRec As Long = 0) As MemoryStream
-        Dim mMemStream As New MemoryStream
+        Dim memStream As New MemoryStream
         If BytesWillRec < 0 Then
             RaiseEvent ErrorOccured(EC.InvalidFileLength, "Invalid declared file length!")
             Exit Function
@@ -484,12 +484,12 @@ Public Class cFTP
             intBytesRec = fsRead.Read(mBytes, 0, FileLen(strFN))
             fsRead.Close()
 
-            mMemStream.Write(mBytes, 0, mBytes.Length - 1)
-            mMemStream.WriteTo(mDataStream)
+            memStream.Write(mBytes, 0, mBytes.Length - 1)
+            memStream.WriteTo(mDataStream)
             mDataStream.Close()
             mTCPData.Close()
 
-            Return mMemStream
+            Return memStream
 
         Catch ex As Exception
             RaiseEvent ErrorOccured(EC.UploadFailed, ex.ToString)
@@ -529,7 +529,7 @@ Public Class cFTP
     Public Function FtpGetFile(ByVal strFile As String, ByVal strDest As String, _
                                     ByVal intSize As Long) As MemoryStream
         'either downloads and load via memstream or loads into file
-        Dim mMemstream As New MemoryStream()
+        Dim memStream As New MemoryStream()
         If mConnected = False Then Return Nothing
 
         Try
@@ -543,9 +543,9 @@ Public Class cFTP
             strResp = FtpCommand(strResp)
             If Not strResp.StartsWith("1") Then mTCPData.Close() : Throw New IOException(strResp) ' refused: no data comes
 
-            mMemstream = OtherPortGet(intPort, intSize)
+            memStream = OtherPortGet(intPort, intSize)
             Dim fileBytes As Byte()
-            fileBytes = mMemstream.ToArray
+            fileBytes = memStream.ToArray
             Dim flstr As System.IO.FileStream = System.IO.File.OpenWrite(strDest)
             flstr.Write(fileBytes, 0, fileBytes.Length)
             flstr.SetLength(fileBytes.Length)
@@ -554,7 +554,7 @@ Public Class cFTP
             If strResp.Substring(0, 4) <> "226 " Then _
                     RaiseEvent ErrorOccured( _
                         EC.DownUpLoadFailure, "Transfer failure!")
-            Return mMemstream
+            Return memStream
 
         Catch ex As Exception
             RaiseEvent ErrorOccured(EC.FTPGetFileFailed, ex.ToString)
@@ -567,7 +567,7 @@ Public Class cFTP
 #Region "FTPPutFile"
     Public Function FtpPutFile(ByVal strFile As String, ByVal strDest As String, _
                                         ByVal intSize As Long) As MemoryStream
-        Dim mMemstream As New MemoryStream()
+        Dim memStream As New MemoryStream()
 
         If mConnected = False Then Return Nothing
 
@@ -585,12 +585,12 @@ Public Class cFTP
             i = mFTPResponse.IndexOf(" ", j)
             strResp = mFTPResponse.Substring(j + 1, i - j - 1)
 
-            mMemstream = OtherPortPut(intPort, strFile, intSize)
+            memStream = OtherPortPut(intPort, strFile, intSize)
             strResp = MyClass.GetTransferReply(strStor)
             If strResp.Substring(0, 4) <> "226 " Then _
                     RaiseEvent ErrorOccured( _
                         EC.DownUpLoadFailure, "Transfer failure!")
-            Return mMemstream
+            Return memStream
 
         Catch ex As Exception
             RaiseEvent ErrorOccured(EC.FTPPutFileFailed, ex.ToString)
@@ -603,7 +603,7 @@ Public Class cFTP
 #Region "Fileinformation"
     Public Function FileDet(ByVal strFN As String) As String
 
-        Dim mmMemStream As New MemoryStream
+        Dim memStream As New MemoryStream
         If mConnected = False Then Return String.Empty
 
         Try
@@ -621,11 +621,11 @@ Public Class cFTP
                 mTCPData.Close()
                 Return String.Empty
             End If
-            mmMemStream = MyClass.GetInfo(intPort) ' get information
+            memStream = MyClass.GetInfo(intPort) ' get information
 
             Dim strDir As String
-            strDir = ASCIIEncoding.ASCII.GetString(mmMemStream.ToArray(), 0, _
-                                                    mmMemStream.Length)
+            strDir = ASCIIEncoding.ASCII.GetString(memStream.ToArray(), 0, _
+                                                    memStream.Length)
             MyClass.GetTransferReply(strCommand)
             Return strDir
         Catch ex As Exception
@@ -639,7 +639,7 @@ Public Class cFTP
 #Region "GetInfo"
     Private Function GetInfo(ByVal intDataPort As Integer, Optional ByVal BytesWillRec As Long = 0) As MemoryStream
 
-        Dim mMemStream As New MemoryStream
+        Dim memStream As New MemoryStream
         If BytesWillRec < 0 Then
             RaiseEvent ErrorOccured(EC.InvalidFileLength, "Invalid file length!")
             Exit Function
@@ -650,14 +650,14 @@ Public Class cFTP
             ReDim mBytes(mTCPData.ReceiveBufferSize)
             intBytesRec = mDataStream.Read(mBytes, 0, _
                                                    mTCPData.ReceiveBufferSize)
-            mMemStream.Write(mBytes, 0, intBytesRec)
+            memStream.Write(mBytes, 0, intBytesRec)
             BytesRecd = intBytesRec
             If BytesWillRec = 0 Then
                 While intBytesRec > 0
                     ReDim mBytes(mTCPData.ReceiveBufferSize)
                     intBytesRec = mDataStream.Read(mBytes, 0, _
                                                        mTCPData.ReceiveBufferSize)
-                    mMemStream.Write(mBytes, 0, intBytesRec)
+                    memStream.Write(mBytes, 0, intBytesRec)
                     BytesRecd += intBytesRec
                     Beep()
                     System.Windows.Forms.Application.DoEvents()
@@ -667,13 +667,13 @@ Public Class cFTP
                     ReDim mBytes(mTCPData.ReceiveBufferSize)
                     intBytesRec = mDataStream.Read(mBytes, 0, _
                                                             mTCPData.ReceiveBufferSize)
-                    mMemStream.Write(mBytes, 0, intBytesRec)
+                    memStream.Write(mBytes, 0, intBytesRec)
                     BytesRecd += intBytesRec
                 Loop
             End If
 
             mTCPData.Close()
-            Return mMemStream
+            Return memStream
 
         Catch ex As Exception
             RaiseEvent ErrorOccured(EC.DownloadFailed, ex.ToString)
