@@ -97,7 +97,7 @@ Friend Class CiscoDeviceList
 
   Private lockObject As New Object
   Private m_ExtNumDeviceMap As Hashtable
-  Private LockExnumDeviceMap As New Object
+  Private LockExtNumDeviceMap As New Object
 
   ''' <summary>
   ''' Both tables are replaced with empty ones, so calling init again drops every cached device
@@ -190,7 +190,7 @@ Friend Class CiscoDeviceList
       SyncLock lockObject
         devices = newDevices
       End SyncLock
-      SyncLock LockExnumDeviceMap
+      SyncLock LockExtNumDeviceMap
         m_ExtNumDeviceMap = newMap
       End SyncLock
       Return True
@@ -212,7 +212,7 @@ Friend Class CiscoDeviceList
   ''' </summary>
   Default Public ReadOnly Property item(ByVal extnum As String) As String
     Get
-      SyncLock Me.LockExnumDeviceMap
+      SyncLock Me.LockExtNumDeviceMap
         If m_ExtNumDeviceMap.ContainsKey(extnum) Then
           Return CStr(m_ExtNumDeviceMap.Item(extnum))
         Else
